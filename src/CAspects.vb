@@ -104,7 +104,7 @@ Friend Class CAspects
     End Get
   End Property
 
-  Default Public ReadOnly Property AspectInstance(aAspectID As String) As CAspectInstance
+  Public ReadOnly Property AspectInstance(aAspectID As String) As CAspectInstance
     Get
       ' Only one aspect is held; any other ID, compared case-sensitively, throws.
       If String.Compare(m_Aspect.AspectID, aAspectID, StringComparison.InvariantCulture) = 0 Then

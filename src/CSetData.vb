@@ -127,7 +127,7 @@ Friend Class CSetData
                 xVector.CharId = MyGlobals.NormalizeID(xVector.CharId)
                 xVector.ValueId = MyGlobals.NormalizeInput(m_Parent, xVector.ValueId, xVector.CharId)
                 If String.Compare(xVector.CharId, "KEYFIG", StringComparison.InvariantCulture) = 0 Then
-                    m_Parent.IsValidValue("KEYFIG", xVector.ValueId)
+                    m_Parent.IsValidValue("KEYFIG", xVector.ValueId, Nothing)
                 End If
             Next
             ' CopyVectors divides by the number of char ids per direction, so both directions need

@@ -1,6 +1,6 @@
 Imports Microsoft.Office.Interop
 
-Imports StrUtils = SAPConsBase.MyGlobals
+Imports StrUtils = SAPConsAccess.MyGlobals
 
 '*************************************************************************
 
@@ -363,7 +363,7 @@ Friend Class CUpdateable
         Dim lRS As Access.Dao.Recordset = Nothing
         Dim lNo As Integer = 0
 
-        lGenerateToDo = SAPConsBase.MyGlobals.OpenQuery("GAXL_GENERATE_TODO", m_DB)
+        lGenerateToDo = MyGlobals.OpenQuery("GAXL_GENERATE_TODO", m_DB)
         If lGenerateToDo Is Nothing Then Return
 
         lRS = lGenerateToDo.OpenRecordset()
@@ -376,14 +376,14 @@ Friend Class CUpdateable
             Try
                 While True
                     Try
-                        lQuery = SAPConsBase.MyGlobals.OpenQuery("GAXL_GENERATE_" & lNo, m_DB)
+                        lQuery = MyGlobals.OpenQuery("GAXL_GENERATE_" & lNo, m_DB)
                     Catch e1 As Exception
                         lQuery = Nothing
                     End Try
 
                     If lQuery Is Nothing Then Exit While
 
-                    SAPConsBase.MyGlobals.ReplaceParameterQuery(lQuery, lRS)
+                    MyGlobals.ReplaceParameterQuery(lQuery, lRS)
 
                     Try
                         lQuery.Execute(Access.Dao.RecordsetOptionEnum.dbFailOnError)
@@ -409,7 +409,7 @@ Friend Class CUpdateable
         ' query marks the result as failed but does not stop the later ones.
         Do
             Try
-                lQuery = SAPConsBase.MyGlobals.OpenQuery("GAXL_CHECK_" & lNo, m_DB)
+                lQuery = MyGlobals.OpenQuery("GAXL_CHECK_" & lNo, m_DB)
             Catch e As Exception
                 lQuery = Nothing
             End Try
@@ -510,7 +510,7 @@ Friend Class CUpdateable
                             ' these is found for the current cell, the value from an earlier
                             ' cell is kept.
                             lFILC_DB.Fields(lKeyFigYX).Value = 0
-                            SAPConsBase.MyGlobals.SetString(lFILC_DB.Fields("Ref" & lKeyFigYX), (lIX & " " & lIY))
+                            MyGlobals.SetString(lFILC_DB.Fields("Ref" & lKeyFigYX), (lIX & " " & lIY))
                             lFILC_DB.Update(Access.Dao.RecordsetOptionEnum.dbDenyWrite, False)
                         End If
                     Next
@@ -539,20 +539,20 @@ Friend Class CUpdateable
             ' query n is timed in slot 50 + n.
             Do
                 Try
-                    lQuery = SAPConsBase.MyGlobals.OpenQuery("GAXL_TRANSFORM_" & lNo, m_DB)
+                    lQuery = MyGlobals.OpenQuery("GAXL_TRANSFORM_" & lNo, m_DB)
                 Catch e As Exception
                     lQuery = Nothing
                 End Try
 
                 If lQuery Is Nothing Then Return
 
-                SAPConsBase.MyGlobals.ProfileStart(50 + lNo)
+                MyGlobals.ProfileStart(50 + lNo)
                 Try
                     lQuery.Execute(Access.Dao.RecordsetOptionEnum.dbFailOnError)
                 Catch e As Exception
                     m_Success = False
                 End Try
-                SAPConsBase.MyGlobals.ProfileStop(50 + lNo)
+                MyGlobals.ProfileStop(50 + lNo)
 
                 lNo += 1
             Loop
@@ -572,20 +572,20 @@ Friend Class CUpdateable
             ' committed in every case.
             Do
                 Try
-                    lQuery = SAPConsBase.MyGlobals.OpenQuery("GAXL_SLICE_GET_" & lNo, m_DB)
+                    lQuery = MyGlobals.OpenQuery("GAXL_SLICE_GET_" & lNo, m_DB)
                 Catch e As Exception
                     lQuery = Nothing
                 End Try
 
                 If lQuery Is Nothing Then Return
 
-                SAPConsBase.MyGlobals.ProfileStart(30 + lNo)
+                MyGlobals.ProfileStart(30 + lNo)
                 Try
                     lQuery.Execute(Access.Dao.RecordsetOptionEnum.dbFailOnError)
                 Catch e As Exception
                     m_Success = False
                 End Try
-                SAPConsBase.MyGlobals.ProfileStop(30 + lNo)
+                MyGlobals.ProfileStop(30 + lNo)
 
                 lNo += 1
             Loop
@@ -627,7 +627,7 @@ Friend Class CUpdateable
         ' that characteristic passes as Ok.
         If String.Compare(m_CharIdSet, aCharId, StringComparison.InvariantCulture) <> 0 Then
             Try
-                m_RSSet = SAPConsBase.MyGlobals.OpenQuery("GAXL_EXPAND_" & aCharId, m_DB).OpenRecordset(Access.Dao.RecordsetTypeEnum.dbOpenSnapshot)
+                m_RSSet = MyGlobals.OpenQuery("GAXL_EXPAND_" & aCharId, m_DB).OpenRecordset(Access.Dao.RecordsetTypeEnum.dbOpenSnapshot)
             Catch e As Exception
                 m_RSSet = Nothing
             End Try
@@ -652,7 +652,7 @@ Friend Class CUpdateable
     Private Sub CollectErrors()
         Dim lCollectErrors As Access.Dao._QueryDef
 
-        lCollectErrors = SAPConsBase.MyGlobals.OpenQuery("GAXL_INVALID_RECORDS", m_DB)
+        lCollectErrors = MyGlobals.OpenQuery("GAXL_INVALID_RECORDS", m_DB)
         ' Without the collecting query no cell errors can be reported. Error code 32000 makes
         ' Load turn this into a single message for the whole grid.
         If lCollectErrors Is Nothing Then _
@@ -667,8 +667,8 @@ Friend Class CUpdateable
                 ' and the subrc field gives the message number. A one-character subrc gets an
                 ' E prefix, so "5" becomes message "ZE5" while "12" stays "Z12".
                 For lI As Integer = 1 To lRS.Fields.Count - 1
-                    If Not SAPConsBase.MyGlobals.IsDBNull(lRS.Fields(lI)) Then
-                        lCharId = SAPConsBase.MyGlobals.GetString(lRS.Fields("subrc"))
+                    If Not MyGlobals.IsDBNull(lRS.Fields(lI)) Then
+                        lCharId = MyGlobals.GetString(lRS.Fields("subrc"))
                         If lCharId.Length = 1 Then lCharId = "E" & lCharId
                         MessageAppend(lRS.Fields(lI).Value, "Z" & lCharId)
                     End If

@@ -490,7 +490,7 @@ End Sub
 
         Try
             IsValidAspect(aAspectId)
-            Return m_AspDefs(aAspectId)
+            Return m_AspDefs.AspectInstance(aAspectId)
         Catch exc As CSAPConsAccessException
             If m_Logger.IsErrorEnabled Then
                 m_Logger.Error("Aspect '" & aAspectId & "' is not valid.")
@@ -1329,7 +1329,7 @@ End Sub
         For Each l_CharVal As CharVal In aFixed
 
             If String.Compare(l_CharVal.CharId, "KEYFIG", StringComparison.InvariantCulture) <> 0 AndAlso _
-                l_CharVal.Flag = MyGlobals.FlagUseMatchesType.Normal AndAlso _
+                l_CharVal.Flag = MyGlobals.FlagUseMatchesType.Use_Unknown_NoMatch AndAlso _
                                 l_CharVal.HasSetItem = False AndAlso _
                                 String.IsNullOrEmpty(l_CharVal.ValueId) = False Then
 
@@ -1386,7 +1386,7 @@ End Sub
 
         For Each l_CharVal As CharVal In aFixed
             If String.Compare(l_CharVal.CharId, "KEYFIG", StringComparison.InvariantCulture) <> 0 Then
-                If l_CharVal.Flag = MyGlobals.FlagUseMatchesType.Normal Then
+                If l_CharVal.Flag = MyGlobals.FlagUseMatchesType.Use_Unknown_NoMatch Then
                     If l_CharVal.HasSetItem = False AndAlso Not String.IsNullOrEmpty(l_CharVal.ValueId) Then
                         lFieldName = FieldTranslate(l_CharVal.CharId)
                         If Not String.IsNullOrEmpty(lFieldName) Then
@@ -1421,14 +1421,14 @@ End Sub
 
                         strTmp = l_CharVal.CharIdAccess
 
-                        If l_CharVal.Flag = MyGlobals.FlagUseMatchesType.Normal Then
+                        If l_CharVal.Flag = MyGlobals.FlagUseMatchesType.Use_Unknown_NoMatch Then
                             If bFirst = True Then
                                 bFirst = False
                                 lobjWhere.Clear()
                             End If
                         End If
 
-                        If l_CharVal.Flag = MyGlobals.FlagUseMatchesType.Normal OrElse _
+                        If l_CharVal.Flag = MyGlobals.FlagUseMatchesType.Use_Unknown_NoMatch OrElse _
                             (l_CharVal.Flag = MyGlobals.FlagUseMatchesType.Aliased_Matches AndAlso _
                              bFirst <> False) Then
 

@@ -1,0 +1,77 @@
+''' <summary>
+''' The host's part, and no more: logs on to a database through GAXL, then reads one command a
+''' line from standard input, calls the connector and prints the result plainly.
+''' Usage: SAPConsAccess.Example.exe DATABASE USER PASSWORD
+''' </summary>
+Module Program
+
+    Function Main(ByVal aArgs As String()) As Integer
+        If aArgs.Length < 3 Then
+            Console.Error.WriteLine("usage: SAPConsAccess.Example.exe DATABASE USER PASSWORD")
+            Return 2
+        End If
+        Dim lConnector As ISAPConsConnector = New SAPConsAccess.GAXL
+        Dim lLogon As New CLogonData With {.SystemId = aArgs(0), .User = aArgs(1), .Password = aArgs(2)}
+        Try
+            If Not lConnector.Logon(lLogon) Then
+                Console.WriteLine("ERROR: logon failed")
+                Return 1
+            End If
+        Catch ex As Exception
+            Console.WriteLine("ERROR: " & ex.Message)
+            Return 1
+        End Try
+        Console.WriteLine("logged on as " & aArgs(1))
+
+        Dim lLine As String = Console.ReadLine()
+        While lLine IsNot Nothing
+            Dim lWords As String() = lLine.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+            If lWords.Length > 0 Then
+                If lWords(0) = "quit" Then
+                    lConnector.Quit()
+                    Exit While
+                End If
+                Try
+                    RunCommand(lConnector, lWords)
+                Catch ex As Exception
+                    Console.WriteLine("ERROR: " & ex.Message)
+                End Try
+            End If
+            lLine = Console.ReadLine()
+        End While
+        Return 0
+    End Function
+
+    Private Sub RunCommand(ByVal aConnector As ISAPConsConnector, ByVal aWords As String())
+        Select Case aWords(0)
+            Case "aspects"
+                For Each lAspect As CAspectInstance In aConnector.AspectList()
+                    Console.WriteLine(lAspect.AspectID & vbTab & lAspect.AspectDescription)
+                Next
+            Case "aspect"
+                Dim lAspect As CAspectInstance = aConnector.Aspect(aWords(1))
+                Console.WriteLine(lAspect.AspectID & vbTab & lAspect.AspectDescription)
+            Case "chars"
+                For Each lChar As CCharDefinition In aConnector.AspectDefinitionList(aWords(1))
+                    Console.WriteLine(lChar.CharId & vbTab & lChar.Description & vbTab & "summable=" & lChar.IsSummable)
+                Next
+            Case "depchars"
+                Dim lUsage As UsageType = CType([Enum].Parse(GetType(UsageType), aWords(3), True), UsageType)
+                For Each lDepChar As String In aConnector.DependantChar(aWords(1), aWords(2), lUsage)
+                    Console.WriteLine(lDepChar)
+                Next
+            Case "docu"
+                Dim lDocu As CDocuInstance = aConnector.Documentation()
+                Console.WriteLine("database" & vbTab & lDocu.Database)
+                Console.WriteLine("user" & vbTab & lDocu.User)
+                Console.WriteLine("version" & vbTab & lDocu.Version)
+                Console.WriteLine("dbversion" & vbTab & lDocu.DbVersion)
+                Console.WriteLine("querydate" & vbTab & lDocu.QueryDate)
+            Case "text"
+                Console.WriteLine(aConnector.GetProgramText(aWords(1)))
+            Case Else
+                Console.WriteLine("ERROR: unknown command " & aWords(0))
+        End Select
+    End Sub
+
+End Module

@@ -1,0 +1,29 @@
+''' <summary>
+''' Builds a fresh database from example/Sample.sql for each test and logs on to it through GAXL,
+''' as the host program does.
+''' </summary>
+Friend Module SampleDatabase
+
+    Friend Function Build() As String
+        Dim lPath As String = IO.Path.Combine(IO.Path.GetTempPath(), "sapconsaccess-" & Guid.NewGuid().ToString("N") & ".db")
+        Using lConnection As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & lPath)
+            lConnection.Open()
+            Using lCommand As Mono.Data.Sqlite.SqliteCommand = lConnection.CreateCommand()
+                lCommand.CommandText = IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sample.sql"))
+                lCommand.ExecuteNonQuery()
+            End Using
+        End Using
+        Return lPath
+    End Function
+
+    Friend Function LogonData(ByVal aPath As String, Optional ByVal aUser As String = "ADMIN", Optional ByVal aPassword As String = "secret") As CLogonData
+        Return New CLogonData With {.SystemId = aPath, .User = aUser, .Password = aPassword}
+    End Function
+
+    Friend Function LoggedOn() As ISAPConsConnector
+        Dim lConnector As ISAPConsConnector = New GAXL
+        Assert.True(lConnector.Logon(LogonData(Build())))
+        Return lConnector
+    End Function
+
+End Module
