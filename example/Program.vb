@@ -60,6 +60,22 @@ Module Program
                 For Each lDepChar As String In aConnector.DependantChar(aWords(1), aWords(2), lUsage)
                     Console.WriteLine(lDepChar)
                 Next
+            Case "values"
+                PrintValues(aConnector.CharValueList(aWords(1), aWords(2), Bindings(aWords, 3), TextType.Name))
+            Case "sets"
+                PrintValues(aConnector.CharSetList(aWords(1), aWords(2), Bindings(aWords, 3)))
+            Case "hiers"
+                PrintValues(aConnector.CharHierarchyList(aWords(1), aWords(2), Bindings(aWords, 3)))
+            Case "attribs"
+                PrintValues(aConnector.CharAttributeList(aWords(1), aWords(2), Bindings(aWords, 3)))
+            Case "setvalues"
+                PrintValues(aConnector.SetValues(aWords(1), aWords(2), aWords(3), Bindings(aWords, 4), TextType.Name))
+            Case "attrvalue"
+                Console.WriteLine(aConnector.AttributeValue(aWords(1), aWords(2), aWords(3), aWords(4), Bindings(aWords, 5)))
+            Case "hiervalues"
+                For Each lNode As CHryValue In aConnector.HierarchyValues(aWords(1), aWords(2), aWords(3), Bindings(aWords, 4), TextType.Name)
+                    Console.WriteLine(New String(" "c, 2 * lNode.HierLevel) & lNode.Value & vbTab & lNode.ValueDesc & If(lNode.IsLeaf, "", vbTab & "(node)"))
+                Next
             Case "docu"
                 Dim lDocu As CDocuInstance = aConnector.Documentation()
                 Console.WriteLine("database" & vbTab & lDocu.Database)
@@ -73,5 +89,21 @@ Module Program
                 Console.WriteLine("ERROR: unknown command " & aWords(0))
         End Select
     End Sub
+
+    Private Sub PrintValues(ByVal aValues As IEnumerable(Of CValue))
+        For Each lValue As CValue In aValues
+            Console.WriteLine(lValue.Id & vbTab & lValue.Text)
+        Next
+    End Sub
+
+    ''' <summary>The bindings CHAR=VALUE from word aFirst on.</summary>
+    Private Function Bindings(ByVal aWords As String(), ByVal aFirst As Integer) As List(Of CCharIdValueId)
+        Dim lResult As New List(Of CCharIdValueId)
+        For lIndex As Integer = aFirst To aWords.Length - 1
+            Dim lPair As String() = aWords(lIndex).Split("="c)
+            lResult.Add(New CCharIdValueId With {.CharId = lPair(0), .ValueId = lPair(1)})
+        Next
+        Return lResult
+    End Function
 
 End Module

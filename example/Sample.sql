@@ -59,3 +59,88 @@ INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('ZIY', 'The Y axis has no valid header');
 INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('ZIB', 'A dependent characteristic is not specified');
 INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('ZNK', 'No key figure is specified');
 INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('ZMU', 'The unit of &1 is missing');
+
+-- Saved queries (the DAO stand-in's own table of QueryDefs), in Access SQL
+CREATE TABLE MSysQueryDefs (Name TEXT COLLATE NOCASE, SQL MEMO, LastUpdated TEXT);
+
+-- Master data
+CREATE TABLE Dimen_T (Dimen TEXT COLLATE NOCASE, Txt TEXT COLLATE NOCASE);
+INSERT INTO Dimen_T VALUES ('C1', 'Legal consolidation'), ('C2', 'Management consolidation');
+CREATE TABLE Rvers_T (Rvers TEXT COLLATE NOCASE, Txt TEXT COLLATE NOCASE);
+INSERT INTO Rvers_T VALUES ('100', 'Actual'), ('200', 'Plan');
+CREATE TABLE Ryear_T (Ryear TEXT COLLATE NOCASE, Txt TEXT COLLATE NOCASE);
+INSERT INTO Ryear_T VALUES ('2025', 'Fiscal year 2025'), ('2026', 'Fiscal year 2026');
+CREATE TABLE Perid_T (Perid TEXT COLLATE NOCASE, Txt TEXT COLLATE NOCASE);
+INSERT INTO Perid_T VALUES ('003', 'March'), ('006', 'June'), ('009', 'September'), ('012', 'December');
+CREATE TABLE Bunit_T (Dimen TEXT COLLATE NOCASE, Bunit TEXT COLLATE NOCASE, Txt TEXT COLLATE NOCASE,
+  Country TEXT COLLATE NOCASE, Tcurr TEXT COLLATE NOCASE);
+INSERT INTO Bunit_T VALUES ('C1', 'C1000', 'Holding AG', 'DE', 'EUR'), ('C1', 'C2000', 'Sales GmbH', 'DE', 'EUR'),
+  ('C1', 'C3000', 'Sales Inc', 'US', 'USD'), ('C2', 'M1000', 'Segment Europe', 'DE', 'EUR'),
+  ('C2', 'M2000', 'Segment Americas', 'US', 'USD');
+-- Items of item catalog 01; item numbers are stored with leading zeros (AlphaExit A)
+CREATE TABLE item (itclg TEXT COLLATE NOCASE, item TEXT COLLATE NOCASE, sign TEXT COLLATE NOCASE);
+INSERT INTO item VALUES ('01', '0000010000', '+'), ('01', '0000020000', '+'), ('01', '0000030000', '-'),
+  ('01', '0000040000', '-'), ('01', '0000050000', '+');
+CREATE TABLE Item_T (Itclg TEXT COLLATE NOCASE, Item TEXT COLLATE NOCASE, Txtmi TEXT COLLATE NOCASE);
+INSERT INTO Item_T VALUES ('01', '0000010000', 'Fixed assets'), ('01', '0000020000', 'Receivables'),
+  ('01', '0000030000', 'Equity'), ('01', '0000040000', 'Revenue'), ('01', '0000050000', 'Cost of sales');
+
+-- Which values of a characteristic a user may read, and may write
+CREATE TABLE GAXL_AUTH (user TEXT COLLATE NOCASE, char_id TEXT COLLATE NOCASE, value_id TEXT COLLATE NOCASE, may_write BIT);
+INSERT INTO GAXL_AUTH VALUES ('ADMIN', 'RVERS', '100', -1), ('ADMIN', 'RVERS', '200', -1), ('CLERK', 'RVERS', '100', 0);
+
+-- Sets and their values
+CREATE TABLE CharSet (char_id TEXT COLLATE NOCASE, set_id TEXT COLLATE NOCASE, Dimen TEXT COLLATE NOCASE, descr TEXT COLLATE NOCASE);
+INSERT INTO CharSet VALUES ('BUNIT', 'GERMANY', 'C1', 'German units'), ('BUNIT', 'ALL', 'C1', 'All legal units'),
+  ('BUNIT', 'ALL', 'C2', 'All segments'), ('RITEM', 'BALANCE', NULL, 'Balance sheet items'),
+  ('RITEM', 'PL', NULL, 'Profit and loss items');
+CREATE TABLE CharSetVal (char_id TEXT COLLATE NOCASE, set_id TEXT COLLATE NOCASE, value_id TEXT COLLATE NOCASE);
+INSERT INTO CharSetVal VALUES ('BUNIT', 'GERMANY', 'C1000'), ('BUNIT', 'GERMANY', 'C2000'), ('BUNIT', 'ALL', 'C1000'),
+  ('BUNIT', 'ALL', 'C2000'), ('BUNIT', 'ALL', 'C3000'), ('BUNIT', 'ALL', 'M1000'), ('BUNIT', 'ALL', 'M2000'),
+  ('RITEM', 'BALANCE', '0000010000'), ('RITEM', 'BALANCE', '0000020000'), ('RITEM', 'BALANCE', '0000030000'),
+  ('RITEM', 'PL', '0000040000'), ('RITEM', 'PL', '0000050000');
+
+-- Hierarchies: top nodes (IsLeaf 1 = leaf) and the nodes below them (IsLeaf -1 = leaf)
+CREATE TABLE Hier (char_id TEXT COLLATE NOCASE, hier_id TEXT COLLATE NOCASE, Dimen TEXT COLLATE NOCASE, descr TEXT COLLATE NOCASE);
+INSERT INTO Hier VALUES ('BUNIT', 'H1', 'C1', 'Group structure'), ('RITEM', 'FS', NULL, 'Financial statement');
+CREATE TABLE HierTop (char_id TEXT COLLATE NOCASE, hier_id TEXT COLLATE NOCASE, node_id TEXT COLLATE NOCASE,
+  descr TEXT COLLATE NOCASE, IsLeaf SHORT);
+INSERT INTO HierTop VALUES ('BUNIT', 'H1', 'GROUP', 'Group', 0), ('RITEM', 'FS', 'BS', 'Balance sheet', 0),
+  ('RITEM', 'FS', 'PL', 'Profit and loss', 0);
+CREATE TABLE HierNode (char_id TEXT COLLATE NOCASE, parent_id TEXT COLLATE NOCASE, node_id TEXT COLLATE NOCASE,
+  descr TEXT COLLATE NOCASE, IsLeaf SHORT);
+INSERT INTO HierNode VALUES ('BUNIT', 'GROUP', 'EUROPE', 'Europe', 0), ('BUNIT', 'GROUP', 'C3000', 'Sales Inc', -1),
+  ('BUNIT', 'EUROPE', 'C1000', 'Holding AG', -1), ('BUNIT', 'EUROPE', 'C2000', 'Sales GmbH', -1),
+  ('RITEM', 'BS', '0000010000', 'Fixed assets', -1), ('RITEM', 'BS', '0000020000', 'Receivables', -1),
+  ('RITEM', 'BS', '0000030000', 'Equity', -1), ('RITEM', 'PL', '0000040000', 'Revenue', -1),
+  ('RITEM', 'PL', '0000050000', 'Cost of sales', -1);
+
+-- Attributes
+CREATE TABLE CharAttr (char_id TEXT COLLATE NOCASE, attrib_id TEXT COLLATE NOCASE, descr TEXT COLLATE NOCASE, visible BIT);
+INSERT INTO CharAttr VALUES ('BUNIT', 'COUNTRY', 'Country', -1), ('BUNIT', 'CURRENCY', 'Local currency', -1),
+  ('RITEM', 'SIGN', 'Sign', -1), ('RITEM', 'INTERNAL', 'Internal key', 0);
+
+-- Values of each characteristic (saved queries: GetData opens them by name)
+INSERT INTO MSysQueryDefs VALUES ('GAXL_CHAR_VAL_DIMEN', 'SELECT Dimen AS value_id, GAXL_CHAR_DEF.length, Txt AS descr FROM Dimen_T, GAXL_CHAR_DEF WHERE GAXL_CHAR_DEF.char_id = "DIMEN" ORDER BY Dimen;', '2026-11-30 10:00:00');
+INSERT INTO MSysQueryDefs VALUES ('GAXL_CHAR_VAL_RVERS', 'PARAMETERS [PUSER] Text(255); SELECT Rvers AS value_id, GAXL_CHAR_DEF.length, Txt AS descr FROM Rvers_T, GAXL_CHAR_DEF WHERE GAXL_CHAR_DEF.char_id = "RVERS" AND Rvers IN (SELECT value_id FROM GAXL_AUTH WHERE user = [PUSER] AND char_id = "RVERS") ORDER BY Rvers;', '2026-11-30 10:00:00');
+INSERT INTO MSysQueryDefs VALUES ('GAXL_CHAR_VAL_RYEAR', 'SELECT Ryear AS value_id, GAXL_CHAR_DEF.length, Txt AS descr FROM Ryear_T, GAXL_CHAR_DEF WHERE GAXL_CHAR_DEF.char_id = "RYEAR" ORDER BY Ryear;', '2026-11-30 10:00:00');
+INSERT INTO MSysQueryDefs VALUES ('GAXL_CHAR_VAL_PERID', 'SELECT Perid AS value_id, GAXL_CHAR_DEF.length, Txt AS descr FROM Perid_T, GAXL_CHAR_DEF WHERE GAXL_CHAR_DEF.char_id = "PERID" ORDER BY Perid;', '2026-11-30 10:00:00');
+INSERT INTO MSysQueryDefs VALUES ('GAXL_CHAR_VAL_BUNIT', 'PARAMETERS [PDIMEN] Text(255); SELECT Bunit AS value_id, GAXL_CHAR_DEF.length, Txt AS descr FROM Bunit_T, GAXL_CHAR_DEF WHERE GAXL_CHAR_DEF.char_id = "BUNIT" AND Dimen = [PDIMEN] ORDER BY Bunit;', '2026-11-30 10:00:00');
+INSERT INTO MSysQueryDefs VALUES ('GAXL_CHAR_VAL_RITEM', 'SELECT item.item AS value_id, GAXL_CHAR_DEF.length, Item_T.Txtmi AS descr FROM item, Item_T, GAXL_CHAR_DEF WHERE Item_T.Itclg = item.itclg AND Item_T.Item = item.item AND GAXL_CHAR_DEF.char_id = "RITEM" ORDER BY item.item;', '2026-11-30 10:00:00');
+INSERT INTO MSysQueryDefs VALUES ('GAXL_CHAR_VAL_KEYFIG', 'SELECT value_id, Null AS length, descr FROM GAXL_KEYFIG ORDER BY value_id;', '2026-11-30 10:00:00');
+
+-- Sets, hierarchies and attributes
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_CHAR_SET_BUNIT', 'PARAMETERS [PDIMEN] Text(255); SELECT set_id, descr FROM CharSet WHERE char_id = "BUNIT" AND Dimen = [PDIMEN] ORDER BY set_id;', 'Sets of consolidation units of a dimension');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_CHAR_SET_RITEM', 'SELECT set_id, descr FROM CharSet WHERE char_id = "RITEM" ORDER BY set_id;', 'Sets of items');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_SET_VAL_BUNIT', 'PARAMETERS [PBUNIT] Text(255), [PDIMEN] Text(255); SELECT CharSetVal.value_id, GAXL_CHAR_DEF.length, Bunit_T.Txt AS descr FROM CharSetVal, Bunit_T, GAXL_CHAR_DEF WHERE CharSetVal.char_id = "BUNIT" AND CharSetVal.set_id = [PBUNIT] AND Bunit_T.Dimen = [PDIMEN] AND Bunit_T.Bunit = CharSetVal.value_id AND GAXL_CHAR_DEF.char_id = "BUNIT" ORDER BY CharSetVal.value_id;', 'Units of a set');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_SET_VAL_RITEM', 'PARAMETERS [PRITEM] Text(255); SELECT CharSetVal.value_id, GAXL_CHAR_DEF.length, Item_T.Txtmi AS descr FROM CharSetVal, Item_T, GAXL_CHAR_DEF WHERE CharSetVal.char_id = "RITEM" AND CharSetVal.set_id = [PRITEM] AND Item_T.Item = CharSetVal.value_id AND GAXL_CHAR_DEF.char_id = "RITEM" ORDER BY CharSetVal.value_id;', 'Items of a set');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_CHAR_HIER_BUNIT', 'PARAMETERS [PDIMEN] Text(255); SELECT Hier.hier_id, Hier.char_id, GAXL_CHAR_DEF.length, Hier.descr FROM Hier, GAXL_CHAR_DEF WHERE Hier.char_id = "BUNIT" AND Hier.Dimen = [PDIMEN] AND GAXL_CHAR_DEF.char_id = Hier.char_id;', 'Hierarchies of consolidation units of a dimension');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_CHAR_HIER_RITEM', 'SELECT Hier.hier_id, GAXL_CHAR_DEF.length, Hier.descr FROM Hier, GAXL_CHAR_DEF WHERE Hier.char_id = "RITEM" AND GAXL_CHAR_DEF.char_id = "RITEM";', 'Hierarchies of items');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_HIER_TOP_BUNIT', 'PARAMETERS [PBUNIT] Text(255); SELECT HierTop.descr, HierTop.IsLeaf, HierTop.node_id, HierTop.char_id, GAXL_CHAR_DEF.length FROM HierTop, GAXL_CHAR_DEF WHERE HierTop.char_id = "BUNIT" AND HierTop.hier_id = [PBUNIT] AND GAXL_CHAR_DEF.char_id = HierTop.char_id ORDER BY HierTop.node_id;', 'Top nodes of a unit hierarchy');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_HIER_VAL_BUNIT', 'PARAMETERS [PBUNIT] Text(255); SELECT HierNode.descr, HierNode.IsLeaf, HierNode.node_id, HierNode.char_id, GAXL_CHAR_DEF.length FROM HierNode, GAXL_CHAR_DEF WHERE HierNode.char_id = "BUNIT" AND HierNode.parent_id = [PBUNIT] AND GAXL_CHAR_DEF.char_id = HierNode.char_id ORDER BY HierNode.node_id;', 'Nodes below a unit hierarchy node');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_HIER_TOP_RITEM', 'PARAMETERS [PRITEM] Text(255); SELECT HierTop.descr, HierTop.IsLeaf, HierTop.node_id, HierTop.char_id, GAXL_CHAR_DEF.length FROM HierTop, GAXL_CHAR_DEF WHERE HierTop.char_id = "RITEM" AND HierTop.hier_id = [PRITEM] AND GAXL_CHAR_DEF.char_id = HierTop.char_id ORDER BY HierTop.node_id;', 'Top nodes of an item hierarchy');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_HIER_VAL_RITEM', 'PARAMETERS [PRITEM] Text(255); SELECT HierNode.descr, HierNode.IsLeaf, HierNode.node_id, HierNode.char_id, GAXL_CHAR_DEF.length FROM HierNode, GAXL_CHAR_DEF WHERE HierNode.char_id = "RITEM" AND HierNode.parent_id = [PRITEM] AND GAXL_CHAR_DEF.char_id = HierNode.char_id ORDER BY HierNode.node_id;', 'Nodes below an item hierarchy node');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_CHAR_ATTRIBUTES', 'SELECT char_id, attrib_id, descr, visible FROM CharAttr ORDER BY char_id, attrib_id;', 'Attributes of all characteristics');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_ATTR_VAL_BUNIT_COUNTRY', 'PARAMETERS [PBUNIT] Text(255), [PDIMEN] Text(255); SELECT Country AS [Value] FROM Bunit_T WHERE Bunit = [PBUNIT] AND Dimen = [PDIMEN];', 'Country of a unit');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_ATTR_VAL_BUNIT_CURRENCY', 'PARAMETERS [PBUNIT] Text(255), [PDIMEN] Text(255); SELECT Tcurr AS [Value] FROM Bunit_T WHERE Bunit = [PBUNIT] AND Dimen = [PDIMEN];', 'Local currency of a unit');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_ATTR_VAL_RITEM_SIGN', 'PARAMETERS [PRITEM] Text(255); SELECT sign AS [Value] FROM item WHERE item = [PRITEM];', 'Sign of an item');
