@@ -76,6 +76,15 @@ Module Program
                 For Each lNode As CHryValue In aConnector.HierarchyValues(aWords(1), aWords(2), aWords(3), Bindings(aWords, 4), TextType.Name)
                     Console.WriteLine(New String(" "c, 2 * lNode.HierLevel) & lNode.Value & vbTab & lNode.ValueDesc & If(lNode.IsLeaf, "", vbTab & "(node)"))
                 Next
+            Case "getdata"
+                Dim lSign As SignHandlingType = CType([Enum].Parse(GetType(SignHandlingType), aWords(2), True), SignHandlingType)
+                Dim lResult As CGetDataResult = aConnector.GetData(aWords(1), lSign, Boolean.Parse(aWords(3)), Vectors(aWords, 4))
+                For Each lCell As CDataInstance In lResult.Data.OrderBy(Function(p) p.Row).ThenBy(Function(p) p.Column)
+                    Console.WriteLine(lCell.Row & "," & lCell.Column & "=" & Scaled(lCell.Value, lCell.DecimalPlaces) & " " & lCell.Unit)
+                Next
+                If Not String.IsNullOrEmpty(lResult.Exception) Then
+                    Console.WriteLine("ERROR: " & lResult.Exception)
+                End If
             Case "docu"
                 Dim lDocu As CDocuInstance = aConnector.Documentation()
                 Console.WriteLine("database" & vbTab & lDocu.Database)
@@ -104,6 +113,54 @@ Module Program
             lResult.Add(New CCharIdValueId With {.CharId = lPair(0), .ValueId = lPair(1)})
         Next
         Return lResult
+    End Function
+
+    ''' <summary>
+    ''' The vectors DIR:CHAR=VALUE[;set][;node][;hier=H][;parent=P][;compound=C][;ignore] from word
+    ''' aFirst on; DIR is F (fixed), X or Y. Words without a colon are skipped.
+    ''' </summary>
+    Private Function Vectors(ByVal aWords As String(), ByVal aFirst As Integer) As List(Of CVector)
+        Dim lResult As New List(Of CVector)
+        For lIndex As Integer = aFirst To aWords.Length - 1
+            Dim lColon As Integer = aWords(lIndex).IndexOf(":"c)
+            If lColon > 0 Then
+                Dim lParts As String() = aWords(lIndex).Substring(lColon + 1).Split(";"c)
+                Dim lPair As String() = lParts(0).Split("="c)
+                Dim lVector As New CVector With {.CharId = lPair(0), .ValueId = lPair(1)}
+                Select Case aWords(lIndex).Substring(0, lColon)
+                    Case "X"
+                        lVector.Direction = DirectionType.X
+                    Case "Y"
+                        lVector.Direction = DirectionType.Y
+                    Case Else
+                        lVector.Direction = DirectionType.None
+                End Select
+                For Each lOption As String In lParts.Skip(1)
+                    Dim lKeyValue As String() = lOption.Split("="c)
+                    Select Case lKeyValue(0)
+                        Case "set"
+                            lVector.IsSet = True
+                        Case "node"
+                            lVector.IsNode = True
+                        Case "ignore"
+                            lVector.CanIgnore = True
+                        Case "hier"
+                            lVector.HierId = lKeyValue(1)
+                        Case "parent"
+                            lVector.ParentCharId = lKeyValue(1)
+                        Case "compound"
+                            lVector.CompoundChar = lKeyValue(1)
+                    End Select
+                Next
+                lResult.Add(lVector)
+            End If
+        Next
+        Return lResult
+    End Function
+
+    ''' <summary>A value scaled by 10 ^ aDecimals, as text.</summary>
+    Private Function Scaled(ByVal aValue As Long, ByVal aDecimals As Integer) As String
+        Return (aValue / 10 ^ aDecimals).ToString("F" & aDecimals, Globalization.CultureInfo.InvariantCulture)
     End Function
 
 End Module

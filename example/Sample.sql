@@ -20,9 +20,9 @@ CREATE TABLE GAXL_CHAR_DEF (char_id TEXT COLLATE NOCASE, summable BIT, IsSet BIT
 INSERT INTO GAXL_CHAR_DEF VALUES ('DIMEN', 0, 0, 0, 'Dimension', '', 0, 2, 'Dimen', -1, -1, 0, 0, 0, 0, 0, 0);
 INSERT INTO GAXL_CHAR_DEF VALUES ('RVERS', 0, 0, 0, 'Version', '', 0, 3, 'Rvers', -1, -1, 0, 0, 0, 0, 0, 0);
 INSERT INTO GAXL_CHAR_DEF VALUES ('RYEAR', 0, 0, 0, 'Fiscal year', '', 0, 4, 'Ryear', -1, -1, 0, 0, 0, 0, 0, 0);
-INSERT INTO GAXL_CHAR_DEF VALUES ('PERID', 0, 0, 0, 'Period', '', 0, 3, 'Perid', -1, -1, 0, 0, 0, 0, 0, 0);
-INSERT INTO GAXL_CHAR_DEF VALUES ('BUNIT', -1, 0, 0, 'Consolidation unit', '', 0, 6, 'Bunit', -1, -1, -1, -1, -1, -1, 0, 0);
-INSERT INTO GAXL_CHAR_DEF VALUES ('RITEM', -1, 0, 0, 'Item', 'A', 0, 10, 'Item', -1, -1, -1, -1, -1, 0, 0, 0);
+INSERT INTO GAXL_CHAR_DEF VALUES ('PERID', 0, 0, 0, 'Period', 'L', 0, 3, 'Perid', -1, -1, 0, 0, 0, 0, 0, 0);
+INSERT INTO GAXL_CHAR_DEF VALUES ('BUNIT', -1, -1, 0, 'Consolidation unit', '', 0, 6, 'Bunit', -1, -1, -1, -1, -1, -1, 0, 0);
+INSERT INTO GAXL_CHAR_DEF VALUES ('RITEM', -1, -1, 0, 'Item', 'A', 0, 10, 'Item', -1, -1, -1, -1, -1, 0, 0, 0);
 INSERT INTO GAXL_CHAR_DEF VALUES ('KEYFIG', 0, 0, 0, 'Key figure', '', 0, 10, NULL, -1, -1, 0, 0, 0, 0, 0, 0);
 
 -- Consolidation units depend on the dimension (for values, hierarchies and sets, not attributes)
@@ -30,16 +30,16 @@ CREATE TABLE GAXL_CHAR_DEPEND (char_id TEXT COLLATE NOCASE, depchar_id TEXT COLL
   single_value BIT, hierarchy BIT, "Set" BIT, Attribute BIT);
 INSERT INTO GAXL_CHAR_DEPEND VALUES ('BUNIT', 'DIMEN', -1, -1, -1, 0);
 
--- A hierarchy node of consolidation units is read as a set of units
+-- A hierarchy node of consolidation units is read as a plain value (GAXL_EXPAND_BUNIT expands it)
 CREATE TABLE GAXL_ALIAS (char_id TEXT COLLATE NOCASE, new_id TEXT COLLATE NOCASE,
   new_type TEXT COLLATE NOCASE, value_type TEXT COLLATE NOCASE);
-INSERT INTO GAXL_ALIAS VALUES ('BUNIT', 'BUNIT', 'S', 'N');
+INSERT INTO GAXL_ALIAS VALUES ('BUNIT', 'BUNIT', 'V', 'N');
 
 -- Key figures: the FILC_DB column that holds them, and the column or statement that gives the unit
 CREATE TABLE GAXL_KEYFIG (value_id TEXT COLLATE NOCASE, field TEXT COLLATE NOCASE, unit TEXT COLLATE NOCASE,
   SQLStatement MEMO, ChangesOn TEXT COLLATE NOCASE, descr TEXT COLLATE NOCASE);
-INSERT INTO GAXL_KEYFIG VALUES ('HW', 'HW', 'Tcurr', NULL, 'Bunit', 'Value in local currency');
-INSERT INTO GAXL_KEYFIG VALUES ('QTY', 'Qty', NULL, 'SELECT Qunit AS unit FROM Item_T WHERE Item = [PItem]', 'Item', 'Quantity');
+INSERT INTO GAXL_KEYFIG VALUES ('HW', 'HW', NULL, 'SELECT Tcurr AS unit FROM Bunit_T WHERE Bunit = [PBunit]', 'Bunit', 'Value in local currency');
+INSERT INTO GAXL_KEYFIG VALUES ('QTY', 'Qty', NULL, 'SELECT Qunit AS unit FROM item WHERE item = [PItem]', 'Item', 'Quantity');
 
 -- Queries the connector opens by name (ID), in Access SQL
 CREATE TABLE GAXL_QUERIES (ID TEXT COLLATE NOCASE, sql MEMO, documentation MEMO);
@@ -71,16 +71,16 @@ INSERT INTO Rvers_T VALUES ('100', 'Actual'), ('200', 'Plan');
 CREATE TABLE Ryear_T (Ryear TEXT COLLATE NOCASE, Txt TEXT COLLATE NOCASE);
 INSERT INTO Ryear_T VALUES ('2025', 'Fiscal year 2025'), ('2026', 'Fiscal year 2026');
 CREATE TABLE Perid_T (Perid TEXT COLLATE NOCASE, Txt TEXT COLLATE NOCASE);
-INSERT INTO Perid_T VALUES ('003', 'March'), ('006', 'June'), ('009', 'September'), ('012', 'December');
+INSERT INTO Perid_T VALUES ('003', 'First quarter'), ('006', 'Second quarter'), ('009', 'Third quarter'), ('012', 'Fourth quarter');
 CREATE TABLE Bunit_T (Dimen TEXT COLLATE NOCASE, Bunit TEXT COLLATE NOCASE, Txt TEXT COLLATE NOCASE,
   Country TEXT COLLATE NOCASE, Tcurr TEXT COLLATE NOCASE);
 INSERT INTO Bunit_T VALUES ('C1', 'C1000', 'Holding AG', 'DE', 'EUR'), ('C1', 'C2000', 'Sales GmbH', 'DE', 'EUR'),
   ('C1', 'C3000', 'Sales Inc', 'US', 'USD'), ('C2', 'M1000', 'Segment Europe', 'DE', 'EUR'),
   ('C2', 'M2000', 'Segment Americas', 'US', 'USD');
 -- Items of item catalog 01; item numbers are stored with leading zeros (AlphaExit A)
-CREATE TABLE item (itclg TEXT COLLATE NOCASE, item TEXT COLLATE NOCASE, sign TEXT COLLATE NOCASE);
-INSERT INTO item VALUES ('01', '0000010000', '+'), ('01', '0000020000', '+'), ('01', '0000030000', '-'),
-  ('01', '0000040000', '-'), ('01', '0000050000', '+');
+CREATE TABLE item (itclg TEXT COLLATE NOCASE, item TEXT COLLATE NOCASE, sign TEXT COLLATE NOCASE, Qunit TEXT COLLATE NOCASE);
+INSERT INTO item VALUES ('01', '0000010000', '+', NULL), ('01', '0000020000', '+', NULL), ('01', '0000030000', '-', NULL),
+  ('01', '0000040000', '-', 'PC'), ('01', '0000050000', '+', 'PC');
 CREATE TABLE Item_T (Itclg TEXT COLLATE NOCASE, Item TEXT COLLATE NOCASE, Txtmi TEXT COLLATE NOCASE);
 INSERT INTO Item_T VALUES ('01', '0000010000', 'Fixed assets'), ('01', '0000020000', 'Receivables'),
   ('01', '0000030000', 'Equity'), ('01', '0000040000', 'Revenue'), ('01', '0000050000', 'Cost of sales');
@@ -107,13 +107,14 @@ CREATE TABLE HierTop (char_id TEXT COLLATE NOCASE, hier_id TEXT COLLATE NOCASE, 
   descr TEXT COLLATE NOCASE, IsLeaf SHORT);
 INSERT INTO HierTop VALUES ('BUNIT', 'H1', 'GROUP', 'Group', 0), ('RITEM', 'FS', 'BS', 'Balance sheet', 0),
   ('RITEM', 'FS', 'PL', 'Profit and loss', 0);
+-- (depth: how far the node lies below the top)
 CREATE TABLE HierNode (char_id TEXT COLLATE NOCASE, parent_id TEXT COLLATE NOCASE, node_id TEXT COLLATE NOCASE,
-  descr TEXT COLLATE NOCASE, IsLeaf SHORT);
-INSERT INTO HierNode VALUES ('BUNIT', 'GROUP', 'EUROPE', 'Europe', 0), ('BUNIT', 'GROUP', 'C3000', 'Sales Inc', -1),
-  ('BUNIT', 'EUROPE', 'C1000', 'Holding AG', -1), ('BUNIT', 'EUROPE', 'C2000', 'Sales GmbH', -1),
-  ('RITEM', 'BS', '0000010000', 'Fixed assets', -1), ('RITEM', 'BS', '0000020000', 'Receivables', -1),
-  ('RITEM', 'BS', '0000030000', 'Equity', -1), ('RITEM', 'PL', '0000040000', 'Revenue', -1),
-  ('RITEM', 'PL', '0000050000', 'Cost of sales', -1);
+  descr TEXT COLLATE NOCASE, IsLeaf SHORT, depth SHORT);
+INSERT INTO HierNode VALUES ('BUNIT', 'GROUP', 'EUROPE', 'Europe', 0, 1), ('BUNIT', 'GROUP', 'C3000', 'Sales Inc', -1, 1),
+  ('BUNIT', 'EUROPE', 'C1000', 'Holding AG', -1, 2), ('BUNIT', 'EUROPE', 'C2000', 'Sales GmbH', -1, 2),
+  ('RITEM', 'BS', '0000010000', 'Fixed assets', -1, 1), ('RITEM', 'BS', '0000020000', 'Receivables', -1, 1),
+  ('RITEM', 'BS', '0000030000', 'Equity', -1, 1), ('RITEM', 'PL', '0000040000', 'Revenue', -1, 1),
+  ('RITEM', 'PL', '0000050000', 'Cost of sales', -1, 1);
 
 -- Attributes
 CREATE TABLE CharAttr (char_id TEXT COLLATE NOCASE, attrib_id TEXT COLLATE NOCASE, descr TEXT COLLATE NOCASE, visible BIT);
@@ -144,3 +145,44 @@ INSERT INTO GAXL_QUERIES VALUES ('GAXL_CHAR_ATTRIBUTES', 'SELECT char_id, attrib
 INSERT INTO GAXL_QUERIES VALUES ('GAXL_ATTR_VAL_BUNIT_COUNTRY', 'PARAMETERS [PBUNIT] Text(255), [PDIMEN] Text(255); SELECT Country AS [Value] FROM Bunit_T WHERE Bunit = [PBUNIT] AND Dimen = [PDIMEN];', 'Country of a unit');
 INSERT INTO GAXL_QUERIES VALUES ('GAXL_ATTR_VAL_BUNIT_CURRENCY', 'PARAMETERS [PBUNIT] Text(255), [PDIMEN] Text(255); SELECT Tcurr AS [Value] FROM Bunit_T WHERE Bunit = [PBUNIT] AND Dimen = [PDIMEN];', 'Local currency of a unit');
 INSERT INTO GAXL_QUERIES VALUES ('GAXL_ATTR_VAL_RITEM_SIGN', 'PARAMETERS [PRITEM] Text(255); SELECT sign AS [Value] FROM item WHERE item = [PRITEM];', 'Sign of an item');
+
+-- Key-figure data: values in local currency (HW) and quantities (Qty), credit values negative
+CREATE TABLE FILC_DB (Dimen TEXT COLLATE NOCASE, Rvers TEXT COLLATE NOCASE, Ryear TEXT COLLATE NOCASE,
+  Perid TEXT COLLATE NOCASE, Bunit TEXT COLLATE NOCASE, Itclg TEXT COLLATE NOCASE, Item TEXT COLLATE NOCASE,
+  Tcurr TEXT COLLATE NOCASE, sign TEXT COLLATE NOCASE, KzSp TEXT COLLATE NOCASE, HW DOUBLE, Qty DOUBLE);
+INSERT INTO FILC_DB VALUES
+  ('C1', '100', '2026', '003', 'C1000', '01', '0000010000', 'EUR', '+', '', 500, NULL),
+  ('C1', '100', '2026', '003', 'C1000', '01', '0000020000', 'EUR', '+', '', 120.5, NULL),
+  ('C1', '100', '2026', '003', 'C1000', '01', '0000030000', 'EUR', '-', '', -400, NULL),
+  ('C1', '100', '2026', '003', 'C1000', '01', '0000040000', 'EUR', '-', '', -1000, 40),
+  ('C1', '100', '2026', '003', 'C1000', '01', '0000050000', 'EUR', '+', '', 600, 40),
+  ('C1', '100', '2026', '003', 'C2000', '01', '0000020000', 'EUR', '+', '', 80.25, NULL),
+  ('C1', '100', '2026', '003', 'C2000', '01', '0000040000', 'EUR', '-', '', -300, 15),
+  ('C1', '100', '2026', '003', 'C2000', '01', '0000050000', 'EUR', '+', '', 200, 15),
+  ('C1', '100', '2026', '003', 'C3000', '01', '0000020000', 'USD', '+', '', 50, NULL),
+  ('C1', '100', '2026', '003', 'C3000', '01', '0000040000', 'USD', '-', '', -250, 10),
+  ('C1', '100', '2026', '003', 'C3000', '01', '0000050000', 'USD', '+', '', 150, 10),
+  ('C1', '100', '2026', '006', 'C1000', '01', '0000040000', 'EUR', '-', '', -2100, 85),
+  ('C1', '200', '2026', '003', 'C1000', '01', '0000040000', 'EUR', '-', '', -1200, 45),
+  ('C2', '100', '2026', '003', 'M1000', '01', '0000040000', 'EUR', '-', '', -1300, 55);
+
+-- Periods are shown as quarters: the L exit maps stored (first column) to shown values (second)
+CREATE TABLE GAXL_ISOLA (Stored TEXT COLLATE NOCASE, Shown TEXT COLLATE NOCASE);
+INSERT INTO GAXL_ISOLA VALUES ('003', 'Q1'), ('006', 'Q2'), ('009', 'Q3'), ('012', 'Q4');
+
+-- Decimals of each unit
+CREATE TABLE Unit_T (Unit TEXT COLLATE NOCASE, decimals SHORT);
+INSERT INTO Unit_T VALUES ('EUR', 2), ('USD', 2), ('PC', 1);
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_DECIMALS', 'SELECT Unit AS [value], decimals FROM Unit_T;', 'Decimals of a unit');
+
+-- Item sets and nodes whose total is shown with turned sign under NORMAL and INVERT sign handling
+-- (profit and loss: a profit shows positive)
+CREATE TABLE SignRule (ITEM TEXT COLLATE NOCASE, Invert SHORT);
+INSERT INTO SignRule VALUES ('PL', -1);
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_SIGN', 'SELECT ITEM, Invert FROM SignRule;', 'Sign rules by item');
+
+-- Implicit sets: a set or a hierarchy node stands for its members. The members of a node that are
+-- nodes themselves come after its other members and before their own members (ORDER BY depth, IsSet),
+-- the order in which the expansion reads them.
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_EXPAND_BUNIT', 'SELECT set_id, value_id, False AS IsSet, 0 AS depth FROM CharSetVal WHERE char_id = "BUNIT" UNION ALL SELECT parent_id, node_id, IsLeaf = 0, depth FROM HierNode WHERE char_id = "BUNIT" ORDER BY depth, IsSet;', 'Members of a set or hierarchy node of units');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_EXPAND_RITEM', 'SELECT set_id, value_id, False AS IsSet, 0 AS depth FROM CharSetVal WHERE char_id = "RITEM" UNION ALL SELECT parent_id, node_id, IsLeaf = 0, depth FROM HierNode WHERE char_id = "RITEM" ORDER BY depth, IsSet;', 'Members of a set or hierarchy node of items');
