@@ -85,6 +85,11 @@ Module Program
                 If Not String.IsNullOrEmpty(lResult.Exception) Then
                     Console.WriteLine("ERROR: " & lResult.Exception)
                 End If
+            Case "setdata"
+                Dim lSign As SignHandlingType = CType([Enum].Parse(GetType(SignHandlingType), aWords(3), True), SignHandlingType)
+                PrintResult(aConnector.SetData(aWords(1), Boolean.Parse(aWords(2)), lSign, Boolean.Parse(aWords(4)), Vectors(aWords, 5), Data(aWords, 5), UpdateModeType.Unconditional))
+            Case "updateable"
+                PrintResult(aConnector.Updateable(aWords(1), Vectors(aWords, 2)))
             Case "docu"
                 Dim lDocu As CDocuInstance = aConnector.Documentation()
                 Console.WriteLine("database" & vbTab & lDocu.Database)
@@ -162,5 +167,34 @@ Module Program
     Private Function Scaled(ByVal aValue As Long, ByVal aDecimals As Integer) As String
         Return (aValue / 10 ^ aDecimals).ToString("F" & aDecimals, Globalization.CultureInfo.InvariantCulture)
     End Function
+
+    ''' <summary>
+    ''' The cells ROW,COLUMN=VALUE[,DECIMALS[,UNIT]] from word aFirst on: VALUE is a whole number
+    ''' scaled by 10 ^ DECIMALS. Words with a colon (vectors) are skipped.
+    ''' </summary>
+    Private Function Data(ByVal aWords As String(), ByVal aFirst As Integer) As List(Of CDataInstance)
+        Dim lResult As New List(Of CDataInstance)
+        For lIndex As Integer = aFirst To aWords.Length - 1
+            If aWords(lIndex).IndexOf(":"c) < 0 Then
+                Dim lPair As String() = aWords(lIndex).Split("="c)
+                Dim lCell As String() = lPair(0).Split(","c)
+                Dim lValue As String() = lPair(1).Split(","c)
+                lResult.Add(New CDataInstance With {.Row = CInt(lCell(0)), .Column = CInt(lCell(1)), .Value = CLng(lValue(0)),
+                                                    .DecimalPlaces = If(lValue.Length > 1, CInt(lValue(1)), 0),
+                                                    .Unit = If(lValue.Length > 2, lValue(2), String.Empty)})
+            End If
+        Next
+        Return lResult
+    End Function
+
+    Private Sub PrintResult(ByVal aResult As CSetDataResult)
+        Console.WriteLine(aResult.SuccessFlag.ToString())
+        For Each lMessage As CMessageInfo In aResult.Messages
+            Console.WriteLine(lMessage.Row & "," & lMessage.Column & " " & lMessage.MessageType.ToString() & ": " & lMessage.Message)
+        Next
+        If Not String.IsNullOrEmpty(aResult.Exception) Then
+            Console.WriteLine("ERROR: " & aResult.Exception)
+        End If
+    End Sub
 
 End Module

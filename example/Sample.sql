@@ -12,7 +12,7 @@ INSERT INTO user VALUES ('CLERK', 'clerk');
 CREATE TABLE GAXL_ASPECTS (aspect_id TEXT COLLATE NOCASE, descr TEXT COLLATE NOCASE);
 INSERT INTO GAXL_ASPECTS VALUES ('CONS', 'Consolidation sample');
 
--- Characteristics of the aspect
+-- Characteristics of the aspect; a breakdown characteristic holds NNNN on rows that are not broken down
 CREATE TABLE GAXL_CHAR_DEF (char_id TEXT COLLATE NOCASE, summable BIT, IsSet BIT, IsBreakdown BIT,
   descr TEXT COLLATE NOCASE, AlphaExit TEXT COLLATE NOCASE, AllowWildcard BIT, length SHORT,
   Field TEXT COLLATE NOCASE, visible BIT, hasValues BIT, hasSets BIT, hasHiers BIT, hasAttribs BIT,
@@ -22,8 +22,9 @@ INSERT INTO GAXL_CHAR_DEF VALUES ('RVERS', 0, 0, 0, 'Version', '', 0, 3, 'Rvers'
 INSERT INTO GAXL_CHAR_DEF VALUES ('RYEAR', 0, 0, 0, 'Fiscal year', '', 0, 4, 'Ryear', -1, -1, 0, 0, 0, 0, 0, 0);
 INSERT INTO GAXL_CHAR_DEF VALUES ('PERID', 0, 0, 0, 'Period', 'L', 0, 3, 'Perid', -1, -1, 0, 0, 0, 0, 0, 0);
 INSERT INTO GAXL_CHAR_DEF VALUES ('BUNIT', -1, -1, 0, 'Consolidation unit', '', 0, 6, 'Bunit', -1, -1, -1, -1, -1, -1, 0, 0);
+INSERT INTO GAXL_CHAR_DEF VALUES ('PBUNIT', 0, 0, -1, 'Partner unit', '', 0, 6, 'Buptr', -1, -1, 0, 0, 0, 0, 0, 0);
 INSERT INTO GAXL_CHAR_DEF VALUES ('RITEM', -1, -1, 0, 'Item', 'A', 0, 10, 'Item', -1, -1, -1, -1, -1, 0, 0, 0);
-INSERT INTO GAXL_CHAR_DEF VALUES ('KEYFIG', 0, 0, 0, 'Key figure', '', 0, 10, NULL, -1, -1, 0, 0, 0, 0, 0, 0);
+INSERT INTO GAXL_CHAR_DEF VALUES ('KEYFIG', 0, 0, 0, 'Key figure', '', 0, 10, 'KEYFIG', -1, -1, 0, 0, 0, 0, 0, 0);
 
 -- Consolidation units depend on the dimension (for values, hierarchies and sets, not attributes)
 CREATE TABLE GAXL_CHAR_DEPEND (char_id TEXT COLLATE NOCASE, depchar_id TEXT COLLATE NOCASE,
@@ -78,12 +79,14 @@ INSERT INTO Bunit_T VALUES ('C1', 'C1000', 'Holding AG', 'DE', 'EUR'), ('C1', 'C
   ('C1', 'C3000', 'Sales Inc', 'US', 'USD'), ('C2', 'M1000', 'Segment Europe', 'DE', 'EUR'),
   ('C2', 'M2000', 'Segment Americas', 'US', 'USD');
 -- Items of item catalog 01; item numbers are stored with leading zeros (AlphaExit A)
-CREATE TABLE item (itclg TEXT COLLATE NOCASE, item TEXT COLLATE NOCASE, sign TEXT COLLATE NOCASE, Qunit TEXT COLLATE NOCASE);
-INSERT INTO item VALUES ('01', '0000010000', '+', NULL), ('01', '0000020000', '+', NULL), ('01', '0000030000', '-', NULL),
-  ('01', '0000040000', '-', 'PC'), ('01', '0000050000', '+', 'PC');
+-- (sumitem: computed by the posting, never written directly)
+CREATE TABLE item (itclg TEXT COLLATE NOCASE, item TEXT COLLATE NOCASE, sign TEXT COLLATE NOCASE, Qunit TEXT COLLATE NOCASE, sumitem BIT);
+INSERT INTO item VALUES ('01', '0000010000', '+', NULL, 0), ('01', '0000020000', '+', NULL, 0), ('01', '0000030000', '-', NULL, 0),
+  ('01', '0000040000', '-', 'PC', 0), ('01', '0000050000', '+', 'PC', 0), ('01', '0000090000', '-', NULL, -1);
 CREATE TABLE Item_T (Itclg TEXT COLLATE NOCASE, Item TEXT COLLATE NOCASE, Txtmi TEXT COLLATE NOCASE);
 INSERT INTO Item_T VALUES ('01', '0000010000', 'Fixed assets'), ('01', '0000020000', 'Receivables'),
-  ('01', '0000030000', 'Equity'), ('01', '0000040000', 'Revenue'), ('01', '0000050000', 'Cost of sales');
+  ('01', '0000030000', 'Equity'), ('01', '0000040000', 'Revenue'), ('01', '0000050000', 'Cost of sales'),
+  ('01', '0000090000', 'Net income');
 
 -- Which values of a characteristic a user may read, and may write
 CREATE TABLE GAXL_AUTH (user TEXT COLLATE NOCASE, char_id TEXT COLLATE NOCASE, value_id TEXT COLLATE NOCASE, may_write BIT);
@@ -146,25 +149,33 @@ INSERT INTO GAXL_QUERIES VALUES ('GAXL_ATTR_VAL_BUNIT_COUNTRY', 'PARAMETERS [PBU
 INSERT INTO GAXL_QUERIES VALUES ('GAXL_ATTR_VAL_BUNIT_CURRENCY', 'PARAMETERS [PBUNIT] Text(255), [PDIMEN] Text(255); SELECT Tcurr AS [Value] FROM Bunit_T WHERE Bunit = [PBUNIT] AND Dimen = [PDIMEN];', 'Local currency of a unit');
 INSERT INTO GAXL_QUERIES VALUES ('GAXL_ATTR_VAL_RITEM_SIGN', 'PARAMETERS [PRITEM] Text(255); SELECT sign AS [Value] FROM item WHERE item = [PRITEM];', 'Sign of an item');
 
--- Key-figure data: values in local currency (HW) and quantities (Qty), credit values negative
+-- Key-figure data: values in local currency (HW) and quantities (Qty), credit values negative;
+-- net income (item 90000) is the sum of the profit and loss items
 CREATE TABLE FILC_DB (Dimen TEXT COLLATE NOCASE, Rvers TEXT COLLATE NOCASE, Ryear TEXT COLLATE NOCASE,
-  Perid TEXT COLLATE NOCASE, Bunit TEXT COLLATE NOCASE, Itclg TEXT COLLATE NOCASE, Item TEXT COLLATE NOCASE,
-  Tcurr TEXT COLLATE NOCASE, sign TEXT COLLATE NOCASE, KzSp TEXT COLLATE NOCASE, HW DOUBLE, Qty DOUBLE);
+  Perid TEXT COLLATE NOCASE, Bunit TEXT COLLATE NOCASE, Buptr TEXT COLLATE NOCASE, Itclg TEXT COLLATE NOCASE,
+  Item TEXT COLLATE NOCASE, Tcurr TEXT COLLATE NOCASE, sign TEXT COLLATE NOCASE, KzSp TEXT COLLATE NOCASE,
+  HW DOUBLE, Qty DOUBLE);
 INSERT INTO FILC_DB VALUES
-  ('C1', '100', '2026', '003', 'C1000', '01', '0000010000', 'EUR', '+', '', 500, NULL),
-  ('C1', '100', '2026', '003', 'C1000', '01', '0000020000', 'EUR', '+', '', 120.5, NULL),
-  ('C1', '100', '2026', '003', 'C1000', '01', '0000030000', 'EUR', '-', '', -400, NULL),
-  ('C1', '100', '2026', '003', 'C1000', '01', '0000040000', 'EUR', '-', '', -1000, 40),
-  ('C1', '100', '2026', '003', 'C1000', '01', '0000050000', 'EUR', '+', '', 600, 40),
-  ('C1', '100', '2026', '003', 'C2000', '01', '0000020000', 'EUR', '+', '', 80.25, NULL),
-  ('C1', '100', '2026', '003', 'C2000', '01', '0000040000', 'EUR', '-', '', -300, 15),
-  ('C1', '100', '2026', '003', 'C2000', '01', '0000050000', 'EUR', '+', '', 200, 15),
-  ('C1', '100', '2026', '003', 'C3000', '01', '0000020000', 'USD', '+', '', 50, NULL),
-  ('C1', '100', '2026', '003', 'C3000', '01', '0000040000', 'USD', '-', '', -250, 10),
-  ('C1', '100', '2026', '003', 'C3000', '01', '0000050000', 'USD', '+', '', 150, 10),
-  ('C1', '100', '2026', '006', 'C1000', '01', '0000040000', 'EUR', '-', '', -2100, 85),
-  ('C1', '200', '2026', '003', 'C1000', '01', '0000040000', 'EUR', '-', '', -1200, 45),
-  ('C2', '100', '2026', '003', 'M1000', '01', '0000040000', 'EUR', '-', '', -1300, 55);
+  ('C1', '100', '2026', '003', 'C1000', 'NNNN', '01', '0000010000', 'EUR', '+', '', 500, NULL),
+  ('C1', '100', '2026', '003', 'C1000', 'NNNN', '01', '0000020000', 'EUR', '+', '', 120.5, NULL),
+  ('C1', '100', '2026', '003', 'C1000', 'NNNN', '01', '0000030000', 'EUR', '-', '', -400, NULL),
+  ('C1', '100', '2026', '003', 'C1000', 'NNNN', '01', '0000040000', 'EUR', '-', '', -1000, -40),
+  ('C1', '100', '2026', '003', 'C1000', 'NNNN', '01', '0000050000', 'EUR', '+', '', 600, 40),
+  ('C1', '100', '2026', '003', 'C1000', 'NNNN', '01', '0000090000', 'EUR', '-', '', -400, NULL),
+  ('C1', '100', '2026', '003', 'C2000', 'NNNN', '01', '0000020000', 'EUR', '+', '', 80.25, NULL),
+  ('C1', '100', '2026', '003', 'C2000', 'NNNN', '01', '0000040000', 'EUR', '-', '', -300, -15),
+  ('C1', '100', '2026', '003', 'C2000', 'NNNN', '01', '0000050000', 'EUR', '+', '', 200, 15),
+  ('C1', '100', '2026', '003', 'C2000', 'NNNN', '01', '0000090000', 'EUR', '-', '', -100, NULL),
+  ('C1', '100', '2026', '003', 'C3000', 'NNNN', '01', '0000020000', 'USD', '+', '', 50, NULL),
+  ('C1', '100', '2026', '003', 'C3000', 'NNNN', '01', '0000040000', 'USD', '-', '', -250, -10),
+  ('C1', '100', '2026', '003', 'C3000', 'NNNN', '01', '0000050000', 'USD', '+', '', 150, 10),
+  ('C1', '100', '2026', '003', 'C3000', 'NNNN', '01', '0000090000', 'USD', '-', '', -100, NULL),
+  ('C1', '100', '2026', '006', 'C1000', 'NNNN', '01', '0000040000', 'EUR', '-', '', -2100, -85),
+  ('C1', '100', '2026', '006', 'C1000', 'NNNN', '01', '0000090000', 'EUR', '-', '', -2100, NULL),
+  ('C1', '200', '2026', '003', 'C1000', 'NNNN', '01', '0000040000', 'EUR', '-', '', -1200, -45),
+  ('C1', '200', '2026', '003', 'C1000', 'NNNN', '01', '0000090000', 'EUR', '-', '', -1200, NULL),
+  ('C2', '100', '2026', '003', 'M1000', 'NNNN', '01', '0000040000', 'EUR', '-', '', -1300, -55),
+  ('C2', '100', '2026', '003', 'M1000', 'NNNN', '01', '0000090000', 'EUR', '-', '', -1300, NULL);
 
 -- Periods are shown as quarters: the L exit maps stored (first column) to shown values (second)
 CREATE TABLE GAXL_ISOLA (Stored TEXT COLLATE NOCASE, Shown TEXT COLLATE NOCASE);
@@ -186,3 +197,72 @@ INSERT INTO GAXL_QUERIES VALUES ('GAXL_SIGN', 'SELECT ITEM, Invert FROM SignRule
 -- the order in which the expansion reads them.
 INSERT INTO GAXL_QUERIES VALUES ('GAXL_EXPAND_BUNIT', 'SELECT set_id, value_id, False AS IsSet, 0 AS depth FROM CharSetVal WHERE char_id = "BUNIT" UNION ALL SELECT parent_id, node_id, IsLeaf = 0, depth FROM HierNode WHERE char_id = "BUNIT" ORDER BY depth, IsSet;', 'Members of a set or hierarchy node of units');
 INSERT INTO GAXL_QUERIES VALUES ('GAXL_EXPAND_RITEM', 'SELECT set_id, value_id, False AS IsSet, 0 AS depth FROM CharSetVal WHERE char_id = "RITEM" UNION ALL SELECT parent_id, node_id, IsLeaf = 0, depth FROM HierNode WHERE char_id = "RITEM" ORDER BY depth, IsSet;', 'Members of a set or hierarchy node of items');
+
+-- Writing data (SetData) and asking what can be written (Updateable). Each call stages its cells in
+-- GAXL_FILC_DB (RefHW / RefQty hold the cell as "column row"), then the numbered queries run:
+-- GAXL_TRANSFORM_n complete the staged rows, GAXL_SLICE_GET_n note the slices written,
+-- GAXL_GENERATE_TODO / GAXL_GENERATE_n add a missing net income row per slice, GAXL_CHECK_n mark
+-- rows that may not be written (Errcode), GAXL_ADJUST_SIGN_<s>_0/_1 turn the signs of entered
+-- values (HW, Qty), GAXL_INSERT_MERGE_n merge the unmarked rows into FILC_DB, GAXL_ERRORS and
+-- GAXL_INVALID_RECORDS report the marked ones (program texts ZE<Errcode>), GAXL_UPDATE_SUM_TODO /
+-- GAXL_UPDATE_SUM compute net income into GAXL_UPDATE, GAXL_UPDATE_COPY copies GAXL_UPDATE to
+-- FILC_DB, and GAXL_SLICE_PUT_n log the posted slices.
+CREATE TABLE GAXL_FILC_DB (Dimen TEXT COLLATE NOCASE, Rvers TEXT COLLATE NOCASE, Ryear TEXT COLLATE NOCASE,
+  Perid TEXT COLLATE NOCASE, Bunit TEXT COLLATE NOCASE, Buptr TEXT COLLATE NOCASE, Itclg TEXT COLLATE NOCASE,
+  Item TEXT COLLATE NOCASE, Tcurr TEXT COLLATE NOCASE, sign TEXT COLLATE NOCASE, HW DOUBLE, RefHW TEXT COLLATE NOCASE,
+  Qty DOUBLE, RefQty TEXT COLLATE NOCASE, Errcode TEXT COLLATE NOCASE);
+-- the staged rows before the transformation, kept while the connector logs at debug level
+CREATE TABLE [GAXL_FILC_DB_$] (Dimen TEXT COLLATE NOCASE, Rvers TEXT COLLATE NOCASE, Ryear TEXT COLLATE NOCASE,
+  Perid TEXT COLLATE NOCASE, Bunit TEXT COLLATE NOCASE, Buptr TEXT COLLATE NOCASE, Itclg TEXT COLLATE NOCASE,
+  Item TEXT COLLATE NOCASE, Tcurr TEXT COLLATE NOCASE, sign TEXT COLLATE NOCASE, HW DOUBLE, RefHW TEXT COLLATE NOCASE,
+  Qty DOUBLE, RefQty TEXT COLLATE NOCASE, Errcode TEXT COLLATE NOCASE);
+CREATE TABLE GAXL_UPDATE (Dimen TEXT COLLATE NOCASE, Rvers TEXT COLLATE NOCASE, Ryear TEXT COLLATE NOCASE,
+  Perid TEXT COLLATE NOCASE, Bunit TEXT COLLATE NOCASE, Buptr TEXT COLLATE NOCASE, Item TEXT COLLATE NOCASE,
+  HW DOUBLE, Qty DOUBLE);
+CREATE TABLE GAXL_SLICE (Dimen TEXT COLLATE NOCASE, Rvers TEXT COLLATE NOCASE, Ryear TEXT COLLATE NOCASE,
+  Perid TEXT COLLATE NOCASE, Bunit TEXT COLLATE NOCASE);
+CREATE TABLE GAXL_POSTED (Dimen TEXT COLLATE NOCASE, Rvers TEXT COLLATE NOCASE, Ryear TEXT COLLATE NOCASE,
+  Perid TEXT COLLATE NOCASE, Bunit TEXT COLLATE NOCASE);
+
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_AUTH_VAL_WRITE_RVERS', 'PARAMETERS [PRVERS] Text(255), [PUSER] Text(255); SELECT Count(*) FROM GAXL_AUTH WHERE user = [PUSER] AND char_id = "RVERS" AND value_id = [PRVERS] AND may_write = True;', 'May the user write the version');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_TRANSFORM_0', 'UPDATE GAXL_FILC_DB INNER JOIN item ON GAXL_FILC_DB.Item = item.item SET GAXL_FILC_DB.Itclg = item.itclg, GAXL_FILC_DB.sign = item.sign;', 'Item catalog and sign of the staged rows');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_TRANSFORM_1', 'UPDATE GAXL_FILC_DB INNER JOIN Bunit_T ON (GAXL_FILC_DB.Dimen = Bunit_T.Dimen) AND (GAXL_FILC_DB.Bunit = Bunit_T.Bunit) SET GAXL_FILC_DB.Tcurr = Bunit_T.Tcurr;', 'Currency of the staged rows');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_TRANSFORM_2', 'UPDATE GAXL_FILC_DB SET Buptr = "NNNN" WHERE Buptr Is Null;', 'Staged rows without partner are not broken down');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_SLICE_GET_0', 'DELETE * FROM GAXL_SLICE;', 'Forget the previous slices');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_SLICE_GET_1', 'INSERT INTO GAXL_SLICE (Dimen, Rvers, Ryear, Perid, Bunit) SELECT DISTINCT Dimen, Rvers, Ryear, Perid, Bunit FROM GAXL_FILC_DB;', 'The slices written');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_GENERATE_TODO', 'SELECT DISTINCT s.Dimen, s.Rvers, s.Ryear, s.Perid, s.Bunit, s.Tcurr FROM GAXL_FILC_DB AS s WHERE NOT EXISTS (SELECT * FROM FILC_DB AS f WHERE f.Dimen = s.Dimen AND f.Rvers = s.Rvers AND f.Ryear = s.Ryear AND f.Perid = s.Perid AND f.Bunit = s.Bunit AND f.Item = "0000090000") AND EXISTS (SELECT * FROM Bunit_T WHERE Bunit_T.Dimen = s.Dimen AND Bunit_T.Bunit = s.Bunit);', 'Slices of the dimension without a net income row');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_GENERATE_0', 'PARAMETERS [PDimen] Text(255), [PRvers] Text(255), [PRyear] Text(255), [PPerid] Text(255), [PBunit] Text(255), [PTcurr] Text(255); INSERT INTO FILC_DB (Dimen, Rvers, Ryear, Perid, Bunit, Buptr, Itclg, Item, Tcurr, sign, KzSp, HW) VALUES ([PDimen], [PRvers], [PRyear], [PPerid], [PBunit], "NNNN", "01", "0000090000", [PTcurr], "-", "", 0);', 'Add the net income row of a slice');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_CHECK_0', 'UPDATE GAXL_FILC_DB SET Errcode = "1" WHERE NOT EXISTS (SELECT * FROM Bunit_T WHERE Bunit_T.Dimen = GAXL_FILC_DB.Dimen AND Bunit_T.Bunit = GAXL_FILC_DB.Bunit);', 'Units outside the dimension');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_CHECK_1', 'UPDATE GAXL_FILC_DB INNER JOIN item ON GAXL_FILC_DB.Item = item.item SET GAXL_FILC_DB.Errcode = "2" WHERE item.sumitem = True;', 'Sum items are computed');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_ADJUST_SIGN_0_0', 'UPDATE GAXL_FILC_DB SET HW = HW;', 'Values entered as stored');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_ADJUST_SIGN_0_1', 'UPDATE GAXL_FILC_DB SET Qty = Qty;', 'Quantities entered as stored');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_ADJUST_SIGN_+_0', 'UPDATE GAXL_FILC_DB SET HW = -HW WHERE sign = "-";', 'Values entered positive: turn credit items');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_ADJUST_SIGN_+_1', 'UPDATE GAXL_FILC_DB SET Qty = -Qty WHERE sign = "-";', 'Quantities entered positive: turn credit items');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_ADJUST_SIGN_-_0', 'UPDATE GAXL_FILC_DB SET HW = -HW WHERE sign = "+";', 'Values entered negative: turn debit items');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_ADJUST_SIGN_-_1', 'UPDATE GAXL_FILC_DB SET Qty = -Qty WHERE sign = "+";', 'Quantities entered negative: turn debit items');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_INSERT_MERGE_0', 'PARAMETERS [PHW] Bit, [PQty] Bit; UPDATE FILC_DB INNER JOIN GAXL_FILC_DB ON (FILC_DB.Dimen = GAXL_FILC_DB.Dimen) AND (FILC_DB.Rvers = GAXL_FILC_DB.Rvers) AND (FILC_DB.Ryear = GAXL_FILC_DB.Ryear) AND (FILC_DB.Perid = GAXL_FILC_DB.Perid) AND (FILC_DB.Bunit = GAXL_FILC_DB.Bunit) AND (FILC_DB.Buptr = GAXL_FILC_DB.Buptr) AND (FILC_DB.Item = GAXL_FILC_DB.Item) SET FILC_DB.HW = GAXL_FILC_DB.HW WHERE [PHW] AND GAXL_FILC_DB.HW Is Not Null AND GAXL_FILC_DB.Errcode Is Null;', 'Write values to existing rows');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_INSERT_MERGE_1', 'PARAMETERS [PHW] Bit, [PQty] Bit; UPDATE FILC_DB INNER JOIN GAXL_FILC_DB ON (FILC_DB.Dimen = GAXL_FILC_DB.Dimen) AND (FILC_DB.Rvers = GAXL_FILC_DB.Rvers) AND (FILC_DB.Ryear = GAXL_FILC_DB.Ryear) AND (FILC_DB.Perid = GAXL_FILC_DB.Perid) AND (FILC_DB.Bunit = GAXL_FILC_DB.Bunit) AND (FILC_DB.Buptr = GAXL_FILC_DB.Buptr) AND (FILC_DB.Item = GAXL_FILC_DB.Item) SET FILC_DB.Qty = GAXL_FILC_DB.Qty WHERE [PQty] AND GAXL_FILC_DB.Qty Is Not Null AND GAXL_FILC_DB.Errcode Is Null;', 'Write quantities to existing rows');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_INSERT_MERGE_2', 'INSERT INTO FILC_DB (Dimen, Rvers, Ryear, Perid, Bunit, Buptr, Itclg, Item, Tcurr, sign, KzSp, HW, Qty) SELECT s.Dimen, s.Rvers, s.Ryear, s.Perid, s.Bunit, s.Buptr, s.Itclg, s.Item, s.Tcurr, s.sign, "", Sum(s.HW), Sum(s.Qty) FROM GAXL_FILC_DB AS s WHERE s.Errcode Is Null AND NOT EXISTS (SELECT * FROM FILC_DB AS f WHERE f.Dimen = s.Dimen AND f.Rvers = s.Rvers AND f.Ryear = s.Ryear AND f.Perid = s.Perid AND f.Bunit = s.Bunit AND f.Buptr = s.Buptr AND f.Item = s.Item) GROUP BY s.Dimen, s.Rvers, s.Ryear, s.Perid, s.Bunit, s.Buptr, s.Itclg, s.Item, s.Tcurr, s.sign;', 'Add new rows');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_ERRORS', 'SELECT Errcode AS subrc, RefHW, RefQty FROM GAXL_FILC_DB WHERE Errcode Is Not Null;', 'Cells that were not written');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_INVALID_RECORDS', 'SELECT Errcode AS subrc, RefHW, RefQty FROM GAXL_FILC_DB WHERE Errcode Is Not Null;', 'Cells that cannot be written');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_UPDATE_SUM_TODO', 'SELECT DISTINCT Dimen, Rvers, Ryear, Perid, Bunit FROM GAXL_FILC_DB WHERE Errcode Is Null;', 'Slices whose net income is computed');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_UPDATE_SUM', 'INSERT INTO GAXL_UPDATE (Dimen, Rvers, Ryear, Perid, Bunit, Buptr, Item, HW) SELECT Dimen, Rvers, Ryear, Perid, Bunit, "", "0000090000", Sum(HW) FROM FILC_DB WHERE Dimen = [PDimen] AND Rvers = [PRvers] AND Ryear = [PRyear] AND Perid = [PPerid] AND Bunit = [PBunit] AND Buptr = "NNNN" AND Item IN (SELECT value_id FROM CharSetVal WHERE char_id = "RITEM" AND set_id = "PL") GROUP BY Dimen, Rvers, Ryear, Perid, Bunit;', 'Net income of a slice');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_UPDATE_COPY', 'PARAMETERS [PHW] Bit, [PQty] Bit; UPDATE FILC_DB INNER JOIN GAXL_UPDATE ON (FILC_DB.Dimen = GAXL_UPDATE.Dimen) AND (FILC_DB.Rvers = GAXL_UPDATE.Rvers) AND (FILC_DB.Ryear = GAXL_UPDATE.Ryear) AND (FILC_DB.Perid = GAXL_UPDATE.Perid) AND (FILC_DB.Bunit = GAXL_UPDATE.Bunit) AND (FILC_DB.Item = GAXL_UPDATE.Item) SET FILC_DB.HW = IIf([PHW], GAXL_UPDATE.HW, FILC_DB.HW), FILC_DB.Qty = IIf([PQty], GAXL_UPDATE.Qty, FILC_DB.Qty) WHERE FILC_DB.Buptr = "NNNN";', 'Totals into the rows that are not broken down');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_SLICE_PUT_0', 'INSERT INTO GAXL_POSTED (Dimen, Rvers, Ryear, Perid, Bunit) SELECT Dimen, Rvers, Ryear, Perid, Bunit FROM GAXL_SLICE;', 'Log the posted slices');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_SLICE_PUT_1', 'DELETE * FROM GAXL_SLICE;', 'Done with the slices');
+
+INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('ZC1', '&1 is not a characteristic of the aspect');
+INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('ZC2', '&1 is a set and cannot be written');
+INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('ZC3', 'You may not write &1');
+INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('ZC4', '&1 is a pattern and cannot be written');
+INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('ZE1', 'The consolidation unit does not belong to the dimension');
+INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('ZE2', 'The item is a sum item and is computed');
+INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('ZDB', 'Database error: &1');
+INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('ZDE', 'The value has more decimals than its unit allows');
+INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('ZGE', 'Net income row added for unit &4 in period &3');
+INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('ZNG', 'Net income row could not be added for unit &4 in period &3');
+INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('ZNW', 'The data was not written completely');
+INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('ZIE', 'Internal error');
+INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('ZUE', 'A query the posting needs is missing');
+INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('OU3', 'Update mode not supported: &1');
+INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('UM3', 'only unconditional updates are possible');

@@ -64,9 +64,9 @@ Public Class GetDataTests
         Dim lConnector As ISAPConsConnector = SampleDatabase.LoggedOn()
         Dim lVectors As List(Of CVector) = Vectors(Vector(DirectionType.None, "BUNIT", "C3000"),
             Vector(DirectionType.X, "KEYFIG", "HW"), Vector(DirectionType.X, "KEYFIG", "QTY"), Vector(DirectionType.Y, "RITEM", "40000"))
-        Assert.Equal({"0,0=-250 USD", "0,1=10 PC"}, Cells(lConnector.GetData("CONS", SignHandlingType.NORMAL, True, lVectors)))
+        Assert.Equal({"0,0=-250 USD", "0,1=-10 PC"}, Cells(lConnector.GetData("CONS", SignHandlingType.NORMAL, True, lVectors)))
         Dim lResult As CGetDataResult = lConnector.GetData("CONS", SignHandlingType.NORMAL, False, lVectors)
-        Assert.Equal({"0,0=-250 ", "0,1=10 "}, Cells(lResult))
+        Assert.Equal({"0,0=-250 ", "0,1=-10 "}, Cells(lResult))
         Assert.Equal({2, 1}, lResult.Data.OrderBy(Function(p) p.Column).Select(Function(p) p.DecimalPlaces))
         ' the currency depends on the unit, so summing over units has no unit
         Assert.Equal("The unit of Consolidation unit is missing", lConnector.GetData("CONS", SignHandlingType.NORMAL, True, Vectors(

@@ -44,7 +44,7 @@ Public Class MetadataTests
     <Fact>
     Public Sub AspectDefinitionListReadsTheCharacteristics()
         Dim lChars As List(Of CCharDefinition) = SampleDatabase.LoggedOn().AspectDefinitionList("CONS").ToList()
-        Assert.Equal({"DIMEN", "RVERS", "RYEAR", "PERID", "BUNIT", "RITEM", "KEYFIG"}, lChars.Select(Function(p) p.CharId))
+        Assert.Equal({"DIMEN", "RVERS", "RYEAR", "PERID", "BUNIT", "PBUNIT", "RITEM", "KEYFIG"}, lChars.Select(Function(p) p.CharId))
         Dim lUnit As CCharDefinition = lChars.Single(Function(p) p.CharId = "BUNIT")
         Assert.Equal("Consolidation unit", lUnit.Description)
         Assert.True(lUnit.IsSummable)

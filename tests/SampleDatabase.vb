@@ -16,6 +16,17 @@ Friend Module SampleDatabase
         Return lPath
     End Function
 
+    ''' <summary>Runs SQL on the database file directly, beside the connector.</summary>
+    Friend Function Query(ByVal aPath As String, ByVal aSql As String) As Object
+        Using lConnection As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & aPath)
+            lConnection.Open()
+            Using lCommand As Mono.Data.Sqlite.SqliteCommand = lConnection.CreateCommand()
+                lCommand.CommandText = aSql
+                Return lCommand.ExecuteScalar()
+            End Using
+        End Using
+    End Function
+
     Friend Function LogonData(ByVal aPath As String, Optional ByVal aUser As String = "ADMIN", Optional ByVal aPassword As String = "secret") As CLogonData
         Return New CLogonData With {.SystemId = aPath, .User = aUser, .Password = aPassword}
     End Function
