@@ -150,32 +150,44 @@ INSERT INTO GAXL_QUERIES VALUES ('GAXL_ATTR_VAL_BUNIT_CURRENCY', 'PARAMETERS [PB
 INSERT INTO GAXL_QUERIES VALUES ('GAXL_ATTR_VAL_RITEM_SIGN', 'PARAMETERS [PRITEM] Text(255); SELECT sign AS [Value] FROM item WHERE item = [PRITEM];', 'Sign of an item');
 
 -- Key-figure data: values in local currency (HW) and quantities (Qty), credit values negative;
--- net income (item 90000) is the sum of the profit and loss items
+-- net income (item 90000) is the sum of the profit and loss items. Buptr (partner), Tcurr
+-- (transaction currency), Sitem, Yracq and Addfld1..8 are breakdowns, NNNN where a row is not broken
+-- down; KzAr flags rows with a breakdown, whose entered values (HWE, HW1E: first and second
+-- valuation) must equal the sum of the breakdown (AW, AW1).
 CREATE TABLE FILC_DB (Dimen TEXT COLLATE NOCASE, Rvers TEXT COLLATE NOCASE, Ryear TEXT COLLATE NOCASE,
-  Perid TEXT COLLATE NOCASE, Bunit TEXT COLLATE NOCASE, Buptr TEXT COLLATE NOCASE, Itclg TEXT COLLATE NOCASE,
-  Item TEXT COLLATE NOCASE, Tcurr TEXT COLLATE NOCASE, sign TEXT COLLATE NOCASE, KzSp TEXT COLLATE NOCASE,
-  HW DOUBLE, Qty DOUBLE);
-INSERT INTO FILC_DB VALUES
-  ('C1', '100', '2026', '003', 'C1000', 'NNNN', '01', '0000010000', 'EUR', '+', '', 500, NULL),
-  ('C1', '100', '2026', '003', 'C1000', 'NNNN', '01', '0000020000', 'EUR', '+', '', 120.5, NULL),
-  ('C1', '100', '2026', '003', 'C1000', 'NNNN', '01', '0000030000', 'EUR', '-', '', -400, NULL),
-  ('C1', '100', '2026', '003', 'C1000', 'NNNN', '01', '0000040000', 'EUR', '-', '', -1000, -40),
-  ('C1', '100', '2026', '003', 'C1000', 'NNNN', '01', '0000050000', 'EUR', '+', '', 600, 40),
-  ('C1', '100', '2026', '003', 'C1000', 'NNNN', '01', '0000090000', 'EUR', '-', '', -400, NULL),
-  ('C1', '100', '2026', '003', 'C2000', 'NNNN', '01', '0000020000', 'EUR', '+', '', 80.25, NULL),
-  ('C1', '100', '2026', '003', 'C2000', 'NNNN', '01', '0000040000', 'EUR', '-', '', -300, -15),
-  ('C1', '100', '2026', '003', 'C2000', 'NNNN', '01', '0000050000', 'EUR', '+', '', 200, 15),
-  ('C1', '100', '2026', '003', 'C2000', 'NNNN', '01', '0000090000', 'EUR', '-', '', -100, NULL),
-  ('C1', '100', '2026', '003', 'C3000', 'NNNN', '01', '0000020000', 'USD', '+', '', 50, NULL),
-  ('C1', '100', '2026', '003', 'C3000', 'NNNN', '01', '0000040000', 'USD', '-', '', -250, -10),
-  ('C1', '100', '2026', '003', 'C3000', 'NNNN', '01', '0000050000', 'USD', '+', '', 150, 10),
-  ('C1', '100', '2026', '003', 'C3000', 'NNNN', '01', '0000090000', 'USD', '-', '', -100, NULL),
-  ('C1', '100', '2026', '006', 'C1000', 'NNNN', '01', '0000040000', 'EUR', '-', '', -2100, -85),
-  ('C1', '100', '2026', '006', 'C1000', 'NNNN', '01', '0000090000', 'EUR', '-', '', -2100, NULL),
-  ('C1', '200', '2026', '003', 'C1000', 'NNNN', '01', '0000040000', 'EUR', '-', '', -1200, -45),
-  ('C1', '200', '2026', '003', 'C1000', 'NNNN', '01', '0000090000', 'EUR', '-', '', -1200, NULL),
-  ('C2', '100', '2026', '003', 'M1000', 'NNNN', '01', '0000040000', 'EUR', '-', '', -1300, -55),
-  ('C2', '100', '2026', '003', 'M1000', 'NNNN', '01', '0000090000', 'EUR', '-', '', -1300, NULL);
+  Perid TEXT COLLATE NOCASE, Bunit TEXT COLLATE NOCASE, Buptr TEXT COLLATE NOCASE DEFAULT 'NNNN',
+  Itclg TEXT COLLATE NOCASE, Item TEXT COLLATE NOCASE, Tcurr TEXT COLLATE NOCASE DEFAULT 'NNNN',
+  sign TEXT COLLATE NOCASE, KzSp TEXT COLLATE NOCASE, HW DOUBLE, Qty DOUBLE,
+  KzAr TEXT COLLATE NOCASE DEFAULT '0000000000000', HWE DOUBLE, AW DOUBLE, HW1E DOUBLE, AW1 DOUBLE,
+  Sitem TEXT COLLATE NOCASE DEFAULT 'NNNN', Yracq TEXT COLLATE NOCASE DEFAULT 'NNNN',
+  Addfld1 TEXT COLLATE NOCASE DEFAULT 'NNNN', Addfld2 TEXT COLLATE NOCASE DEFAULT 'NNNN',
+  Addfld3 TEXT COLLATE NOCASE DEFAULT 'NNNN', Addfld4 TEXT COLLATE NOCASE DEFAULT 'NNNN',
+  Addfld5 TEXT COLLATE NOCASE DEFAULT 'NNNN', Addfld6 TEXT COLLATE NOCASE DEFAULT 'NNNN',
+  Addfld7 TEXT COLLATE NOCASE DEFAULT 'NNNN', Addfld8 TEXT COLLATE NOCASE DEFAULT 'NNNN');
+INSERT INTO FILC_DB (Dimen, Rvers, Ryear, Perid, Bunit, Buptr, Itclg, Item, Tcurr, sign, KzSp, HW, Qty) VALUES
+  ('C1', '100', '2026', '003', 'C1000', 'NNNN', '01', '0000010000', 'NNNN', '+', '', 500, NULL),
+  ('C1', '100', '2026', '003', 'C1000', 'NNNN', '01', '0000020000', 'NNNN', '+', '', 120.5, NULL),
+  ('C1', '100', '2026', '003', 'C1000', 'NNNN', '01', '0000030000', 'NNNN', '-', '', -400, NULL),
+  ('C1', '100', '2026', '003', 'C1000', 'NNNN', '01', '0000040000', 'NNNN', '-', '', -1000, -40),
+  ('C1', '100', '2026', '003', 'C1000', 'NNNN', '01', '0000050000', 'NNNN', '+', '', 600, 40),
+  ('C1', '100', '2026', '003', 'C1000', 'NNNN', '01', '0000090000', 'NNNN', '-', '', -400, NULL),
+  ('C1', '100', '2026', '003', 'C2000', 'NNNN', '01', '0000020000', 'NNNN', '+', '', 80.25, NULL),
+  ('C1', '100', '2026', '003', 'C2000', 'NNNN', '01', '0000040000', 'NNNN', '-', '', -300, -15),
+  ('C1', '100', '2026', '003', 'C2000', 'NNNN', '01', '0000050000', 'NNNN', '+', '', 200, 15),
+  ('C1', '100', '2026', '003', 'C2000', 'NNNN', '01', '0000090000', 'NNNN', '-', '', -100, NULL),
+  ('C1', '100', '2026', '003', 'C3000', 'NNNN', '01', '0000020000', 'NNNN', '+', '', 50, NULL),
+  ('C1', '100', '2026', '003', 'C3000', 'NNNN', '01', '0000040000', 'NNNN', '-', '', -250, -10),
+  ('C1', '100', '2026', '003', 'C3000', 'NNNN', '01', '0000050000', 'NNNN', '+', '', 150, 10),
+  ('C1', '100', '2026', '003', 'C3000', 'NNNN', '01', '0000090000', 'NNNN', '-', '', -100, NULL),
+  ('C1', '100', '2026', '006', 'C1000', 'NNNN', '01', '0000040000', 'NNNN', '-', '', -2100, -85),
+  ('C1', '100', '2026', '006', 'C1000', 'NNNN', '01', '0000090000', 'NNNN', '-', '', -2100, NULL),
+  ('C1', '200', '2026', '003', 'C1000', 'NNNN', '01', '0000040000', 'NNNN', '-', '', -1200, -45),
+  ('C1', '200', '2026', '003', 'C1000', 'NNNN', '01', '0000090000', 'NNNN', '-', '', -1200, NULL),
+  ('C2', '100', '2026', '003', 'M1000', 'NNNN', '01', '0000040000', 'NNNN', '-', '', -1300, -55),
+  ('C2', '100', '2026', '003', 'M1000', 'NNNN', '01', '0000090000', 'NNNN', '-', '', -1300, NULL);
+-- receivables of C1000 are broken down by partner, and the breakdown does not add up
+UPDATE FILC_DB SET KzAr = '0000000000001', HWE = 120.5, AW = 100, HW1E = 120.5, AW1 = 100
+  WHERE Bunit = 'C1000' AND Perid = '003' AND Rvers = '100' AND Item = '0000020000';
 
 -- Periods are shown as quarters: the L exit maps stored (first column) to shown values (second)
 CREATE TABLE GAXL_ISOLA (Stored TEXT COLLATE NOCASE, Shown TEXT COLLATE NOCASE);
@@ -226,12 +238,12 @@ CREATE TABLE GAXL_POSTED (Dimen TEXT COLLATE NOCASE, Rvers TEXT COLLATE NOCASE, 
 
 INSERT INTO GAXL_QUERIES VALUES ('GAXL_AUTH_VAL_WRITE_RVERS', 'PARAMETERS [PRVERS] Text(255), [PUSER] Text(255); SELECT Count(*) FROM GAXL_AUTH WHERE user = [PUSER] AND char_id = "RVERS" AND value_id = [PRVERS] AND may_write = True;', 'May the user write the version');
 INSERT INTO GAXL_QUERIES VALUES ('GAXL_TRANSFORM_0', 'UPDATE GAXL_FILC_DB INNER JOIN item ON GAXL_FILC_DB.Item = item.item SET GAXL_FILC_DB.Itclg = item.itclg, GAXL_FILC_DB.sign = item.sign;', 'Item catalog and sign of the staged rows');
-INSERT INTO GAXL_QUERIES VALUES ('GAXL_TRANSFORM_1', 'UPDATE GAXL_FILC_DB INNER JOIN Bunit_T ON (GAXL_FILC_DB.Dimen = Bunit_T.Dimen) AND (GAXL_FILC_DB.Bunit = Bunit_T.Bunit) SET GAXL_FILC_DB.Tcurr = Bunit_T.Tcurr;', 'Currency of the staged rows');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_TRANSFORM_1', 'UPDATE GAXL_FILC_DB SET Tcurr = "NNNN" WHERE Tcurr Is Null;', 'Staged rows are not broken down by transaction currency');
 INSERT INTO GAXL_QUERIES VALUES ('GAXL_TRANSFORM_2', 'UPDATE GAXL_FILC_DB SET Buptr = "NNNN" WHERE Buptr Is Null;', 'Staged rows without partner are not broken down');
 INSERT INTO GAXL_QUERIES VALUES ('GAXL_SLICE_GET_0', 'DELETE * FROM GAXL_SLICE;', 'Forget the previous slices');
 INSERT INTO GAXL_QUERIES VALUES ('GAXL_SLICE_GET_1', 'INSERT INTO GAXL_SLICE (Dimen, Rvers, Ryear, Perid, Bunit) SELECT DISTINCT Dimen, Rvers, Ryear, Perid, Bunit FROM GAXL_FILC_DB;', 'The slices written');
-INSERT INTO GAXL_QUERIES VALUES ('GAXL_GENERATE_TODO', 'SELECT DISTINCT s.Dimen, s.Rvers, s.Ryear, s.Perid, s.Bunit, s.Tcurr FROM GAXL_FILC_DB AS s WHERE NOT EXISTS (SELECT * FROM FILC_DB AS f WHERE f.Dimen = s.Dimen AND f.Rvers = s.Rvers AND f.Ryear = s.Ryear AND f.Perid = s.Perid AND f.Bunit = s.Bunit AND f.Item = "0000090000") AND EXISTS (SELECT * FROM Bunit_T WHERE Bunit_T.Dimen = s.Dimen AND Bunit_T.Bunit = s.Bunit);', 'Slices of the dimension without a net income row');
-INSERT INTO GAXL_QUERIES VALUES ('GAXL_GENERATE_0', 'PARAMETERS [PDimen] Text(255), [PRvers] Text(255), [PRyear] Text(255), [PPerid] Text(255), [PBunit] Text(255), [PTcurr] Text(255); INSERT INTO FILC_DB (Dimen, Rvers, Ryear, Perid, Bunit, Buptr, Itclg, Item, Tcurr, sign, KzSp, HW) VALUES ([PDimen], [PRvers], [PRyear], [PPerid], [PBunit], "NNNN", "01", "0000090000", [PTcurr], "-", "", 0);', 'Add the net income row of a slice');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_GENERATE_TODO', 'SELECT DISTINCT s.Dimen, s.Rvers, s.Ryear, s.Perid, s.Bunit FROM GAXL_FILC_DB AS s WHERE NOT EXISTS (SELECT * FROM FILC_DB AS f WHERE f.Dimen = s.Dimen AND f.Rvers = s.Rvers AND f.Ryear = s.Ryear AND f.Perid = s.Perid AND f.Bunit = s.Bunit AND f.Item = "0000090000") AND EXISTS (SELECT * FROM Bunit_T WHERE Bunit_T.Dimen = s.Dimen AND Bunit_T.Bunit = s.Bunit);', 'Slices of the dimension without a net income row');
+INSERT INTO GAXL_QUERIES VALUES ('GAXL_GENERATE_0', 'PARAMETERS [PDimen] Text(255), [PRvers] Text(255), [PRyear] Text(255), [PPerid] Text(255), [PBunit] Text(255); INSERT INTO FILC_DB (Dimen, Rvers, Ryear, Perid, Bunit, Itclg, Item, sign, KzSp, HW) VALUES ([PDimen], [PRvers], [PRyear], [PPerid], [PBunit], "01", "0000090000", "-", "", 0);', 'Add the net income row of a slice');
 INSERT INTO GAXL_QUERIES VALUES ('GAXL_CHECK_0', 'UPDATE GAXL_FILC_DB SET Errcode = "1" WHERE NOT EXISTS (SELECT * FROM Bunit_T WHERE Bunit_T.Dimen = GAXL_FILC_DB.Dimen AND Bunit_T.Bunit = GAXL_FILC_DB.Bunit);', 'Units outside the dimension');
 INSERT INTO GAXL_QUERIES VALUES ('GAXL_CHECK_1', 'UPDATE GAXL_FILC_DB INNER JOIN item ON GAXL_FILC_DB.Item = item.item SET GAXL_FILC_DB.Errcode = "2" WHERE item.sumitem = True;', 'Sum items are computed');
 INSERT INTO GAXL_QUERIES VALUES ('GAXL_ADJUST_SIGN_0_0', 'UPDATE GAXL_FILC_DB SET HW = HW;', 'Values entered as stored');
@@ -266,3 +278,107 @@ INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('ZIE', 'Internal error');
 INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('ZUE', 'A query the posting needs is missing');
 INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('OU3', 'Update mode not supported: &1');
 INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('UM3', 'only unconditional updates are possible');
+
+-- Validation (SetData with aValidate). GAXL_VALIDATION_TODO lists the slices written, once per
+-- valuation (ValArea.HB). Rules (ValRl) are formulas: a row with an operator (Opert) combines the rows
+-- named by Op1 and Op2 (their Seqnr); a row without one is an operand: Op3 holds a number, or names
+-- a saved query that reads the value with the parameters Param1..10 = Value1..10. A group of rules
+-- (ValGrp_Rl) is assigned to a unit and period (ValGrp_Unit). When VAL_FILC_DB exists the 4.6
+-- engine runs (Validation_46): it copies the operand rows into VAL_FILC_DB and fills their values
+-- with Val_XL_Eval_Item / Val_XL_Eval_SumItem. Without it the older engine runs (Validation), with
+-- the older layout: System.Langu CHAR(1) and ValArea.HB SHORT.
+CREATE TABLE ValArea (HB LONG, descr TEXT COLLATE NOCASE);
+INSERT INTO ValArea VALUES (1, 'First valuation');
+CREATE TABLE System (Langu TEXT COLLATE NOCASE);
+INSERT INTO System VALUES ('E');
+CREATE TABLE ValRl (ValRl TEXT COLLATE NOCASE, Seqnr TEXT COLLATE NOCASE, Opert TEXT COLLATE NOCASE,
+  Op1 TEXT COLLATE NOCASE, Op2 TEXT COLLATE NOCASE, Op3 TEXT COLLATE NOCASE,
+  Param1 TEXT COLLATE NOCASE, Value1 TEXT COLLATE NOCASE, Param2 TEXT COLLATE NOCASE, Value2 TEXT COLLATE NOCASE,
+  Param3 TEXT COLLATE NOCASE, Value3 TEXT COLLATE NOCASE, Param4 TEXT COLLATE NOCASE, Value4 TEXT COLLATE NOCASE,
+  Param5 TEXT COLLATE NOCASE, Value5 TEXT COLLATE NOCASE, Param6 TEXT COLLATE NOCASE, Value6 TEXT COLLATE NOCASE,
+  Param7 TEXT COLLATE NOCASE, Value7 TEXT COLLATE NOCASE, Param8 TEXT COLLATE NOCASE, Value8 TEXT COLLATE NOCASE,
+  Param9 TEXT COLLATE NOCASE, Value9 TEXT COLLATE NOCASE, Param10 TEXT COLLATE NOCASE, Value10 TEXT COLLATE NOCASE,
+  Reslt TEXT COLLATE NOCASE);
+-- R010: fixed assets are not negative (passes); R020: cost of sales do not exceed receivables
+-- (fails for C1000 in the first quarter)
+INSERT INTO ValRl (ValRl, Seqnr, Opert, Op1, Op2, Op3, Param1, Value1, Param2, Value2) VALUES
+  ('R010', '1', '>=', '2', '3', NULL, NULL, NULL, NULL, NULL),
+  ('R010', '2', NULL, NULL, NULL, 'Val_Op_Item', 'PItclg', '01', 'PItem', '0000010000'),
+  ('R010', '3', NULL, NULL, NULL, '0', NULL, NULL, NULL, NULL),
+  ('R020', '1', '<=', '2', '3', NULL, NULL, NULL, NULL, NULL),
+  ('R020', '2', NULL, NULL, NULL, 'Val_Op_Item', 'PItclg', '01', 'PItem', '0000050000'),
+  ('R020', '3', NULL, NULL, NULL, 'Val_Op_Item', 'PItclg', '01', 'PItem', '0000020000');
+CREATE TABLE ValGrp_Rl (ValGr TEXT COLLATE NOCASE, ValRl TEXT COLLATE NOCASE);
+INSERT INTO ValGrp_Rl VALUES ('G1', 'R010'), ('G1', 'R020');
+CREATE TABLE ValGrp_Unit (Dimen TEXT COLLATE NOCASE, Rvers TEXT COLLATE NOCASE, Bunit TEXT COLLATE NOCASE,
+  Perid TEXT COLLATE NOCASE, ValGr TEXT COLLATE NOCASE);
+INSERT INTO ValGrp_Unit VALUES ('C1', '100', 'C1000', '003', 'G1'), ('C1', '100', 'C2000', '003', 'G1');
+CREATE TABLE ValRl_Mess (ValRl TEXT COLLATE NOCASE, MessType TEXT COLLATE NOCASE, Mess TEXT COLLATE NOCASE);
+INSERT INTO ValRl_Mess VALUES ('R010', 'E', 'M010'), ('R020', 'E', 'M020');
+CREATE TABLE ValMess (Mess TEXT COLLATE NOCASE, langu TEXT COLLATE NOCASE, txt TEXT COLLATE NOCASE);
+INSERT INTO ValMess VALUES ('M010', 'E', 'Fixed assets are negative'), ('M020', 'E', 'Cost of sales exceed receivables');
+-- message texts of the engines (parts in LfdNr order)
+CREATE TABLE Messages (Langu TEXT COLLATE NOCASE, MsgNr TEXT COLLATE NOCASE, LfdNr SHORT, MsgText TEXT COLLATE NOCASE);
+INSERT INTO Messages VALUES ('E', '0467', 1, ', breakdown and entered value differ'),
+  ('E', 'B028', 1, 'Sum item'), ('E', 'B028', 2, 'does not match its items'),
+  ('E', '0361', 1, 'No validation group for unit'), ('E', '0350', 1, 'Validation error'),
+  ('E', 'B035', 1, 'No validation errors');
+-- further breakdown fields of VAL_FILC_DB, by the parameter names of ValRl
+CREATE TABLE tf040 (r3name TEXT COLLATE NOCASE, accessname TEXT COLLATE NOCASE);
+INSERT INTO tf040 VALUES ('PADDFLD1', 'ADDFLD1');
+CREATE TABLE ValResult (Dimen TEXT COLLATE NOCASE, Itclg TEXT COLLATE NOCASE, Rvers TEXT COLLATE NOCASE,
+  Bunit TEXT COLLATE NOCASE, Ryear TEXT COLLATE NOCASE, Perid TEXT COLLATE NOCASE, HB LONG,
+  ValGr TEXT COLLATE NOCASE, ValRl TEXT COLLATE NOCASE, Opert TEXT COLLATE NOCASE, Reslt1 TEXT COLLATE NOCASE,
+  Reslt2 TEXT COLLATE NOCASE, MessType TEXT COLLATE NOCASE, txt TEXT COLLATE NOCASE);
+CREATE TABLE Val_Error (Dimen TEXT COLLATE NOCASE, Itclg TEXT COLLATE NOCASE, Rvers TEXT COLLATE NOCASE,
+  Bunit TEXT COLLATE NOCASE, Ryear TEXT COLLATE NOCASE, Perid TEXT COLLATE NOCASE, HB LONG,
+  Seqnr TEXT COLLATE NOCASE, ValGr TEXT COLLATE NOCASE, ValRl TEXT COLLATE NOCASE, MessType TEXT COLLATE NOCASE,
+  txt TEXT COLLATE NOCASE);
+CREATE TABLE Val_State (Dimen TEXT COLLATE NOCASE, Itclg TEXT COLLATE NOCASE, Rvers TEXT COLLATE NOCASE,
+  Bunit TEXT COLLATE NOCASE, Ryear TEXT COLLATE NOCASE, Perid TEXT COLLATE NOCASE, HB SHORT,
+  Date TEXT COLLATE NOCASE, Time TEXT COLLATE NOCASE, NumError DOUBLE, NumWarning DOUBLE);
+CREATE TABLE ValSet_Result (Dimen TEXT COLLATE NOCASE, Itclg TEXT COLLATE NOCASE, Rvers TEXT COLLATE NOCASE,
+  Bunit TEXT COLLATE NOCASE, Ryear TEXT COLLATE NOCASE, Perid TEXT COLLATE NOCASE, HB LONG,
+  ValGr TEXT COLLATE NOCASE, ValRl TEXT COLLATE NOCASE, Result1 DOUBLE, Result2 DOUBLE);
+-- the operand rows of the rules with their values (4.6 engine), and the FILC_DB rows behind them
+CREATE TABLE VAL_FILC_DB (ValRl TEXT COLLATE NOCASE, Seqnr TEXT COLLATE NOCASE, Dimen TEXT COLLATE NOCASE,
+  Itclg TEXT COLLATE NOCASE, Rvers TEXT COLLATE NOCASE, Bunit TEXT COLLATE NOCASE, Ryear TEXT COLLATE NOCASE,
+  Perid TEXT COLLATE NOCASE, item TEXT COLLATE NOCASE, Buptr TEXT COLLATE NOCASE, Tcurr TEXT COLLATE NOCASE,
+  Yracq TEXT COLLATE NOCASE, Sityp TEXT COLLATE NOCASE, Sitem TEXT COLLATE NOCASE,
+  ADDFLD1 TEXT COLLATE NOCASE, ADDFLD2 TEXT COLLATE NOCASE, ADDFLD3 TEXT COLLATE NOCASE, ADDFLD4 TEXT COLLATE NOCASE,
+  ADDFLD5 TEXT COLLATE NOCASE, ADDFLD6 TEXT COLLATE NOCASE, ADDFLD7 TEXT COLLATE NOCASE, ADDFLD8 TEXT COLLATE NOCASE,
+  KzBuptr BIT DEFAULT 0, KzTcurr BIT DEFAULT 0, KzYracq BIT DEFAULT 0, KzSityp BIT DEFAULT 0, KzSitem BIT DEFAULT 0,
+  KzSp BIT DEFAULT 0, KzADDFLD1 BIT DEFAULT 0, KzADDFLD2 BIT DEFAULT 0, KzADDFLD3 BIT DEFAULT 0, KzADDFLD4 BIT DEFAULT 0,
+  KzADDFLD5 BIT DEFAULT 0, KzADDFLD6 BIT DEFAULT 0, KzADDFLD7 BIT DEFAULT 0, KzADDFLD8 BIT DEFAULT 0,
+  HW DOUBLE, SIGN BIT DEFAULT 0, PRIMARY KEY (ValRl, Seqnr));
+CREATE TABLE VAL_FILC_DB_COPY (ValRl TEXT COLLATE NOCASE, Seqnr TEXT COLLATE NOCASE, Buptr TEXT COLLATE NOCASE,
+  Tcurr TEXT COLLATE NOCASE, Yracq TEXT COLLATE NOCASE, Sityp TEXT COLLATE NOCASE, Sitem TEXT COLLATE NOCASE,
+  ADDFLD1 TEXT COLLATE NOCASE, ADDFLD2 TEXT COLLATE NOCASE, ADDFLD3 TEXT COLLATE NOCASE, ADDFLD4 TEXT COLLATE NOCASE,
+  ADDFLD5 TEXT COLLATE NOCASE, AddFld6 TEXT COLLATE NOCASE, AddFld7 TEXT COLLATE NOCASE, AddFld8 TEXT COLLATE NOCASE,
+  HW DOUBLE);
+
+INSERT INTO MSysQueryDefs VALUES ('GAXL_VALIDATION_TODO', 'SELECT DISTINCT s.Dimen, s.Itclg, s.Rvers, s.Bunit, s.Ryear, s.Perid, ValArea.HB FROM GAXL_FILC_DB AS s, ValArea WHERE s.Errcode Is Null;', '2026-11-30 10:00:00');
+INSERT INTO MSysQueryDefs VALUES ('GAXL_VALIDATION_RESULT', 'PARAMETERS [PDimen] Text(255), [PRvers] Text(255), [PBunit] Text(255), [PRyear] Text(255), [PPerid] Text(255); SELECT IIf(MessType = "E", 0, IIf(MessType = "W", 1, 2)) AS level, txt, ValGr, ValRl, MessType FROM Val_Error WHERE Dimen = [PDimen] AND Rvers = [PRvers] AND Bunit = [PBunit] AND Ryear = [PRyear] AND Perid = [PPerid] ORDER BY Seqnr;', '2026-11-30 10:00:00');
+INSERT INTO MSysQueryDefs VALUES ('VAL_Grp_Perid', 'PARAMETERS [PDimen] Text(255), [PRvers] Text(255), [PBunit] Text(255), [PPerid] Text(255); SELECT ValGr AS Valg FROM ValGrp_Unit WHERE Dimen = [PDimen] AND Rvers = [PRvers] AND Bunit = [PBunit] AND Perid = [PPerid];', '2026-11-30 10:00:00');
+INSERT INTO MSysQueryDefs VALUES ('ValGrp_Perid', 'PARAMETERS [PDimen] Text(255), [PRvers] Text(255), [PBunit] Text(255), [PPerid] Text(255); SELECT ValGr AS Valg1 FROM ValGrp_Unit WHERE Dimen = [PDimen] AND Rvers = [PRvers] AND Bunit = [PBunit] AND Perid = [PPerid];', '2026-11-30 10:00:00');
+INSERT INTO MSysQueryDefs VALUES ('Val_XL_Eval_Item', 'PARAMETERS [PDIMEN] Text(255), [PITCLG] Text(255), [PRVERS] Text(255), [PBUNIT] Text(255), [PRYEAR] Text(255), [PPERID] Text(255); INSERT INTO VAL_FILC_DB_COPY (ValRl, Seqnr, Buptr, Tcurr, Yracq, Sitem, HW) SELECT v.ValRl, v.Seqnr, f.Buptr, f.Tcurr, f.Yracq, f.Sitem, f.HW FROM VAL_FILC_DB AS v INNER JOIN FILC_DB AS f ON (f.Item = v.item) AND (f.Itclg = v.Itclg) WHERE v.KzSp = False AND f.Dimen = [PDIMEN] AND f.Itclg = [PITCLG] AND f.Rvers = [PRVERS] AND f.Bunit = [PBUNIT] AND f.Ryear = [PRYEAR] AND f.Perid = [PPERID];', '2026-11-30 10:00:00');
+INSERT INTO MSysQueryDefs VALUES ('Val_XL_Eval_SumItem', 'PARAMETERS [PDIMEN] Text(255), [PITCLG] Text(255), [PRVERS] Text(255), [PBUNIT] Text(255), [PRYEAR] Text(255), [PPERID] Text(255); INSERT INTO VAL_FILC_DB_COPY (ValRl, Seqnr, Buptr, Tcurr, Yracq, Sitem, HW) SELECT v.ValRl, v.Seqnr, f.Buptr, f.Tcurr, f.Yracq, f.Sitem, f.HW FROM (VAL_FILC_DB AS v INNER JOIN HierNode AS h ON h.parent_id = v.item) INNER JOIN FILC_DB AS f ON (f.Item = h.node_id) AND (f.Itclg = v.Itclg) WHERE v.KzSp = True AND h.char_id = "RITEM" AND f.Dimen = [PDIMEN] AND f.Itclg = [PITCLG] AND f.Rvers = [PRVERS] AND f.Bunit = [PBUNIT] AND f.Ryear = [PRYEAR] AND f.Perid = [PPERID];', '2026-11-30 10:00:00');
+INSERT INTO MSysQueryDefs VALUES ('Val_Op_Item', 'PARAMETERS [PDimen] Text(255), [PRvers] Text(255), [PBunit] Text(255), [PRyear] Text(255), [PPerid] Text(255), [PItclg] Text(255), [PItem] Text(255); SELECT Sum(HW) AS HW, Null AS HW1 FROM FILC_DB WHERE Dimen = [PDimen] AND Rvers = [PRvers] AND Bunit = [PBunit] AND Ryear = [PRyear] AND Perid = [PPerid] AND Itclg = [PItclg] AND Item = [PItem] AND Buptr = "NNNN";', '2026-11-30 10:00:00');
+INSERT INTO MSysQueryDefs VALUES ('Del_ValResult', 'PARAMETERS [PDimen] Text(255), [PRvers] Text(255), [PBunit] Text(255), [PRyear] Text(255), [PPerid] Text(255); DELETE * FROM ValResult WHERE Dimen = [PDimen] AND Rvers = [PRvers] AND Bunit = [PBunit] AND Ryear = [PRyear] AND Perid = [PPerid];', '2026-11-30 10:00:00');
+INSERT INTO MSysQueryDefs VALUES ('Val_BreakCheck', 'PARAMETERS [PDimen] Text(255), [PRvers] Text(255), [PBunit] Text(255), [PRyear] Text(255), [PPerid] Text(255); SELECT f.HWE AS HW_E, f.AW AS HW_AR, f.Item, t.Txtmi FROM FILC_DB AS f INNER JOIN Item_T AS t ON (f.Item = t.Item) AND (f.Itclg = t.Itclg) WHERE f.AW <> f.HWE AND f.KzAr <> "0000000000000" AND f.Dimen = [PDimen] AND f.Rvers = [PRvers] AND f.Bunit = [PBunit] AND f.Ryear = [PRyear] AND f.Perid = [PPerid];', '2026-11-30 10:00:00');
+INSERT INTO MSysQueryDefs VALUES ('Val_BreakCheck_HB2', 'PARAMETERS [PDimen] Text(255), [PRvers] Text(255), [PBunit] Text(255), [PRyear] Text(255), [PPerid] Text(255); SELECT f.HW1E AS HW_E, f.AW1 AS HW_AR, f.Item, t.Txtmi FROM FILC_DB AS f INNER JOIN Item_T AS t ON (f.Item = t.Item) AND (f.Itclg = t.Itclg) WHERE f.AW1 <> f.HW1E AND f.KzAr <> "0000000000000" AND f.Dimen = [PDimen] AND f.Rvers = [PRvers] AND f.Bunit = [PBunit] AND f.Ryear = [PRyear] AND f.Perid = [PPerid];', '2026-11-30 10:00:00');
+INSERT INTO MSysQueryDefs VALUES ('Val_Check_T868B', 'PARAMETERS [PDimen] Text(255), [PRvers] Text(255), [PBunit] Text(255), [PRyear] Text(255), [PPerid] Text(255); SELECT n.Item AS Ritem, Sum(c.HW) AS SumHW, n.HW AS DBHW FROM FILC_DB AS n INNER JOIN FILC_DB AS c ON (c.Dimen = n.Dimen) AND (c.Rvers = n.Rvers) AND (c.Bunit = n.Bunit) AND (c.Ryear = n.Ryear) AND (c.Perid = n.Perid) AND (c.Buptr = n.Buptr) WHERE n.Item = "0000090000" AND n.Buptr = "NNNN" AND c.Item IN (SELECT value_id FROM CharSetVal WHERE char_id = "RITEM" AND set_id = "PL") AND n.Dimen = [PDimen] AND n.Rvers = [PRvers] AND n.Bunit = [PBunit] AND n.Ryear = [PRyear] AND n.Perid = [PPerid] GROUP BY n.Item, n.HW HAVING Sum(c.HW) <> n.HW;', '2026-11-30 10:00:00');
+INSERT INTO MSysQueryDefs VALUES ('ValResult_Change', 'SELECT * FROM ValResult;', '2026-11-30 10:00:00');
+INSERT INTO MSysQueryDefs VALUES ('Val_Error_Delete', 'PARAMETERS [PDimen] Text(255), [PRvers] Text(255), [PBunit] Text(255), [PRyear] Text(255), [PPerid] Text(255); DELETE * FROM Val_Error WHERE Dimen = [PDimen] AND Rvers = [PRvers] AND Bunit = [PBunit] AND Ryear = [PRyear] AND Perid = [PPerid];', '2026-11-30 10:00:00');
+INSERT INTO MSysQueryDefs VALUES ('ValResult_Select2', 'PARAMETERS [PDimen] Text(255), [PRvers] Text(255), [PBunit] Text(255), [PRyear] Text(255), [PPerid] Text(255); SELECT MessType, txt, ValGr, ValRl FROM ValResult WHERE Dimen = [PDimen] AND Rvers = [PRvers] AND Bunit = [PBunit] AND Ryear = [PRyear] AND Perid = [PPerid] UNION ALL SELECT m.MessType, t.txt, g.ValGr, r.ValRl FROM ValGrp_Unit AS u, ValGrp_Rl AS g, ValRl AS r, ValRl_Mess AS m, ValMess AS t WHERE u.Dimen = [PDimen] AND u.Rvers = [PRvers] AND u.Bunit = [PBunit] AND u.Perid = [PPerid] AND g.ValGr = u.ValGr AND r.ValRl = g.ValRl AND r.Reslt = "False" AND m.ValRl = r.ValRl AND t.Mess = m.Mess AND t.langu = (SELECT Langu FROM System);', '2026-11-30 10:00:00');
+INSERT INTO MSysQueryDefs VALUES ('Val_State_Select', 'PARAMETERS [PDimen] Text(255), [PRvers] Text(255), [PBunit] Text(255), [PRyear] Text(255), [PPerid] Text(255), [PHB] Short; SELECT * FROM Val_State WHERE Dimen = [PDimen] AND Rvers = [PRvers] AND Bunit = [PBunit] AND Ryear = [PRyear] AND Perid = [PPerid] AND HB = [PHB];', '2026-11-30 10:00:00');
+INSERT INTO MSysQueryDefs VALUES ('ValGrp_Rl_Select', 'PARAMETERS PValGr Text(255); SELECT ValRl FROM ValGrp_Rl WHERE ValGr = [PValGr] ORDER BY ValRl;', '2026-11-30 10:00:00');
+INSERT INTO MSysQueryDefs VALUES ('ValRl_Select', 'PARAMETERS PValRl Text(255); SELECT * FROM ValRl WHERE ValRl = [PValRl] ORDER BY Seqnr;', '2026-11-30 10:00:00');
+
+INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('ZV0', 'Validation of unit &3 in period &5 (first valuation)');
+INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('ZV1', 'Validation of unit &3 in period &5 (second valuation)');
+INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('ZVA', '&1');
+INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('ZMT', 'No information available');
+INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('ZMI', 'No validation errors');
+INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('ZNT', 'No text for this validation message');
+INSERT INTO GAXL_PROGRAM_TEXTS VALUES ('467', ', breakdown and entered value differ');

@@ -276,7 +276,8 @@ Partial Friend Class Validation
     End Sub
     ''' <summary>
     ''' Evaluates the formula row with Seqnr aSeqnr of the current rule, stores the outcome as text
-    ''' in its Reslt field and returns that text as a Double. Operands that are themselves formula
+    ''' in its Reslt field and returns that text as a Double, or Nothing when it is no number (True,
+    ''' False, NoValid). Operands that are themselves formula
     ''' rows go through GetOperand, which calls back into Formel, so a formula is worked out depth
     ''' first.
     ''' </summary>
@@ -614,7 +615,7 @@ Partial Friend Class Validation
             End Select
 
             String1 = MyGlobals.GetString(g_FormelRS.Fields("Reslt"))
-            Return CDbl(String1)
+            Return If(Double.TryParse(String1, NumberStyles.Float, CultureInfo.InvariantCulture, Result1), CObj(Result1), Nothing)
         End If
 
         ' Reached only when the row was not found or had no operator.

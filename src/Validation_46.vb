@@ -156,7 +156,7 @@ Friend Class Validation_46
             If lTmpRS.EOF Then
                 lResult = String.Empty
             Else
-                lResult = MyGlobals.GetString(lTmpRS.Fields(0))
+                lResult = lTmpRS.Fields(0).Value.ToString()
             End If
         Catch ex As System.Runtime.InteropServices.COMException
             lResult = String.Empty
@@ -220,7 +220,7 @@ Friend Class Validation_46
             MyGlobals.SetInt64(lValResult.Fields("HB"), aHb - 1)
             MyGlobals.SetString(lValResult.Fields("ValGr"), "SAP")
             MyGlobals.SetString(lValResult.Fields("ValRl"), "R999")
-            MyGlobals.SetChar(lValResult.Fields("MessType"), "I"c)
+            MyGlobals.SetString(lValResult.Fields("MessType"), "I")
             MyGlobals.SetString(lValResult.Fields("txt"), m_Parent.R3Message("ZMI", Nothing))
             lValResult.Update(DAO.UpdateCriteriaEnum.dbUpdateRegular, False)
         Finally
@@ -1039,7 +1039,7 @@ Friend Class Validation_46
             While Not lGroup46.EOF
                 ' HB selects the header text, so HB 1 uses slot 0. HB outside 1 to 10 raises
                 ' IndexOutOfRangeException.
-                aMessages.Add(New CMessageInfo() With {.Row = -2, .Column = -2, .Message = MyGlobals.R3Message(lGroup46, lZvTexts(MyGlobals.GetInt32(lGroup46.Fields("HB")) - 1)), _
+                aMessages.Add(New CMessageInfo() With {.Row = -2, .Column = -2, .Message = MyGlobals.R3Message(lGroup46, lZvTexts(MyGlobals.GetInt64(lGroup46.Fields("HB")) - 1)), _
                 .MessageType = MessageType.Info})
 
                 ReplaceParameterQuery(lQuery, lGroup46)

@@ -4,15 +4,13 @@
 ''' </summary>
 Friend Module SampleDatabase
 
-    Friend Function Build() As String
+    ''' <summary>A new database from Sample.sql, in the older layout when aLegacy is set (Legacy.sql).</summary>
+    Friend Function Build(Optional ByVal aLegacy As Boolean = False) As String
         Dim lPath As String = IO.Path.Combine(IO.Path.GetTempPath(), "sapconsaccess-" & Guid.NewGuid().ToString("N") & ".db")
-        Using lConnection As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & lPath)
-            lConnection.Open()
-            Using lCommand As Mono.Data.Sqlite.SqliteCommand = lConnection.CreateCommand()
-                lCommand.CommandText = IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sample.sql"))
-                lCommand.ExecuteNonQuery()
-            End Using
-        End Using
+        Query(lPath, IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sample.sql")))
+        If aLegacy Then
+            Query(lPath, IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Legacy.sql")))
+        End If
         Return lPath
     End Function
 

@@ -310,6 +310,8 @@ Public Class Database
         Select Case d.Trim()
             Case "MEMO", "LONGTEXT", "CLOB"
                 Return DataTypeEnum.dbMemo
+            Case "CHAR", "CHARACTER"
+                Return DataTypeEnum.dbChar
             Case "BIT", "YESNO", "BOOLEAN", "BOOL", "LOGICAL"
                 Return DataTypeEnum.dbBoolean
             Case "BYTE", "TINYINT"
