@@ -1,14 +1,10 @@
 Public Class GetDataTests
 
-    Private Shared Function Vector(ByVal aDirection As DirectionType, ByVal aCharId As String, ByVal aValueId As String) As CVector
-        Return New CVector With {.Direction = aDirection, .CharId = aCharId, .ValueId = aValueId}
-    End Function
-
     ''' <summary>Dimension C1, version 100, year 2026, first quarter, then the given vectors.</summary>
     Private Shared Function Vectors(ByVal ParamArray aVectors As CVector()) As List(Of CVector)
         Dim lResult As New List(Of CVector) From {
-            Vector(DirectionType.None, "DIMEN", "C1"), Vector(DirectionType.None, "RVERS", "100"),
-            Vector(DirectionType.None, "RYEAR", "2026"), Vector(DirectionType.None, "PERID", "Q1")}
+            SampleDatabase.Vector(DirectionType.None, "DIMEN", "C1"), SampleDatabase.Vector(DirectionType.None, "RVERS", "100"),
+            SampleDatabase.Vector(DirectionType.None, "RYEAR", "2026"), SampleDatabase.Vector(DirectionType.None, "PERID", "Q1")}
         lResult.AddRange(aVectors)
         Return lResult
     End Function
@@ -23,31 +19,31 @@ Public Class GetDataTests
     <Fact>
     Public Sub GetDataReadsSingleValues()
         Dim lResult As CGetDataResult = SampleDatabase.LoggedOn().GetData("CONS", SignHandlingType.NORMAL, True, Vectors(
-            Vector(DirectionType.None, "KEYFIG", "HW"),
-            Vector(DirectionType.X, "BUNIT", "C1000"), Vector(DirectionType.X, "BUNIT", "C2000"),
-            Vector(DirectionType.Y, "RITEM", "20000"), Vector(DirectionType.Y, "RITEM", "40000")))
+            SampleDatabase.Vector(DirectionType.None, "KEYFIG", "HW"),
+            SampleDatabase.Vector(DirectionType.X, "BUNIT", "C1000"), SampleDatabase.Vector(DirectionType.X, "BUNIT", "C2000"),
+            SampleDatabase.Vector(DirectionType.Y, "RITEM", "20000"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000")))
         Assert.Equal({"0,0=120.5 EUR", "0,1=80.25 EUR", "1,0=-1000 EUR", "1,1=-300 EUR"}, Cells(lResult))
         Assert.All(lResult.Data, Sub(p) Assert.Equal(2, p.DecimalPlaces))
     End Sub
 
     <Fact>
     Public Sub GetDataSumsOverASetAndAHierarchyNode()
-        Dim lNode As CVector = Vector(DirectionType.X, "BUNIT", "GROUP")
+        Dim lNode As CVector = SampleDatabase.Vector(DirectionType.X, "BUNIT", "GROUP")
         lNode.IsNode = True
         lNode.HierId = "H1"
-        Dim lSet As CVector = Vector(DirectionType.X, "BUNIT", "GERMANY")
+        Dim lSet As CVector = SampleDatabase.Vector(DirectionType.X, "BUNIT", "GERMANY")
         lSet.IsSet = True
         ' PL stands for the items of the set PL (GAXL_EXPAND_RITEM), shown with turned sign (GAXL_SIGN)
         Assert.Equal({"0,0=250.75 EUR", "0,1=200.75 EUR", "1,0=600 EUR", "1,1=500 EUR"}, Cells(SampleDatabase.LoggedOn().GetData("CONS", SignHandlingType.NORMAL, True, Vectors(
-            Vector(DirectionType.None, "KEYFIG", "HW"), lNode, lSet,
-            Vector(DirectionType.Y, "RITEM", "20000"), Vector(DirectionType.Y, "RITEM", "PL")))))
+            SampleDatabase.Vector(DirectionType.None, "KEYFIG", "HW"), lNode, lSet,
+            SampleDatabase.Vector(DirectionType.Y, "RITEM", "20000"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "PL")))))
     End Sub
 
     <Fact>
     Public Sub SignHandlingTurnsTheSignsOfItemsAndRules()
         Dim lConnector As ISAPConsConnector = SampleDatabase.LoggedOn()
-        Dim lVectors As List(Of CVector) = Vectors(Vector(DirectionType.None, "KEYFIG", "HW"), Vector(DirectionType.X, "BUNIT", "C1000"),
-            Vector(DirectionType.Y, "RITEM", "40000"), Vector(DirectionType.Y, "RITEM", "10000"), Vector(DirectionType.Y, "RITEM", "PL"))
+        Dim lVectors As List(Of CVector) = Vectors(SampleDatabase.Vector(DirectionType.None, "KEYFIG", "HW"), SampleDatabase.Vector(DirectionType.X, "BUNIT", "C1000"),
+            SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "10000"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "PL"))
         ' NORMAL keeps the stored signs but for the GAXL_SIGN rule on PL
         Assert.Equal({"0,0=-1000 EUR", "1,0=500 EUR", "2,0=400 EUR"}, Cells(lConnector.GetData("CONS", SignHandlingType.NORMAL, True, lVectors)))
         ' INVERT turns items of sign "-"
@@ -56,34 +52,34 @@ Public Class GetDataTests
         Assert.Equal({"0,0=1000 EUR", "1,0=-500 EUR", "2,0=400 EUR"}, Cells(lConnector.GetData("CONS", SignHandlingType.AUTO_CONSOLIDATION, True, lVectors)))
         ' under INVERT a set whose items have different signs is ambiguous
         Assert.Equal("Sign handling is ambiguous", lConnector.GetData("CONS", SignHandlingType.INVERT, True, Vectors(
-            Vector(DirectionType.None, "KEYFIG", "HW"), Vector(DirectionType.X, "BUNIT", "C1000"), Vector(DirectionType.Y, "RITEM", "BALANCE"))).Exception)
+            SampleDatabase.Vector(DirectionType.None, "KEYFIG", "HW"), SampleDatabase.Vector(DirectionType.X, "BUNIT", "C1000"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "BALANCE"))).Exception)
     End Sub
 
     <Fact>
     Public Sub UnitsAndDecimalsFollowTheKeyFigure()
         Dim lConnector As ISAPConsConnector = SampleDatabase.LoggedOn()
-        Dim lVectors As List(Of CVector) = Vectors(Vector(DirectionType.None, "BUNIT", "C3000"),
-            Vector(DirectionType.X, "KEYFIG", "HW"), Vector(DirectionType.X, "KEYFIG", "QTY"), Vector(DirectionType.Y, "RITEM", "40000"))
+        Dim lVectors As List(Of CVector) = Vectors(SampleDatabase.Vector(DirectionType.None, "BUNIT", "C3000"),
+            SampleDatabase.Vector(DirectionType.X, "KEYFIG", "HW"), SampleDatabase.Vector(DirectionType.X, "KEYFIG", "QTY"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000"))
         Assert.Equal({"0,0=-250 USD", "0,1=-10 PC"}, Cells(lConnector.GetData("CONS", SignHandlingType.NORMAL, True, lVectors)))
         Dim lResult As CGetDataResult = lConnector.GetData("CONS", SignHandlingType.NORMAL, False, lVectors)
         Assert.Equal({"0,0=-250 ", "0,1=-10 "}, Cells(lResult))
         Assert.Equal({2, 1}, lResult.Data.OrderBy(Function(p) p.Column).Select(Function(p) p.DecimalPlaces))
         ' the currency depends on the unit, so summing over units has no unit
         Assert.Equal("The unit of Consolidation unit is missing", lConnector.GetData("CONS", SignHandlingType.NORMAL, True, Vectors(
-            Vector(DirectionType.None, "KEYFIG", "HW"), Vector(DirectionType.X, "RITEM", "40000"))).Exception)
+            SampleDatabase.Vector(DirectionType.None, "KEYFIG", "HW"), SampleDatabase.Vector(DirectionType.X, "RITEM", "40000"))).Exception)
     End Sub
 
     <Fact>
     Public Sub GetDataReportsMissingHeadersKeyFiguresAndSums()
         Dim lConnector As ISAPConsConnector = SampleDatabase.LoggedOn()
-        Assert.Equal("The X axis has no valid header", lConnector.GetData("CONS", SignHandlingType.NORMAL, True, {Vector(DirectionType.Y, "KEYFIG", "HW")}).Exception)
-        Assert.Equal("The Y axis has no valid header", lConnector.GetData("CONS", SignHandlingType.NORMAL, True, {Vector(DirectionType.X, "KEYFIG", "HW")}).Exception)
-        Dim lAxes As CVector() = {Vector(DirectionType.X, "BUNIT", "C1000"), Vector(DirectionType.Y, "RITEM", "40000")}
+        Assert.Equal("The X axis has no valid header", lConnector.GetData("CONS", SignHandlingType.NORMAL, True, {SampleDatabase.Vector(DirectionType.Y, "KEYFIG", "HW")}).Exception)
+        Assert.Equal("The Y axis has no valid header", lConnector.GetData("CONS", SignHandlingType.NORMAL, True, {SampleDatabase.Vector(DirectionType.X, "KEYFIG", "HW")}).Exception)
+        Dim lAxes As CVector() = {SampleDatabase.Vector(DirectionType.X, "BUNIT", "C1000"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000")}
         Assert.Equal("No key figure is specified", lConnector.GetData("CONS", SignHandlingType.NORMAL, True, Vectors(lAxes)).Exception)
         Assert.Equal("Characteristic value Key figure = XX is not valid", lConnector.GetData("CONS", SignHandlingType.NORMAL, True,
-            Vectors(lAxes.Concat({Vector(DirectionType.None, "KEYFIG", "XX")}).ToArray())).Exception)
+            Vectors(lAxes.Concat({SampleDatabase.Vector(DirectionType.None, "KEYFIG", "XX")}).ToArray())).Exception)
         ' a characteristic that is neither fixed nor on an axis is summed, which a version cannot be
-        Dim lNoVersion As List(Of CVector) = Vectors(lAxes.Concat({Vector(DirectionType.None, "KEYFIG", "HW")}).ToArray())
+        Dim lNoVersion As List(Of CVector) = Vectors(lAxes.Concat({SampleDatabase.Vector(DirectionType.None, "KEYFIG", "HW")}).ToArray())
         lNoVersion.RemoveAll(Function(p) p.CharId = "RVERS")
         Assert.Equal("Characteristic Version cannot be summed", lConnector.GetData("CONS", SignHandlingType.NORMAL, True, lNoVersion).Exception)
     End Sub

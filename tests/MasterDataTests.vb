@@ -23,8 +23,7 @@ Public Class MasterDataTests
     Public Sub CharValueListShowsTheValuesTheUserMayRead()
         Dim lAdmin As ISAPConsConnector = SampleDatabase.LoggedOn()
         Assert.Equal({"100", "200"}, Ids(lAdmin.CharValueList("CONS", "RVERS", {}, TextType.Name)))
-        Dim lClerk As ISAPConsConnector = New GAXL
-        Assert.True(lClerk.Logon(SampleDatabase.LogonData(SampleDatabase.Build(), "CLERK", "clerk")))
+        Dim lClerk As ISAPConsConnector = SampleDatabase.LoggedOn(SampleDatabase.Build(), "CLERK", "clerk")
         Assert.Equal({"100"}, Ids(lClerk.CharValueList("CONS", "RVERS", {}, TextType.Name)))
     End Sub
 

@@ -62,8 +62,7 @@ Public Class MetadataTests
     <Fact>
     Public Sub DocumentationDescribesTheDatabase()
         Dim lPath As String = SampleDatabase.Build()
-        Dim lConnector As ISAPConsConnector = New GAXL
-        Assert.True(lConnector.Logon(SampleDatabase.LogonData(lPath)))
+        Dim lConnector As ISAPConsConnector = SampleDatabase.LoggedOn(lPath)
         Dim lDocu As CDocuInstance = lConnector.Documentation()
         Assert.Equal(lPath, lDocu.Database)
         Assert.Equal("ADMIN", lDocu.User)

@@ -29,10 +29,15 @@ Friend Module SampleDatabase
         Return New CLogonData With {.SystemId = aPath, .User = aUser, .Password = aPassword}
     End Function
 
-    Friend Function LoggedOn() As ISAPConsConnector
+    ''' <summary>A connector logged on to aPath, or to a new database.</summary>
+    Friend Function LoggedOn(Optional ByVal aPath As String = Nothing, Optional ByVal aUser As String = "ADMIN", Optional ByVal aPassword As String = "secret") As ISAPConsConnector
         Dim lConnector As ISAPConsConnector = New GAXL
-        Assert.True(lConnector.Logon(LogonData(Build())))
+        Assert.True(lConnector.Logon(LogonData(If(aPath, Build()), aUser, aPassword)))
         Return lConnector
+    End Function
+
+    Friend Function Vector(ByVal aDirection As DirectionType, ByVal aCharId As String, ByVal aValueId As String) As CVector
+        Return New CVector With {.Direction = aDirection, .CharId = aCharId, .ValueId = aValueId}
     End Function
 
 End Module

@@ -1,22 +1,18 @@
 Public Class SetDataTests
 
-    Private Shared Function Vector(ByVal aDirection As DirectionType, ByVal aCharId As String, ByVal aValueId As String) As CVector
-        Return New CVector With {.Direction = aDirection, .CharId = aCharId, .ValueId = aValueId}
-    End Function
-
     ''' <summary>Dimension C1, year 2026, first quarter, values, then the given vectors.</summary>
     Private Shared Function Vectors(ByVal ParamArray aVectors As CVector()) As List(Of CVector)
         Dim lResult As New List(Of CVector) From {
-            Vector(DirectionType.None, "DIMEN", "C1"), Vector(DirectionType.None, "RYEAR", "2026"),
-            Vector(DirectionType.None, "PERID", "Q1"), Vector(DirectionType.None, "KEYFIG", "HW")}
+            SampleDatabase.Vector(DirectionType.None, "DIMEN", "C1"), SampleDatabase.Vector(DirectionType.None, "RYEAR", "2026"),
+            SampleDatabase.Vector(DirectionType.None, "PERID", "Q1"), SampleDatabase.Vector(DirectionType.None, "KEYFIG", "HW")}
         lResult.AddRange(aVectors)
         Return lResult
     End Function
 
     ''' <summary>Version 100, unit C1000 on X; revenue and cost of sales on Y.</summary>
     Private Shared Function RevenueAndCost() As List(Of CVector)
-        Return Vectors(Vector(DirectionType.None, "RVERS", "100"), Vector(DirectionType.X, "BUNIT", "C1000"),
-                       Vector(DirectionType.Y, "RITEM", "40000"), Vector(DirectionType.Y, "RITEM", "50000"))
+        Return Vectors(SampleDatabase.Vector(DirectionType.None, "RVERS", "100"), SampleDatabase.Vector(DirectionType.X, "BUNIT", "C1000"),
+                       SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "50000"))
     End Function
 
     Private Shared Function Cell(ByVal aRow As Integer, ByVal aColumn As Integer, ByVal aValue As Long) As CDataInstance
@@ -26,8 +22,8 @@ Public Class SetDataTests
     ''' <summary>HW of unit C1000, version 100, for revenue, cost of sales and net income.</summary>
     Private Shared Function Read(ByVal aConnector As ISAPConsConnector) As IEnumerable(Of Long)
         Dim lResult As CGetDataResult = aConnector.GetData("CONS", SignHandlingType.NORMAL, True, Vectors(
-            Vector(DirectionType.None, "RVERS", "100"), Vector(DirectionType.X, "BUNIT", "C1000"),
-            Vector(DirectionType.Y, "RITEM", "40000"), Vector(DirectionType.Y, "RITEM", "50000"), Vector(DirectionType.Y, "RITEM", "90000")))
+            SampleDatabase.Vector(DirectionType.None, "RVERS", "100"), SampleDatabase.Vector(DirectionType.X, "BUNIT", "C1000"),
+            SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "50000"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "90000")))
         Return lResult.Data.OrderBy(Function(p) p.Row).Select(Function(p) p.Value)
     End Function
 
@@ -71,8 +67,7 @@ Public Class SetDataTests
     <Fact>
     Public Sub CellsThatMayNotBeWrittenAreReportedAndLeftAlone()
         Dim lPath As String = SampleDatabase.Build()
-        Dim lClerk As ISAPConsConnector = New GAXL
-        Assert.True(lClerk.Logon(SampleDatabase.LogonData(lPath, "CLERK", "clerk")))
+        Dim lClerk As ISAPConsConnector = SampleDatabase.LoggedOn(lPath, "CLERK", "clerk")
         ' the clerk may read but not write version 100
         Dim lResult As CSetDataResult = lClerk.SetData("CONS", False, SignHandlingType.NORMAL, False, RevenueAndCost(),
                                                        {Cell(0, 0, -150000), Cell(1, 0, 70000)}, UpdateModeType.Unconditional)
@@ -81,9 +76,9 @@ Public Class SetDataTests
 
         ' a set, a unit of another dimension and a sum item are not written; the other cell is
         Dim lAdmin As ISAPConsConnector = SampleDatabase.LoggedOn()
-        lResult = lAdmin.SetData("CONS", False, SignHandlingType.NORMAL, False, Vectors(Vector(DirectionType.None, "RVERS", "100"),
-            Vector(DirectionType.X, "BUNIT", "C1000"), Vector(DirectionType.X, "BUNIT", "EUROPE"), Vector(DirectionType.X, "BUNIT", "M1000"),
-            Vector(DirectionType.Y, "RITEM", "40000"), Vector(DirectionType.Y, "RITEM", "90000")),
+        lResult = lAdmin.SetData("CONS", False, SignHandlingType.NORMAL, False, Vectors(SampleDatabase.Vector(DirectionType.None, "RVERS", "100"),
+            SampleDatabase.Vector(DirectionType.X, "BUNIT", "C1000"), SampleDatabase.Vector(DirectionType.X, "BUNIT", "EUROPE"), SampleDatabase.Vector(DirectionType.X, "BUNIT", "M1000"),
+            SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "90000")),
             {Cell(0, 0, -150000), Cell(0, 1, 1), Cell(0, 2, 2), Cell(1, 0, 3)}, UpdateModeType.Unconditional)
         Assert.Equal({"1,0 EUROPE is a set and cannot be written", "0,2 The consolidation unit does not belong to the dimension",
                       "1,0 The item is a sum item and is computed"}, Messages(lResult))
@@ -103,8 +98,7 @@ Public Class SetDataTests
         Dim lPath As String = SampleDatabase.Build()
         ' the last slice query fails: the posting log written before it is rolled back
         SampleDatabase.Query(lPath, "CREATE TRIGGER KeepSlices BEFORE DELETE ON GAXL_SLICE BEGIN SELECT RAISE(ABORT, 'slices are kept'); END")
-        Dim lConnector As ISAPConsConnector = New GAXL
-        Assert.True(lConnector.Logon(SampleDatabase.LogonData(lPath)))
+        Dim lConnector As ISAPConsConnector = SampleDatabase.LoggedOn(lPath)
         Dim lResult As CSetDataResult = lConnector.SetData("CONS", False, SignHandlingType.NORMAL, False, RevenueAndCost(),
                                                            {Cell(0, 0, -150000)}, UpdateModeType.Unconditional)
         Assert.Equal(SetDataResultType.Failure, lResult.SuccessFlag)
@@ -117,11 +111,10 @@ Public Class SetDataTests
     <Fact>
     Public Sub UpdateableReportsTheCellsThatCannotBeWritten()
         Dim lPath As String = SampleDatabase.Build()
-        Dim lConnector As ISAPConsConnector = New GAXL
-        Assert.True(lConnector.Logon(SampleDatabase.LogonData(lPath)))
-        Dim lResult As CSetDataResult = lConnector.Updateable("CONS", Vectors(Vector(DirectionType.None, "RVERS", "100"),
-            Vector(DirectionType.X, "BUNIT", "C1000"), Vector(DirectionType.X, "BUNIT", "EUROPE"), Vector(DirectionType.X, "BUNIT", "M1000"),
-            Vector(DirectionType.Y, "RITEM", "40000"), Vector(DirectionType.Y, "RITEM", "90000")))
+        Dim lConnector As ISAPConsConnector = SampleDatabase.LoggedOn(lPath)
+        Dim lResult As CSetDataResult = lConnector.Updateable("CONS", Vectors(SampleDatabase.Vector(DirectionType.None, "RVERS", "100"),
+            SampleDatabase.Vector(DirectionType.X, "BUNIT", "C1000"), SampleDatabase.Vector(DirectionType.X, "BUNIT", "EUROPE"), SampleDatabase.Vector(DirectionType.X, "BUNIT", "M1000"),
+            SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "90000")))
         Assert.Equal(SetDataResultType.Success, lResult.SuccessFlag)
         Assert.Equal({"1,0 EUROPE is a set and cannot be written", "1,1 EUROPE is a set and cannot be written",
                       "1,0 The item is a sum item and is computed", "0,2 The consolidation unit does not belong to the dimension",

@@ -6,14 +6,11 @@ Public Class ValidationTests
 
     ''' <summary>A test run with validation that writes revenue of unit C1000 in the first quarter.</summary>
     Private Shared Function Validate(ByVal aPath As String) As CSetDataResult
-        Dim lConnector As ISAPConsConnector = New GAXL
-        Assert.True(lConnector.Logon(SampleDatabase.LogonData(aPath)))
-        Dim lVectors As New List(Of CVector)
-        For Each lFixed As String() In {({"DIMEN", "C1"}), ({"RVERS", "100"}), ({"RYEAR", "2026"}), ({"PERID", "Q1"}), ({"KEYFIG", "HW"})}
-            lVectors.Add(New CVector With {.Direction = DirectionType.None, .CharId = lFixed(0), .ValueId = lFixed(1)})
-        Next
-        lVectors.Add(New CVector With {.Direction = DirectionType.X, .CharId = "BUNIT", .ValueId = "C1000"})
-        lVectors.Add(New CVector With {.Direction = DirectionType.Y, .CharId = "RITEM", .ValueId = "40000"})
+        Dim lConnector As ISAPConsConnector = SampleDatabase.LoggedOn(aPath)
+        Dim lVectors As CVector() = {SampleDatabase.Vector(DirectionType.None, "DIMEN", "C1"), SampleDatabase.Vector(DirectionType.None, "RVERS", "100"),
+            SampleDatabase.Vector(DirectionType.None, "RYEAR", "2026"), SampleDatabase.Vector(DirectionType.None, "PERID", "Q1"),
+            SampleDatabase.Vector(DirectionType.None, "KEYFIG", "HW"), SampleDatabase.Vector(DirectionType.X, "BUNIT", "C1000"),
+            SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000")}
         Dim lResult As CSetDataResult = lConnector.SetData("CONS", True, SignHandlingType.NORMAL, True, lVectors,
             {New CDataInstance With {.Row = 0, .Column = 0, .Value = -150000, .DecimalPlaces = 2}}, UpdateModeType.Unconditional)
         Assert.True(String.IsNullOrEmpty(lResult.Exception), lResult.Exception)
