@@ -167,8 +167,6 @@ Friend Module AccessSql
             If p >= 0 Then
                 ' A bound text value compares without case, as text does in Jet.
                 o.Add(New SqlToken("n"c, "(@p" & p & " COLLATE NOCASE)"))
-            ElseIf k.Kind = "p"c AndAlso k.Text = "&" Then
-                o.Add(New SqlToken("p"c, "||"))
             ElseIf k.IsWord("TRUE") AndAlso Not qualified Then
                 o.Add(New SqlToken("n"c, "-1"))
             ElseIf k.IsWord("FALSE") AndAlso Not qualified Then
