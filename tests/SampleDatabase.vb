@@ -1,3 +1,7 @@
+' The connector keeps process-wide state (the open GAXL_QUERIES table, caches, the saved config
+' file), as a host that runs one connector at a time may; so the tests run one after another.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Builds a fresh database from example/Sample.sql for each test and logs on to it through GAXL,
 ''' as the host program does.
