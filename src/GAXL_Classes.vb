@@ -395,35 +395,39 @@ Friend Class CHierValues
 
     m_Query.Parameters("P" & aCharId).Value = aNodeId
     Dim lRst As Microsoft.Office.Interop.Access.Dao.Recordset = m_Query.OpenRecordset
-    If lRst.EOF Then Return False
+    Try
+      If lRst.EOF Then Return False
 
-    While Not lRst.EOF
-      Dim lData As New CHryValue()
-      lData.ValueDesc = MyGlobals.NormalizeText(MyGlobals.GetString(lRst.Fields("descr")))
-      ' The leaf test here compares with -1 (Access True), while the top level compares with 1.
-      lData.IsLeaf = (MyGlobals.GetInt(lRst.Fields("IsLeaf")) = -1)
-      lData.HierLevel = aLevel
-      lData.Value = MyGlobals.NormalizeOutput(aParent,
-                                 MyGlobals.GetString(lRst.Fields("node_id")),
-                                 MyGlobals.GetString(lRst.Fields("char_id")),
-                                 MyGlobals.GetInt32(lRst.Fields("length")))
+      While Not lRst.EOF
+        Dim lData As New CHryValue()
+        lData.ValueDesc = MyGlobals.NormalizeText(MyGlobals.GetString(lRst.Fields("descr")))
+        ' The leaf test here compares with -1 (Access True), while the top level compares with 1.
+        lData.IsLeaf = (MyGlobals.GetInt(lRst.Fields("IsLeaf")) = -1)
+        lData.HierLevel = aLevel
+        lData.Value = MyGlobals.NormalizeOutput(aParent,
+                                   MyGlobals.GetString(lRst.Fields("node_id")),
+                                   MyGlobals.GetString(lRst.Fields("char_id")),
+                                   MyGlobals.GetInt32(lRst.Fields("length")))
 
-      lData.ParentCharId = aParentCharId
-      lData.NodeCharId = String.Empty
-      lData.CompoundChar = String.Empty
+        lData.ParentCharId = aParentCharId
+        lData.NodeCharId = String.Empty
+        lData.CompoundChar = String.Empty
 
-      m_Data.Add(lData)
+        m_Data.Add(lData)
 
-      If Not lData.IsLeaf Then
-        If Not ReadHierarchy(aParent, MyGlobals.GetString(lRst.Fields("node_id")), aCharId, aDB, aBindingArray, lData.HierLevel + 1, lData.Value) Then
-          ' A node flagged non-leaf that has no children becomes a leaf. Last() is that node
-          ' only because the empty recursion added nothing.
-          m_Data.Last().IsLeaf = True
+        If Not lData.IsLeaf Then
+          If Not ReadHierarchy(aParent, MyGlobals.GetString(lRst.Fields("node_id")), aCharId, aDB, aBindingArray, lData.HierLevel + 1, lData.Value) Then
+            ' A node flagged non-leaf that has no children becomes a leaf. Last() is that node
+            ' only because the empty recursion added nothing.
+            m_Data.Last().IsLeaf = True
+          End If
         End If
-      End If
 
-      lRst.MoveNext()
-    End While
+        lRst.MoveNext()
+      End While
+    Finally
+      lRst.Close()
+    End Try
 
     Return True
   End Function
