@@ -119,9 +119,8 @@ Friend Class CAttributeValue
         Else
           'take result of query (primary key from table)
           If aRS.Fields.Count > 1 Then
-            ' Convert.ToChar needs AlphaExit to hold exactly one character, otherwise it throws
-            ' and the exception is rethrown unchanged.
-            m_Value = NormalizeOutExit(aParent, GetString(aRS.Fields("Value")), Convert.ToChar(GetString(aRS.Fields("AlphaExit"))))
+            ' Only the first character of AlphaExit counts; an empty or null one means no exit.
+            m_Value = NormalizeOutExit(aParent, GetString(aRS.Fields("Value")), GetString(aRS.Fields("AlphaExit")).FirstOrDefault())
           Else
             m_Value = NormalizeText(GetString(aRS.Fields("Value")))
           End If

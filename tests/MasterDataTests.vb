@@ -70,10 +70,16 @@ Public Class MasterDataTests
 
     <Fact>
     Public Sub CharAttributeListAndAttributeValueReadTheAttributes()
-        Dim lConnector As ISAPConsConnector = SampleDatabase.LoggedOn()
+        Dim lPath As String = SampleDatabase.Build()
+        ' an attribute query that also returns the characteristic's AlphaExit, empty for BUNIT
+        SampleDatabase.Query(lPath, "INSERT INTO CharAttr VALUES ('BUNIT', 'ISO', 'Country code', -1);" &
+            "INSERT INTO MSysQueryDefs VALUES ('GAXL_ATTR_VAL_BUNIT_ISO', 'PARAMETERS [PBUNIT] Text(255), [PDIMEN] Text(255); " &
+            "SELECT Country AS [Value], GAXL_CHAR_DEF.AlphaExit FROM Bunit_T, GAXL_CHAR_DEF WHERE Bunit = [PBUNIT] AND Dimen = [PDIMEN] AND GAXL_CHAR_DEF.char_id = ""BUNIT"";', '2026-11-30 10:00:00')")
+        Dim lConnector As ISAPConsConnector = SampleDatabase.LoggedOn(lPath)
         ' a hidden attribute is not listed
         Assert.Equal({"SIGN"}, Ids(lConnector.CharAttributeList("CONS", "RITEM", {})))
         Assert.Equal("USD", lConnector.AttributeValue("CONS", "BUNIT", "CURRENCY", "C3000", Bind("DIMEN", "C1")))
+        Assert.Equal("DE", lConnector.AttributeValue("CONS", "BUNIT", "ISO", "C1000", Bind("DIMEN", "C1")))
         ' the input exit pads the item number to the stored form
         Assert.Equal("-", lConnector.AttributeValue("CONS", "RITEM", "SIGN", "40000", {}))
         Assert.Equal("Attribute COLOR is not valid", Assert.Throws(Of ApplicationException)(Function() lConnector.AttributeValue("CONS", "RITEM", "COLOR", "40000", {})).Message)
