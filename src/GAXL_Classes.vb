@@ -331,6 +331,9 @@ Friend Class CHierValues
         'Error_Handling: throw appropriate exception
         Throw New CSAPConsAccessException() With {.ErrorCode = 32763, .Parameter = aHierId}
       End If
+      ' RecordCount counts only the rows reached so far; after MoveLast it counts all top nodes.
+      lRst.MoveLast()
+      lRst.MoveFirst()
       While Not lRst.EOF
         Dim lData As New CHryValue()
         lData.ValueDesc = MyGlobals.NormalizeText(MyGlobals.GetString(lRst.Fields("descr")))

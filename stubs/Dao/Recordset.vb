@@ -20,6 +20,7 @@ Public Class Recordset
     Private ReadOnly m_Name As String
     Private ReadOnly m_Fields As Fields
     Private m_Pos As Integer
+    Private m_Seen As Integer
     Private m_Buffer As Object()
     Private m_Assigned As Boolean()
     Private m_Adding As Boolean
@@ -55,6 +56,7 @@ Public Class Recordset
     ' Moving discards a pending Edit/AddNew.
     Private Sub MoveTo(ByVal pos As Integer)
         m_Pos = pos
+        If pos < m_Data.Rows.Count Then m_Seen = Math.Max(m_Seen, pos + 1)
         m_Buffer = Nothing
     End Sub
 
@@ -96,11 +98,11 @@ Public Class Recordset
         MoveTo(m_Pos + 1)
     End Sub
 
-    ' The exact count for every type (all rows are read at open).
+    ' As in DAO: the exact count for a table; for a dynaset or snapshot the rows reached so far.
     Public ReadOnly Property RecordCount As Integer
         Get
             Check()
-            Return m_Data.Rows.Count
+            Return If(m_Type = RecordsetTypeEnum.dbOpenTable, m_Data.Rows.Count, m_Seen)
         End Get
     End Property
 
@@ -261,6 +263,7 @@ Public Class Recordset
         If m_Adding Then
             Dim atEnd As Boolean = m_Pos >= d.Rows.Count
             d.Rows.Add(row)
+            m_Seen += 1
             If atEnd Then m_Pos = d.Rows.Count
         Else
             d.Rows(m_Pos) = row
