@@ -33,6 +33,7 @@ Friend Class CCharAttributes
       Throw New NullReferenceException("Database connection is not available.")
     End If
 
+    Dim aQueryDef As QueryDef = Nothing
     Dim aRS As Recordset = Nothing
 
     Try
@@ -46,7 +47,7 @@ Friend Class CCharAttributes
 
       'open DAO querydef with sql statement
       'its exception if querydef does not exist or is serious error
-      Dim aQueryDef As QueryDef = OpenQuery("GAXL_CHAR_ATTRIBUTES", aDB)
+      aQueryDef = OpenQuery("GAXL_CHAR_ATTRIBUTES", aDB)
 
       'open DAO recordset (result) by DAO querydef
       aRS = DirectCast(aQueryDef, _QueryDef).OpenRecordset([Type].Missing, [Type].Missing, [Type].Missing)
@@ -90,6 +91,10 @@ Friend Class CCharAttributes
     Finally
       If aRS IsNot Nothing Then
         aRS.Close()
+      End If
+
+      If aQueryDef IsNot Nothing Then
+        aQueryDef.Close()
       End If
     End Try
   End Sub
