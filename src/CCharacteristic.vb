@@ -97,6 +97,9 @@ Friend Class CCharSets
             If GAXL.m_Logger.IsErrorEnabled Then GAXL.m_Logger.Error("Exception in method CCharSets.Load:", ex)
             Throw
         Finally
+            If Not oRS Is Nothing Then
+                oRS.Close()
+            End If
             If Not oQDef Is Nothing Then
                 oQDef.Close()
             End If
