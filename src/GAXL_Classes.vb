@@ -368,9 +368,9 @@ Friend Class CHierValues
       If GAXL.m_Logger.IsErrorEnabled Then GAXL.m_Logger.Error("Exception in method CHierValues.Load: ", lEx)
       Throw
     Finally
-      ' Only the top-level recordset and query are closed here.
       If lRst IsNot Nothing Then lRst.Close()
       If lQuery IsNot Nothing Then lQuery.Close()
+      If m_Query IsNot Nothing Then m_Query.Close()
     End Try
 
 
