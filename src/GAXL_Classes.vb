@@ -355,7 +355,7 @@ Friend Class CHierValues
         ' The subtree is read before MoveNext so that children follow their parent directly in
         ' m_Data.
         If Not lData.IsLeaf Then
-          ReadHierarchy(aParent, MyGlobals.NormalizeID(MyGlobals.GetString(lRst.Fields("node_id"))), aCharId, aDB, aBindingArray, lData.HierLevel + 1, lData.Value)
+          If Not ReadHierarchy(aParent, MyGlobals.NormalizeID(MyGlobals.GetString(lRst.Fields("node_id"))), aCharId, aDB, aBindingArray, lData.HierLevel + 1, lData.Value) Then lData.IsLeaf = True
         End If
 
         lRst.MoveNext()
