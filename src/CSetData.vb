@@ -1278,7 +1278,7 @@ Friend Class CSetData
                         Case Else
                             MyGlobals.SetDouble(xFilcRs.Fields(xKeyFigName), xData.Value)
                             For ii As Integer = 1 To xData.DecimalPlaces
-                                MyGlobals.SetDouble(xFilcRs.Fields(xKeyFigName), MyGlobals.GetInt64(xFilcRs.Fields(xKeyFigName)) / 10)
+                                MyGlobals.SetDouble(xFilcRs.Fields(xKeyFigName), MyGlobals.GetDouble(xFilcRs.Fields(xKeyFigName)) / 10)
                             Next
                     End Select
 
