@@ -1533,7 +1533,8 @@ Friend Class CSetData
             m_Query.Parameters("[P" & aCharId & "]").Value = aCharVal
             xRS = m_Query.OpenRecordset
 
-            If xRS.NoMatch Then
+            If xRS.EOF Then
+                xRS.Close()
                 Return MyGlobals.FlagCharType.Authorization
             ElseIf Not Convert.ToBoolean(xRS.Fields(0).Value) Then
                 xRS.Close()

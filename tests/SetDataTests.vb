@@ -96,6 +96,20 @@ Public Class SetDataTests
     End Sub
 
     <Fact>
+    Public Sub AnAuthorizationQueryWithoutRowsRejectsTheValue()
+        Dim lPath As String = SampleDatabase.Build()
+        ' the query returns a row only for a value the user may write
+        SampleDatabase.Query(lPath, "UPDATE GAXL_QUERIES SET sql = 'PARAMETERS [PRVERS] Text(255), [PUSER] Text(255); SELECT may_write FROM GAXL_AUTH " &
+                             "WHERE user = [PUSER] AND char_id = ""RVERS"" AND value_id = [PRVERS] AND may_write = True;' WHERE ID = 'GAXL_AUTH_VAL_WRITE_RVERS'")
+        Dim lClerk As ISAPConsConnector = SampleDatabase.LoggedOn(lPath, "CLERK", "clerk")
+        Dim lResult As CSetDataResult = lClerk.SetData("CONS", False, SignHandlingType.NORMAL, False, RevenueAndCost(),
+                                                       {Cell(0, 0, -150000), Cell(1, 0, 70000)}, UpdateModeType.Unconditional)
+        Assert.True(String.IsNullOrEmpty(lResult.Exception), lResult.Exception)
+        Assert.Equal({"0,0 You may not write 100", "0,1 You may not write 100"}, Messages(lResult))
+        Assert.Equal({-100000L, 60000L, -40000L}, Read(lClerk))
+    End Sub
+
+    <Fact>
     Public Sub OnlyUnconditionalUpdatesAreSupported()
         Dim lResult As CSetDataResult = SampleDatabase.LoggedOn().SetData("CONS", False, SignHandlingType.NORMAL, False, RevenueAndCost(),
                                                                           {Cell(0, 0, -150000)}, UpdateModeType.ReadFromDb)
