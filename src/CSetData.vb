@@ -224,6 +224,7 @@ Friend Class CSetData
                             Next
                         End If
                     Next
+                    m_Success = False
                     MyGlobals.ProfilePrint()
                     Exit Sub
                 End If

@@ -81,6 +81,7 @@ Public Class SetDataTests
         ' the clerk may read but not write version 100
         Dim lResult As CSetDataResult = lClerk.SetData("CONS", False, SignHandlingType.NORMAL, False, RevenueAndCost(),
                                                        {Cell(0, 0, -150000), Cell(1, 0, 70000)}, UpdateModeType.Unconditional)
+        Assert.Equal(SetDataResultType.Failure, lResult.SuccessFlag)
         Assert.Equal({"0,0 You may not write 100", "0,1 You may not write 100"}, Messages(lResult))
         Assert.Equal({-100000L, 60000L, -40000L}, Read(lClerk))
 
