@@ -120,9 +120,9 @@ Friend Class CUpdateable
                 If lFlag <> StrUtils.FlagCharType.Ok Then
                     'we found a fixed character which is not updateable -> return all Ignore for those cells, but instead the non updateable error
                     For lX As Integer = 0 To lX_Dim(0).Count - 1 'header
-                        If lX_Dim(0)(lX).FlagChar <> StrUtils.FlagCharType.Ok Then
+                        If lX_Dim(0)(lX).FlagChar = StrUtils.FlagCharType.Ok Then
                             For lY As Integer = 0 To lY_Dim(0).Count - 1 'header
-                                If lY_Dim(0)(lY).FlagChar <> StrUtils.FlagCharType.Ok Then
+                                If lY_Dim(0)(lY).FlagChar = StrUtils.FlagCharType.Ok Then
                                     m_Result.Messages.Add(New SAPConsBase.CMessageInfo() With {.Row = lX, .Column = lY, _
                                                                                                .Message = m_Parent.R3Message("ZC" & CInt(lFlag), curCharVal.ValueId), _
                                                                                                .MessageType = SAPConsBase.MessageType.Error})

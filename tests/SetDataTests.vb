@@ -146,6 +146,11 @@ Public Class SetDataTests
                       "1,2 The item is a sum item and is computed"}, Messages(lResult))
         ' nothing is written
         Assert.Equal(0L, SampleDatabase.Query(lPath, "SELECT Count(*) FROM FILC_DB WHERE HW = 0"))
+
+        ' a set as fixed value: no cell can be written
+        lResult = lConnector.Updateable("CONS", Vectors(SampleDatabase.Vector(DirectionType.None, "BUNIT", "EUROPE"), SampleDatabase.Vector(DirectionType.X, "RVERS", "100"),
+            SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "50000")))
+        Assert.Equal({"0,0 EUROPE is a set and cannot be written", "0,1 EUROPE is a set and cannot be written"}, Messages(lResult))
     End Sub
 
 End Class
