@@ -214,8 +214,8 @@ Friend Class CSetData
                             For iDataRowInner As Integer = 0 To xYDim(0).Count - 1
                                 If xYDim(0)(iDataRowInner).FlagChar = MyGlobals.FlagCharType.Ok Then
                                     m_Result.Messages.Add(New CMessageInfo With { _
-                                        .Row = iDataRowOuter, _
-                                        .Column = iDataRowInner, _
+                                        .Row = iDataRowInner, _
+                                        .Column = iDataRowOuter, _
                                         .Message = m_Parent.R3Message("ZC" & xResult, xPartnerCharVal.ValueId), _
                                         .MessageType = MessageType.Error _
                                     })
@@ -1203,15 +1203,15 @@ Friend Class CSetData
             Dim x As Integer
             Dim y As Integer
             For Each xData As CDataInstance In aData
-                ' Column indexes the X dimension and Row indexes the Y dimension. The messages put
-                ' the X index into Row and the Y index into Column, as in Load.
+                ' Column indexes the X dimension and Row indexes the Y dimension, in the messages
+                ' too.
                 x = xData.Column
                 y = xData.Row
 
                 If aXDim(0)(x).FlagChar <> MyGlobals.FlagCharType.Ok AndAlso aXDim(0)(x).FlagChar <> MyGlobals.FlagCharType.Ignore Then
                     m_Result.Messages.Add(New CMessageInfo With { _
-                        .Row = x, _
-                        .Column = y, _
+                        .Row = y, _
+                        .Column = x, _
                         .Message = m_Parent.R3Message("ZC" & aXDim(0)(x).FlagChar, aXDim(0)(x).ValueId), _
                         .MessageType = MessageType.Error _
                     })
@@ -1219,8 +1219,8 @@ Friend Class CSetData
 
                 If aYDim(0)(y).FlagChar <> MyGlobals.FlagCharType.Ok AndAlso aYDim(0)(y).FlagChar <> MyGlobals.FlagCharType.Ignore Then
                     m_Result.Messages.Add(New CMessageInfo With { _
-                        .Row = x, _
-                        .Column = y, _
+                        .Row = y, _
+                        .Column = x, _
                         .Message = m_Parent.R3Message("ZC" & aYDim(0)(y).FlagChar, aYDim(0)(y).ValueId), _
                         .MessageType = MessageType.Error _
                     })

@@ -123,7 +123,7 @@ Friend Class CUpdateable
                         If lX_Dim(0)(lX).FlagChar = StrUtils.FlagCharType.Ok Then
                             For lY As Integer = 0 To lY_Dim(0).Count - 1 'header
                                 If lY_Dim(0)(lY).FlagChar = StrUtils.FlagCharType.Ok Then
-                                    m_Result.Messages.Add(New SAPConsBase.CMessageInfo() With {.Row = lX, .Column = lY, _
+                                    m_Result.Messages.Add(New SAPConsBase.CMessageInfo() With {.Row = lY, .Column = lX, _
                                                                                                .Message = m_Parent.R3Message("ZC" & CInt(lFlag), curCharVal.ValueId), _
                                                                                                .MessageType = SAPConsBase.MessageType.Error})
                                 End If
@@ -446,12 +446,12 @@ Friend Class CUpdateable
             'write data
             For lIX As Integer = 0 To aXDim(0).Count - 1
                 ' An X header flagged Ignore produces neither a row nor a message. Any other
-                ' non-Ok flag gives an error for every column of that row.
+                ' non-Ok flag gives an error for every row of that column.
                 If aXDim(0)(lIX).FlagChar <> StrUtils.FlagCharType.Ok Then
                     'for all others maybe some error message is written
                     If aXDim(0)(lIX).FlagChar <> StrUtils.FlagCharType.Ignore Then
                         For lIY As Integer = 0 To aYDim(0).Count - 1
-                            m_Result.Messages.Add(New SAPConsBase.CMessageInfo() With {.Row = lIX, .Column = lIY, _
+                            m_Result.Messages.Add(New SAPConsBase.CMessageInfo() With {.Row = lIY, .Column = lIX, _
                                                                                        .Message = m_Parent.R3Message("ZC" & CInt(aXDim(0)(lIX).FlagChar), aXDim(0)(lIX).ValueId), _
                                                                                        .MessageType = SAPConsBase.MessageType.Error})
                         Next
@@ -462,7 +462,7 @@ Friend Class CUpdateable
                             'for all others some error message is written
                             If aYDim(0)(lIY).FlagChar <> StrUtils.FlagCharType.Ok Then
                                 MessageAppend(lIX & " " & lIY, "ZC" & CInt(aYDim(0)(lIY).FlagChar), aYDim(0)(lIY).ValueId)
-                                m_Result.Messages.Add(New SAPConsBase.CMessageInfo() With {.Row = lIX, .Column = lIY, _
+                                m_Result.Messages.Add(New SAPConsBase.CMessageInfo() With {.Row = lIY, .Column = lIX, _
                                                                                            .Message = m_Parent.R3Message("ZC" & CInt(aYDim(0)(lIY).FlagChar), aYDim(0)(lIY).ValueId), _
                                                                                            .MessageType = SAPConsBase.MessageType.Error})
                             End If

@@ -82,7 +82,7 @@ Public Class SetDataTests
         Dim lResult As CSetDataResult = lClerk.SetData("CONS", False, SignHandlingType.NORMAL, False, RevenueAndCost(),
                                                        {Cell(0, 0, -150000), Cell(1, 0, 70000)}, UpdateModeType.Unconditional)
         Assert.Equal(SetDataResultType.Failure, lResult.SuccessFlag)
-        Assert.Equal({"0,0 You may not write 100", "0,1 You may not write 100"}, Messages(lResult))
+        Assert.Equal({"0,0 You may not write 100", "1,0 You may not write 100"}, Messages(lResult))
         Assert.Equal({-100000L, 60000L, -40000L}, Read(lClerk))
 
         ' a set, a unit of another dimension and a sum item are not written; the other cell is
@@ -91,7 +91,7 @@ Public Class SetDataTests
             SampleDatabase.Vector(DirectionType.X, "BUNIT", "C1000"), SampleDatabase.Vector(DirectionType.X, "BUNIT", "EUROPE"), SampleDatabase.Vector(DirectionType.X, "BUNIT", "M1000"),
             SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "90000")),
             {Cell(0, 0, -150000), Cell(0, 1, 1), Cell(0, 2, 2), Cell(1, 0, 3)}, UpdateModeType.Unconditional)
-        Assert.Equal({"1,0 EUROPE is a set and cannot be written", "0,2 The consolidation unit does not belong to the dimension",
+        Assert.Equal({"0,1 EUROPE is a set and cannot be written", "0,2 The consolidation unit does not belong to the dimension",
                       "1,0 The item is a sum item and is computed"}, Messages(lResult))
         Assert.Equal({-150000L, 60000L, -90000L}, Read(lAdmin))
     End Sub
@@ -106,7 +106,7 @@ Public Class SetDataTests
         Dim lResult As CSetDataResult = lClerk.SetData("CONS", False, SignHandlingType.NORMAL, False, RevenueAndCost(),
                                                        {Cell(0, 0, -150000), Cell(1, 0, 70000)}, UpdateModeType.Unconditional)
         Assert.True(String.IsNullOrEmpty(lResult.Exception), lResult.Exception)
-        Assert.Equal({"0,0 You may not write 100", "0,1 You may not write 100"}, Messages(lResult))
+        Assert.Equal({"0,0 You may not write 100", "1,0 You may not write 100"}, Messages(lResult))
         Assert.Equal({-100000L, 60000L, -40000L}, Read(lClerk))
     End Sub
 
@@ -141,7 +141,7 @@ Public Class SetDataTests
             SampleDatabase.Vector(DirectionType.X, "BUNIT", "C1000"), SampleDatabase.Vector(DirectionType.X, "BUNIT", "EUROPE"), SampleDatabase.Vector(DirectionType.X, "BUNIT", "M1000"),
             SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "90000")))
         Assert.Equal(SetDataResultType.Success, lResult.SuccessFlag)
-        Assert.Equal({"1,0 EUROPE is a set and cannot be written", "1,1 EUROPE is a set and cannot be written",
+        Assert.Equal({"0,1 EUROPE is a set and cannot be written", "1,1 EUROPE is a set and cannot be written",
                       "1,0 The item is a sum item and is computed", "0,2 The consolidation unit does not belong to the dimension",
                       "1,2 The item is a sum item and is computed"}, Messages(lResult))
         ' nothing is written
@@ -150,7 +150,7 @@ Public Class SetDataTests
         ' a set as fixed value: no cell can be written
         lResult = lConnector.Updateable("CONS", Vectors(SampleDatabase.Vector(DirectionType.None, "BUNIT", "EUROPE"), SampleDatabase.Vector(DirectionType.X, "RVERS", "100"),
             SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "50000")))
-        Assert.Equal({"0,0 EUROPE is a set and cannot be written", "0,1 EUROPE is a set and cannot be written"}, Messages(lResult))
+        Assert.Equal({"0,0 EUROPE is a set and cannot be written", "1,0 EUROPE is a set and cannot be written"}, Messages(lResult))
     End Sub
 
 End Class
