@@ -460,8 +460,7 @@ Friend Class CUpdateable
                     For lIY As Integer = 0 To aYDim(0).Count - 1
                         If aYDim(0)(lIY).FlagChar <> StrUtils.FlagCharType.Ok Then
                             'for all others some error message is written
-                            If aYDim(0)(lIY).FlagChar <> StrUtils.FlagCharType.Ok Then
-                                MessageAppend(lIX & " " & lIY, "ZC" & CInt(aYDim(0)(lIY).FlagChar), aYDim(0)(lIY).ValueId)
+                            If aYDim(0)(lIY).FlagChar <> StrUtils.FlagCharType.Ignore Then
                                 m_Result.Messages.Add(New SAPConsBase.CMessageInfo() With {.Row = lIY, .Column = lIX, _
                                                                                            .Message = m_Parent.R3Message("ZC" & CInt(aYDim(0)(lIY).FlagChar), aYDim(0)(lIY).ValueId), _
                                                                                            .MessageType = SAPConsBase.MessageType.Error})

@@ -151,6 +151,13 @@ Public Class SetDataTests
         lResult = lConnector.Updateable("CONS", Vectors(SampleDatabase.Vector(DirectionType.None, "BUNIT", "EUROPE"), SampleDatabase.Vector(DirectionType.X, "RVERS", "100"),
             SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "50000")))
         Assert.Equal({"0,0 EUROPE is a set and cannot be written", "1,0 EUROPE is a set and cannot be written"}, Messages(lResult))
+
+        ' a set and an ignored unit on Y: one message for each cell of the set, none for the ignored unit
+        Dim lIgnored As CVector = SampleDatabase.Vector(DirectionType.Y, "BUNIT", "C2000")
+        lIgnored.CanIgnore = True
+        lResult = lConnector.Updateable("CONS", Vectors(SampleDatabase.Vector(DirectionType.None, "RITEM", "40000"), SampleDatabase.Vector(DirectionType.X, "RVERS", "100"),
+            SampleDatabase.Vector(DirectionType.Y, "BUNIT", "EUROPE"), lIgnored))
+        Assert.Equal({"0,0 EUROPE is a set and cannot be written"}, Messages(lResult))
     End Sub
 
 End Class
