@@ -4,7 +4,7 @@ Imports SAPConsBase
 
 ''' <summary>
 ''' One instance serves repeated Load calls. Result holds the messages of the last call, and Check
-''' keeps its authorization query and set recordset per char id across calls.
+''' keeps its authorization query and set recordset per char id across calls on one database.
 ''' </summary>
 Friend Class CSetData
 
@@ -101,10 +101,13 @@ Friend Class CSetData
                         "*******************************************************************************")
             End If
 
-            ' The database is replaced only when a different one is passed; the per char id caches
-            ' of Check are kept either way.
+            ' The database is replaced only when a different one is passed, and then the per char
+            ' id caches of Check are dropped.
             If m_DB Is Nothing OrElse Not Object.Equals(m_DB, aDB) Then
                 m_DB = aDB
+                m_CharIdSet = String.Empty
+                m_CharIdAuth = String.Empty
+                m_RSSet = Nothing
             End If
 
             ' Exception, success flag and messages are reset so that Result reflects only this

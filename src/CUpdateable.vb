@@ -47,6 +47,8 @@ Friend Class CUpdateable
 
             If m_DB Is Nothing OrElse Not m_DB.Equals(aDB) Then
                 m_DB = aDB
+                m_CharIdSet = String.Empty
+                m_RSSet = Nothing
             End If
 
             ' The result and success flag are reset on every call, so a reused instance

@@ -111,6 +111,24 @@ Public Class SetDataTests
     End Sub
 
     <Fact>
+    Public Sub ALogonToAnotherDatabaseChecksAgainstThatDatabase()
+        Dim lConnector As ISAPConsConnector = SampleDatabase.LoggedOn()
+        ' the version (SetData) and the unit (Updateable) are checked last here and first after the logon
+        Assert.Empty(lConnector.SetData("CONS", False, SignHandlingType.NORMAL, False, RevenueAndCost(), {Cell(0, 0, -150000)}, UpdateModeType.Unconditional).Messages)
+        Assert.Empty(lConnector.Updateable("CONS", Vectors(SampleDatabase.Vector(DirectionType.X, "RVERS", "100"),
+            SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000"), SampleDatabase.Vector(DirectionType.None, "BUNIT", "C1000"))).Messages)
+        Assert.True(lConnector.Logon(SampleDatabase.LogonData(SampleDatabase.Build())))
+        Dim lResult As CSetDataResult = lConnector.SetData("CONS", False, SignHandlingType.NORMAL, False, Vectors(SampleDatabase.Vector(DirectionType.X, "RVERS", "100"),
+            SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000"), SampleDatabase.Vector(DirectionType.None, "BUNIT", "EUROPE")), {Cell(0, 0, -150000)}, UpdateModeType.Unconditional)
+        Assert.True(String.IsNullOrEmpty(lResult.Exception), lResult.Exception)
+        Assert.Equal({"0,0 EUROPE is a set and cannot be written"}, Messages(lResult))
+        lResult = lConnector.Updateable("CONS", Vectors(SampleDatabase.Vector(DirectionType.None, "RVERS", "100"),
+            SampleDatabase.Vector(DirectionType.X, "BUNIT", "EUROPE"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000")))
+        Assert.True(String.IsNullOrEmpty(lResult.Exception), lResult.Exception)
+        Assert.Equal({"0,0 EUROPE is a set and cannot be written"}, Messages(lResult))
+    End Sub
+
+    <Fact>
     Public Sub OnlyUnconditionalUpdatesAreSupported()
         Dim lResult As CSetDataResult = SampleDatabase.LoggedOn().SetData("CONS", False, SignHandlingType.NORMAL, False, RevenueAndCost(),
                                                                           {Cell(0, 0, -150000)}, UpdateModeType.ReadFromDb)
