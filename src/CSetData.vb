@@ -59,6 +59,7 @@ Friend Class CSetData
         If aUpdateMode <> UpdateModeType.Unconditional Then
             ' Only Unconditional is supported; any other mode fails before the database is
             ' touched.
+            m_Result.Clear()
             m_Result.Exception = m_Parent.R3Message("OU3", m_Parent.R3Message("UM3"))
             m_Success = False
             Exit Sub
