@@ -797,6 +797,7 @@ Friend Class CSetData
                     End Try
                     xSum.MoveNext()
                 Loop
+                xSum.Close()
             End If
 
             Dim xQuery As Microsoft.Office.Interop.Access.Dao.QueryDef = MyGlobals.OpenQuery("GAXL_UPDATE_COPY", m_DB)
@@ -912,6 +913,7 @@ Friend Class CSetData
                 End Try
                 xDYNPRORSAccess.MoveNext()
             Loop
+            xDYNPRORSAccess.Close()
         End If
     End Sub
 
@@ -1561,6 +1563,7 @@ Friend Class CSetData
         ' GAXL_EXPAND_<char id> is opened as a snapshot once per run of the same char id and
         ' searched with FindFirst. If it cannot be opened, no value counts as a set.
         If String.Compare(m_CharIdSet, aCharId, StringComparison.InvariantCulture) <> 0 Then
+            If m_RSSet IsNot Nothing Then m_RSSet.Close()
             Try
                 Dim xQuery As Microsoft.Office.Interop.Access.Dao.QueryDef = MyGlobals.OpenQuery("GAXL_EXPAND_" & aCharId, m_DB)
                 If xQuery Is Nothing Then

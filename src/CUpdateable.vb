@@ -401,6 +401,7 @@ Friend Class CUpdateable
             End Try
             lRS.MoveNext()
         End While
+        lRS.Close()
     End Sub
 
     Private Sub CheckData()
@@ -627,6 +628,7 @@ Friend Class CUpdateable
         ' characteristic has no GAXL_EXPAND_ query, or it cannot be opened, every value of
         ' that characteristic passes as Ok.
         If String.Compare(m_CharIdSet, aCharId, StringComparison.InvariantCulture) <> 0 Then
+            If m_RSSet IsNot Nothing Then m_RSSet.Close()
             Try
                 m_RSSet = MyGlobals.OpenQuery("GAXL_EXPAND_" & aCharId, m_DB).OpenRecordset(Access.Dao.RecordsetTypeEnum.dbOpenSnapshot)
             Catch e As Exception
