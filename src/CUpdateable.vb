@@ -372,10 +372,11 @@ Friend Class CUpdateable
 
         ' Every row of GAXL_GENERATE_TODO is fed as parameters into the numbered
         ' GAXL_GENERATE_ queries. The chain stops at the first missing or failing query, and a
-        ' failure here does not mark the result as failed. lNo is not reset between rows.
+        ' failure here does not mark the result as failed.
         While Not lRS.EOF
             m_Parent.BeginTrans()
             Try
+                lNo = 0
                 While True
                     Try
                         lQuery = MyGlobals.OpenQuery("GAXL_GENERATE_" & lNo, m_DB)

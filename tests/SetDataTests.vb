@@ -152,6 +152,17 @@ Public Class SetDataTests
     End Sub
 
     <Fact>
+    Public Sub UpdateableGeneratesTheNetIncomeRowOfEverySlice()
+        Dim lPath As String = SampleDatabase.Build()
+        ' the second quarter has no net income rows for these units
+        SampleDatabase.LoggedOn(lPath).Updateable("CONS", New List(Of CVector) From {
+            SampleDatabase.Vector(DirectionType.None, "DIMEN", "C1"), SampleDatabase.Vector(DirectionType.None, "RYEAR", "2026"),
+            SampleDatabase.Vector(DirectionType.None, "PERID", "Q2"), SampleDatabase.Vector(DirectionType.None, "KEYFIG", "HW"), SampleDatabase.Vector(DirectionType.None, "RVERS", "100"),
+            SampleDatabase.Vector(DirectionType.X, "BUNIT", "C2000"), SampleDatabase.Vector(DirectionType.X, "BUNIT", "C3000"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000")})
+        Assert.Equal(2L, CLng(SampleDatabase.Query(lPath, "SELECT Count(*) FROM FILC_DB WHERE Perid = '006' AND Bunit IN ('C2000', 'C3000') AND Item = '0000090000'")))
+    End Sub
+
+    <Fact>
     Public Sub UpdateableReportsTheCellsThatCannotBeWritten()
         Dim lPath As String = SampleDatabase.Build()
         Dim lConnector As ISAPConsConnector = SampleDatabase.LoggedOn(lPath)
