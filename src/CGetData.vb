@@ -1831,8 +1831,13 @@ Friend Class CGetData
                     ' A member that is itself a set is expanded into the same CharVal, so nested
                     ' sets end up flattened.
                     If CBool(Me.m_LastRS.Fields("IsSet").Value) Then
-                        Me.GetImplicitSet(aCharVal, MyGlobals.GetString(Me.m_LastRS.Fields("value_id")), aRes _
+                        ' The nested call searches a clone, so this loop's current row stays put.
+                        Dim lRS As Access.Dao.Recordset = Me.m_LastRS
+                        Me.m_LastRS = lRS.Clone()
+                        Me.GetImplicitSet(aCharVal, MyGlobals.GetString(lRS.Fields("value_id")), aRes _
                                           , aBindings, aStops)
+                        Me.m_LastRS.Close()
+                        Me.m_LastRS = lRS
                     Else
                         aCharVal.AddSetItem(aRes.CreateCharVal(aCharVal.CharId, MyGlobals.GetString(Me.m_LastRS.Fields("value_id")), MyGlobals.SetType.None, aCharVal.IsNode, aCharVal.HierarchyId _
                                         , aCharVal.ParentCharId, False))

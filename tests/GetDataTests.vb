@@ -84,4 +84,17 @@ Public Class GetDataTests
         Assert.Equal("Characteristic Version cannot be summed", lConnector.GetData("CONS", SignHandlingType.NORMAL, True, lNoVersion).Exception)
     End Sub
 
+    <Fact>
+    Public Sub ANodeCountsTheMembersOfAllItsNodes()
+        Dim lPath As String = SampleDatabase.Build()
+        ' GROUP holds the nodes EUROPE (C1000, C2000) and AMERICAS (C3000)
+        SampleDatabase.Query(lPath, "UPDATE HierNode SET parent_id = 'AMERICAS', depth = 2 WHERE node_id = 'C3000'; " &
+            "INSERT INTO HierNode VALUES ('BUNIT', 'GROUP', 'AMERICAS', 'Americas', 0, 1);")
+        Dim lNode As CVector = SampleDatabase.Vector(DirectionType.X, "BUNIT", "GROUP")
+        lNode.IsNode = True
+        lNode.HierId = "H1"
+        Assert.Equal({"0,0=250.75 EUR"}, Cells(SampleDatabase.LoggedOn(lPath).GetData("CONS", SignHandlingType.NORMAL, True, Vectors(
+            SampleDatabase.Vector(DirectionType.None, "KEYFIG", "HW"), lNode, SampleDatabase.Vector(DirectionType.Y, "RITEM", "20000")))))
+    End Sub
+
 End Class
