@@ -13,7 +13,8 @@ Friend Class CGetData
     Private m_Exception As String
     ''' <summary>
     ''' m_LastId and m_LastRS cache the most recently opened per-characteristic recordset between
-    ''' calls; it is reused while the CharId repeats.
+    ''' calls; it is reused while the key repeats, the CharId in GetImplicitSet and the query name in
+    ''' GetPattern.
     ''' </summary>
     Private m_LastId As String = String.Empty
     Private m_LastRS As Access.Dao.Recordset = Nothing
@@ -1714,11 +1715,14 @@ Friend Class CGetData
         End If
 
         ' initate loop, restrict value list to an ancestor
-        If String.Compare(aCharVal.CharId, Me.m_LastId, StringComparison.InvariantCulture) <> 0 Then
+        If String.Compare("GAXL_CHAR_VAL_" + aCharVal.CharId, Me.m_LastId, StringComparison.InvariantCulture) <> 0 Then
 
             ' if not initiated, open recordset
+            If Not Me.m_LastRS Is Nothing Then
+                Me.m_LastRS.Close()
+            End If
             Me.m_LastRS = Me.m_DB.OpenRecordset("GAXL_CHAR_VAL_" + aCharVal.CharId)
-            Me.m_LastId = aCharVal.CharId
+            Me.m_LastId = "GAXL_CHAR_VAL_" + aCharVal.CharId
         End If
 
         ' loop over all set values

@@ -85,6 +85,17 @@ Public Class GetDataTests
     End Sub
 
     <Fact>
+    Public Sub PatternsAndSetsOfOneCharacteristicExpandTheirOwnMembers()
+        Dim lConnector As ISAPConsConnector = SampleDatabase.LoggedOn()
+        ' *9* matches net income, which is in no set
+        Dim lSet As CVector = SampleDatabase.Vector(DirectionType.Y, "RITEM", "PL")
+        Dim lPattern As CVector = SampleDatabase.Vector(DirectionType.Y, "RITEM", "*9*")
+        Dim lAxes As CVector() = {SampleDatabase.Vector(DirectionType.None, "KEYFIG", "HW"), SampleDatabase.Vector(DirectionType.X, "BUNIT", "C1000")}
+        Assert.Equal({"0,0=400 EUR", "1,0=-400 EUR"}, Cells(lConnector.GetData("CONS", SignHandlingType.NORMAL, True, Vectors(lAxes.Concat({lSet, lPattern}).ToArray()))))
+        Assert.Equal({"0,0=-400 EUR", "1,0=400 EUR"}, Cells(lConnector.GetData("CONS", SignHandlingType.NORMAL, True, Vectors(lAxes.Concat({lPattern, lSet}).ToArray()))))
+    End Sub
+
+    <Fact>
     Public Sub ANodeCountsTheMembersOfAllItsNodes()
         Dim lPath As String = SampleDatabase.Build()
         ' GROUP holds the nodes EUROPE (C1000, C2000) and AMERICAS (C3000)
