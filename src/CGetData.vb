@@ -1791,6 +1791,8 @@ Friend Class CGetData
                 ' being replaced.
                 If Not Me.m_LastRS Is Nothing Then
                     Me.m_LastRS.Close()
+                    Me.m_LastRS = Nothing
+                    Me.m_LastId = String.Empty
                 End If
 
                 Me.m_Query = MyGlobals.OpenQuery("GAXL_EXPAND_" + aCharVal.CharId, Me.m_DB)
@@ -1802,7 +1804,7 @@ Friend Class CGetData
                 If lIsDynamic Then
                     ' A parameter without a binding means the set depends on a value not known
                     ' yet. The CharVal is marked ImplicitDynamic and no recordset is opened.
-                    ' m_LastId is left unchanged, so the next call binds again.
+                    ' m_LastId is left empty, so the next call binds again.
                     aCharVal.IsSet = MyGlobals.SetType.ImplicitDynamic
                     lRes = False
                     Return lRes

@@ -108,4 +108,23 @@ Public Class GetDataTests
             SampleDatabase.Vector(DirectionType.None, "KEYFIG", "HW"), lNode, SampleDatabase.Vector(DirectionType.Y, "RITEM", "20000")))))
     End Sub
 
+    <Fact>
+    Public Sub AnExpansionThatWaitsForABindingLeavesTheNextRequestWhole()
+        Dim lPath As String = SampleDatabase.Build()
+        ' partner units come in sets of the dimension's units
+        SampleDatabase.Query(lPath, "UPDATE GAXL_CHAR_DEF SET IsSet = -1 WHERE char_id = 'PBUNIT'; INSERT INTO MSysQueryDefs VALUES ('GAXL_EXPAND_PBUNIT', " &
+            "'PARAMETERS [PDIMEN] Text(255); SELECT CharSetVal.set_id, CharSetVal.value_id, False AS IsSet FROM CharSetVal, Bunit_T " &
+            "WHERE CharSetVal.char_id = ""BUNIT"" AND Bunit_T.Bunit = CharSetVal.value_id AND Bunit_T.Dimen = [PDIMEN];', '2026-11-30 10:00:00');")
+        Dim lConnector As ISAPConsConnector = SampleDatabase.LoggedOn(lPath)
+        ' the partner's expansion waits for one of two dimensions
+        lConnector.GetData("CONS", SignHandlingType.NORMAL, True, New List(Of CVector) From {
+            SampleDatabase.Vector(DirectionType.None, "RVERS", "100"), SampleDatabase.Vector(DirectionType.None, "RYEAR", "2026"),
+            SampleDatabase.Vector(DirectionType.None, "PERID", "Q1"), SampleDatabase.Vector(DirectionType.None, "KEYFIG", "HW"),
+            SampleDatabase.Vector(DirectionType.None, "PBUNIT", "NNNN"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000"),
+            SampleDatabase.Vector(DirectionType.X, "DIMEN", "C1"), SampleDatabase.Vector(DirectionType.X, "DIMEN", "C2")})
+        Assert.Equal({"0,0=-1000 EUR"}, Cells(lConnector.GetData("CONS", SignHandlingType.NORMAL, True, Vectors(
+            SampleDatabase.Vector(DirectionType.None, "KEYFIG", "HW"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000"),
+            SampleDatabase.Vector(DirectionType.X, "BUNIT", "C1000")))))
+    End Sub
+
 End Class
