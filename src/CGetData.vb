@@ -1904,10 +1904,11 @@ Friend Class CGetData
                 If Not lBind Is Nothing Then
                     lPara.Value = lBind.ValueId
                 Else
-                    aCharId = lParaName.Substring(2)
+                    aCharId = lParaName.Substring(2, lParaName.Length - 3)
 
-                    ' A characteristic already in aStops ends the loop without setting aDynamic.
+                    ' A characteristic already in aStops ends the loop; the set is dynamic all the same.
                     If aStops.Contains(aCharId) Then
+                        aDynamic = True
                         Exit For
                     End If
 
@@ -1979,11 +1980,12 @@ Friend Class CGetData
                         If Not lBind Is Nothing Then
                             lPara.Value = lBind.ValueId
                         Else
-                            lCharacteristic = lPara.Name.Substring(2)
+                            lCharacteristic = lParaName.Substring(2, lParaName.Length - 3)
 
                             If aStops.Contains(lCharacteristic) Then
-                                ' Leaving here still runs the Finally block, which closes the
-                                ' query.
+                                ' The set is dynamic all the same. Leaving here still runs the
+                                ' Finally block, which closes the query.
+                                aCharVal.IsSet = MyGlobals.SetType.Dynamic
                                 Exit Sub
                             End If
 

@@ -109,6 +109,20 @@ Public Class GetDataTests
     End Sub
 
     <Fact>
+    Public Sub SetsThatDependOnTheDimensionAreExpandedPerDimension()
+        ' revenue of the named sets GERMANY in dimension C1 and ALL in C2 (GAXL_SET_VAL_BUNIT binds the dimension)
+        Dim lGermany As CVector = SampleDatabase.Vector(DirectionType.X, "BUNIT", "GERMANY")
+        lGermany.IsSet = True
+        Dim lAll As CVector = SampleDatabase.Vector(DirectionType.X, "BUNIT", "ALL")
+        lAll.IsSet = True
+        Assert.Equal({"0,0=-1300 EUR", "0,1=-1300 EUR"}, Cells(SampleDatabase.LoggedOn().GetData("CONS", SignHandlingType.NORMAL, True, New List(Of CVector) From {
+            SampleDatabase.Vector(DirectionType.None, "RVERS", "100"), SampleDatabase.Vector(DirectionType.None, "RYEAR", "2026"),
+            SampleDatabase.Vector(DirectionType.None, "PERID", "Q1"), SampleDatabase.Vector(DirectionType.None, "KEYFIG", "HW"),
+            SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000"),
+            SampleDatabase.Vector(DirectionType.X, "DIMEN", "C1"), SampleDatabase.Vector(DirectionType.X, "DIMEN", "C2"), lGermany, lAll})))
+    End Sub
+
+    <Fact>
     Public Sub AnExpansionThatWaitsForABindingLeavesTheNextRequestWhole()
         Dim lPath As String = SampleDatabase.Build()
         ' partner units come in sets of the dimension's units
