@@ -1518,8 +1518,8 @@ Friend Class CGetData
                         lRes2 = 0
 
                         For Each lDummy As CharVal In aKeyfig.SetItems
-                            If Not MyGlobals.IsDBNull(aRS.Fields(aKeyfig.ValueId)) Then
-                                lRes1 = MyGlobals.GetDouble(aRS.Fields(aKeyfig.ValueId))
+                            If Not MyGlobals.IsDBNull(aRS.Fields(lDummy.ValueId)) Then
+                                lRes1 = MyGlobals.GetDouble(aRS.Fields(lDummy.ValueId))
                                 lRes2 = lRes2 + lRes1
                             End If
                         Next

@@ -85,6 +85,13 @@ Public Class GetDataTests
     End Sub
 
     <Fact>
+    Public Sub AKeyFigurePatternReadsItsKeyFigures()
+        Assert.Equal({"0,0=120.5 EUR"}, Cells(SampleDatabase.LoggedOn().GetData("CONS", SignHandlingType.NORMAL, True, Vectors(
+            SampleDatabase.Vector(DirectionType.None, "BUNIT", "C1000"), SampleDatabase.Vector(DirectionType.X, "KEYFIG", "H*"),
+            SampleDatabase.Vector(DirectionType.Y, "RITEM", "20000")))))
+    End Sub
+
+    <Fact>
     Public Sub PatternsAndSetsOfOneCharacteristicExpandTheirOwnMembers()
         Dim lConnector As ISAPConsConnector = SampleDatabase.LoggedOn()
         ' *9* matches net income, which is in no set
