@@ -409,7 +409,7 @@ Friend Class CGetData
 
                         ' The first vector of a fixed characteristic creates its value. Later
                         ' vectors for the same characteristic are only checked against it and fail
-                        ' with 32757.
+                        ' with 32757 when their value differs.
                         If aFixed(lFixedIdx) Is Nothing Then
                             ' check the ValueId whether correct pattern
                             If MyGlobals.IsPattern(lVector.ValueId) Then
@@ -447,11 +447,11 @@ Friend Class CGetData
                             ' fixed list of value
                             lChar = aFixed(lFixedIdx)
 
-                            If MyGlobals.IsPattern(lVector.CompoundChar) Then
-                                If Not lChar.ValueId Like lVector.CompoundChar Then
+                            If MyGlobals.IsPattern(lVector.ValueId) Then
+                                If Not lChar.ValueId Like lVector.ValueId Then
                                     Throw New CSAPConsAccessException() With {.ErrorCode = 32757}
                                 End If
-                            ElseIf String.Compare(lVector.CompoundChar, lChar.ValueId, StringComparison.InvariantCulture) <> 0 Then
+                            ElseIf String.Compare(lVector.ValueId, lChar.ValueId, StringComparison.InvariantCulture) <> 0 Then
                                 Throw New CSAPConsAccessException() With {.ErrorCode = 32757}
                             End If
                         End If
@@ -570,10 +570,10 @@ Friend Class CGetData
                         ElseIf lChar IsNot CharValDimension.IgnoreCharVal Then
                             If MyGlobals.IsPattern(lVector.ValueId) Then
                                 If Not lChar.ValueId Like lVector.ValueId Then
-                                    aYDim.SetIgnoreCharVal(lVector.CharId, lYIdx)
+                                    aYDim.SetIgnoreLine(lYIdx)
                                 End If
                             ElseIf String.Compare(lChar.ValueId, lVector.ValueId, StringComparison.InvariantCulture) <> 0 Then
-                                aYDim.SetIgnoreCharVal(lVector.CharId, lYIdx)
+                                aYDim.SetIgnoreLine(lYIdx)
                             End If
                         End If
 

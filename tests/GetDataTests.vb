@@ -85,6 +85,20 @@ Public Class GetDataTests
     End Sub
 
     <Fact>
+    Public Sub RepeatedVectorsOfACharacteristicAreCheckedAgainstTheFirst()
+        Dim lConnector As ISAPConsConnector = SampleDatabase.LoggedOn()
+        ' the version given twice in the fixed part
+        Assert.Equal({"0,0=120.5 EUR"}, Cells(lConnector.GetData("CONS", SignHandlingType.NORMAL, True, Vectors(
+            SampleDatabase.Vector(DirectionType.None, "RVERS", "100"), SampleDatabase.Vector(DirectionType.None, "KEYFIG", "HW"),
+            SampleDatabase.Vector(DirectionType.X, "BUNIT", "C1000"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "20000")))))
+        ' a second run of items on the Y axis agrees on line 0 and not on line 1, which is dropped
+        Assert.Equal({"0,0=120.5 EUR"}, Cells(lConnector.GetData("CONS", SignHandlingType.NORMAL, True, Vectors(SampleDatabase.Vector(DirectionType.X, "BUNIT", "C1000"),
+            SampleDatabase.Vector(DirectionType.Y, "RITEM", "20000"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000"),
+            SampleDatabase.Vector(DirectionType.Y, "KEYFIG", "HW"), SampleDatabase.Vector(DirectionType.Y, "KEYFIG", "HW"),
+            SampleDatabase.Vector(DirectionType.Y, "RITEM", "20000"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "50000")))))
+    End Sub
+
+    <Fact>
     Public Sub AKeyFigurePatternReadsItsKeyFigures()
         Assert.Equal({"0,0=120.5 EUR"}, Cells(SampleDatabase.LoggedOn().GetData("CONS", SignHandlingType.NORMAL, True, Vectors(
             SampleDatabase.Vector(DirectionType.None, "BUNIT", "C1000"), SampleDatabase.Vector(DirectionType.X, "KEYFIG", "H*"),
