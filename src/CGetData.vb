@@ -679,7 +679,7 @@ Friend Class CGetData
 
         For Each lChar As CharVal In aCharValList.GetAllCharVals
 
-            lType = If(lChar.IsSet < 0, If(lChar.HierarchyId = String.Empty, "V", If(lChar.IsNode, "N", "L")), "S")
+            lType = If(lChar.IsSet = 0, If(lChar.HierarchyId = String.Empty, "V", If(lChar.IsNode, "N", "L")), "S")
 
             Me.m_Parent.GetAliases(lChar.CharId, lType, lId, lSetType)
 

@@ -130,6 +130,17 @@ Public Class GetDataTests
     End Sub
 
     <Fact>
+    Public Sub AnAliasForSetsLeavesSingleValuesAlone()
+        Dim lPath As String = SampleDatabase.Build()
+        SampleDatabase.Query(lPath, "INSERT INTO GAXL_ALIAS VALUES ('BUNIT', 'BUNIT', 'S', 'S');")
+        Dim lSet As CVector = SampleDatabase.Vector(DirectionType.X, "BUNIT", "GERMANY")
+        lSet.IsSet = True
+        Assert.Equal({"0,0=120.5 EUR", "0,1=200.75 EUR"}, Cells(SampleDatabase.LoggedOn(lPath).GetData("CONS", SignHandlingType.NORMAL, True, Vectors(
+            SampleDatabase.Vector(DirectionType.None, "KEYFIG", "HW"), SampleDatabase.Vector(DirectionType.X, "BUNIT", "C1000"), lSet,
+            SampleDatabase.Vector(DirectionType.Y, "RITEM", "20000")))))
+    End Sub
+
+    <Fact>
     Public Sub SetsThatDependOnTheDimensionAreExpandedPerDimension()
         ' revenue of the named sets GERMANY in dimension C1 and ALL in C2 (GAXL_SET_VAL_BUNIT binds the dimension)
         Dim lGermany As CVector = SampleDatabase.Vector(DirectionType.X, "BUNIT", "GERMANY")
