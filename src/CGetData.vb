@@ -110,9 +110,9 @@ Friend Class CGetData
                 Me.m_Query = Nothing
             End If
 
-            ' Cleared on every call so a message from an earlier call never survives a successful
-            ' one.
+            ' Cleared on every call so a message or cells from an earlier call never survive.
             Me.m_Exception = String.Empty
+            Me.m_Data = Nothing
 
             ' check pre-condtion in database-context again
             Me.m_Parent.IsValidAspect(aAspectId)
