@@ -1000,6 +1000,7 @@ Friend Class CGetData
                                     ' go to next record
                                     lRS.MoveNext()
                                 Loop
+                                lRS.Close()
                             End If
                         End If
                     End If
