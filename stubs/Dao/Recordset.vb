@@ -117,7 +117,8 @@ Public Class Recordset
     ' Own position (none yet), shared rows and edits.
     Public Function Clone() As Recordset
         Check()
-        Return New Recordset(m_Db, m_Data, m_Type, m_Name, -1)
+        ' A clone shares the rows reached so far, so it counts them too.
+        Return New Recordset(m_Db, m_Data, m_Type, m_Name, -1) With {.m_Seen = m_Seen}
     End Function
 
     Public ReadOnly Property NoMatch As Boolean
