@@ -276,8 +276,8 @@ Partial Friend Class Validation
     End Sub
     ''' <summary>
     ''' Evaluates the formula row with Seqnr aSeqnr of the current rule, stores the outcome as text
-    ''' in its Reslt field and returns that text as a Double, or Nothing when it is no number (True,
-    ''' False, NoValid). Operands that are themselves formula
+    ''' in its Reslt field and returns it: True or False as a Boolean, a number as a Double, and
+    ''' Nothing for NoValid. Operands that are themselves formula
     ''' rows go through GetOperand, which calls back into Formel, so a formula is worked out depth
     ''' first.
     ''' </summary>
@@ -614,6 +614,7 @@ Partial Friend Class Validation
                     Call g_FormelRS.Update(1, False)
             End Select
 
+            If Result.HasValue Then Return Result.Value
             String1 = MyGlobals.GetString(g_FormelRS.Fields("Reslt"))
             Return If(Double.TryParse(String1, NumberStyles.Float, CultureInfo.InvariantCulture, Result1), CObj(Result1), Nothing)
         End If
@@ -832,7 +833,12 @@ Partial Friend Class Validation
                     End Select
                 End If
             End If
-            Result = CDbl(Formel(aValRl, aOP))
+            ' Formel moves g_FormelRS to the operand's row, so the calling formula's row is found
+            ' again before Formel writes its result there.
+            Dim strSeqnr As String = MyGlobals.GetString(g_FormelRS.Fields("Seqnr"))
+            Dim Operand As Object = Formel(aValRl, aOP)
+            Call g_FormelRS.FindFirst("Seqnr = '" & Replace(strSeqnr, "'", "''") & "'")
+            Return Operand
 
         Finally
             ' Exit Try still runs this block, so the clone and the operand recordset are closed on
@@ -1674,7 +1680,7 @@ WeiterNextNext:
     Public Function V_Or(ByVal aValue1 As Boolean?, _
                                 ByVal aValue2 As Boolean?) As Boolean?
 
-        If aValue1 IsNot Nothing AndAlso aValue2 IsNot Nothing AndAlso aValue1.Value AndAlso aValue2.Value Then
+        If (aValue1 IsNot Nothing AndAlso aValue1.Value) OrElse (aValue2 IsNot Nothing AndAlso aValue2.Value) Then
             Return True
         ElseIf aValue1 Is Nothing AndAlso aValue2 Is Nothing Then
             Return Nothing

@@ -4,14 +4,14 @@ Public Class ValidationTests
     Private Const RULE_R010 As String = "'Fixed assets are negative'"
     Private Const RULE_R020 As String = "'Cost of sales exceed receivables'"
 
-    ''' <summary>A test run with validation that writes revenue of unit C1000 in the first quarter.</summary>
-    Private Shared Function Validate(ByVal aPath As String) As CSetDataResult
+    ''' <summary>A test run (or a posting) with validation that writes revenue of unit C1000 in the first quarter.</summary>
+    Private Shared Function Validate(ByVal aPath As String, Optional ByVal aTestRun As Boolean = True) As CSetDataResult
         Dim lConnector As ISAPConsConnector = SampleDatabase.LoggedOn(aPath)
         Dim lVectors As CVector() = {SampleDatabase.Vector(DirectionType.None, "DIMEN", "C1"), SampleDatabase.Vector(DirectionType.None, "RVERS", "100"),
             SampleDatabase.Vector(DirectionType.None, "RYEAR", "2026"), SampleDatabase.Vector(DirectionType.None, "PERID", "Q1"),
             SampleDatabase.Vector(DirectionType.None, "KEYFIG", "HW"), SampleDatabase.Vector(DirectionType.X, "BUNIT", "C1000"),
             SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000")}
-        Dim lResult As CSetDataResult = lConnector.SetData("CONS", True, SignHandlingType.NORMAL, True, lVectors,
+        Dim lResult As CSetDataResult = lConnector.SetData("CONS", aTestRun, SignHandlingType.NORMAL, True, lVectors,
             {New CDataInstance With {.Row = 0, .Column = 0, .Value = -150000, .DecimalPlaces = 2}}, UpdateModeType.Unconditional)
         Assert.True(String.IsNullOrEmpty(lResult.Exception), lResult.Exception)
         Return lResult
@@ -59,6 +59,40 @@ Public Class ValidationTests
             Assert.True(lErrors.Contains(RULE_R020) = (lCase(2) = "fails"), String.Join(" ", lCase))
             Assert.DoesNotContain(RULE_R010, lErrors)
         Next
+    End Sub
+
+    ''' <summary>Adds rule aValRl with the message text aText to group G1 of the sample database.</summary>
+    Private Shared Sub AddRule(ByVal aPath As String, ByVal aValRl As String, ByVal aText As String, ByVal aRows As String)
+        SampleDatabase.Query(aPath, "INSERT INTO ValGrp_Rl VALUES ('G1', '" & aValRl & "'); INSERT INTO ValRl_Mess VALUES ('" & aValRl & "', 'E', 'M" & aValRl & "');" &
+            "INSERT INTO ValMess VALUES ('M" & aValRl & "', 'E', '" & aText & "');" &
+            "INSERT INTO ValRl (ValRl, Seqnr, Opert, Op1, Op2, Op3, Param1, Value1, Param2, Value2) VALUES " & aRows.Replace("(", "('" & aValRl & "', "))
+    End Sub
+
+    ''' <summary>
+    ''' In the older engine a formula row may combine other formula rows: each result goes to its own
+    ''' row, and NOT and OR work on the True and False of comparisons; a comparison of two zeros gives
+    ''' no result, which counts as False.
+    ''' </summary>
+    <Fact>
+    Public Sub TheOlderEngineCombinesFormulas()
+        Dim lPath As String = SampleDatabase.Build(True)
+        Const COST As String = "NULL, NULL, NULL, 'Val_Op_Item', 'PItclg', '01', 'PItem', '0000050000'"
+        Const RECEIVABLES As String = "NULL, NULL, NULL, 'Val_Op_Item', 'PItclg', '01', 'PItem', '0000020000'"
+        ' R030: not (cost of sales > receivables) fails; R040: cost of sales > receivables or 0 = 0 passes
+        AddRule(lPath, "R030", "R030 fails", "('1', 'NOT', '2', NULL, NULL, NULL, NULL, NULL, NULL), ('2', '>', '3', '4', NULL, NULL, NULL, NULL, NULL)," &
+            "('3', " & COST & "), ('4', " & RECEIVABLES & ")")
+        AddRule(lPath, "R040", "R040 fails", "('1', 'OR', '2', '5', NULL, NULL, NULL, NULL, NULL), ('2', '>', '3', '4', NULL, NULL, NULL, NULL, NULL)," &
+            "('3', " & COST & "), ('4', " & RECEIVABLES & "), ('5', '=', '6', '6', NULL, NULL, NULL, NULL, NULL), ('6', NULL, NULL, NULL, '0', NULL, NULL, NULL, NULL)")
+        ' R020 compares cost of sales with receivables plus fixed assets (620.5)
+        SampleDatabase.Query(lPath, "INSERT INTO ValRl (ValRl, Seqnr, Opert, Op1, Op2) VALUES ('R020', '4', '+', '3', '5');" &
+            "INSERT INTO ValRl (ValRl, Seqnr, Op3, Param1, Value1, Param2, Value2) VALUES ('R020', '5', 'Val_Op_Item', 'PItclg', '01', 'PItem', '0000010000');" &
+            "UPDATE ValRl SET Opert = '>', Op2 = '4' WHERE ValRl = 'R020' AND Seqnr = '1'")
+        Dim lErrors As List(Of String) = Errors(Validate(lPath, False)).ToList()
+        Assert.Contains(RULE_R020, lErrors)
+        Assert.Contains("'R030 fails'", lErrors)
+        Assert.DoesNotContain("'R040 fails'", lErrors)
+        ' the posting keeps the results of the formula rows of R020
+        Assert.Equal("False|620.5", SampleDatabase.Query(lPath, "SELECT group_concat(Reslt, '|') FROM (SELECT Reslt FROM ValRl WHERE ValRl = 'R020' AND Seqnr IN ('1', '4') ORDER BY Seqnr)"))
     End Sub
 
 End Class
