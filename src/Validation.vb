@@ -1703,13 +1703,15 @@ WeiterNextNext:
     End Function
 
     Public Sub Valid_GoOn()
+        Dim rstTodo1 As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
+        Dim newRules As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
 
         Try
 
             Dim qTodo As Microsoft.Office.Interop.Access.Dao.QueryDef = m_DB.QueryDefs("ValGrp_Perid")
             MyGlobals.ReplaceParameterQuery(qTodo, g_TodoRS)
 
-            Dim rstTodo1 As Microsoft.Office.Interop.Access.Dao.Recordset = qTodo.OpenRecordset
+            rstTodo1 = qTodo.OpenRecordset
 
             If rstTodo1.RecordCount <= 0 Then
                 Throw New CSAPConsAccessException() With {.ErrorCode = ERR_VALIDATION, .MessageID = "0361", .Parameter = MyGlobals.GetString(g_TodoRS.Fields("Bunit"))}
@@ -1720,7 +1722,7 @@ WeiterNextNext:
 
             Dim getRules As Microsoft.Office.Interop.Access.Dao._QueryDef = m_DB.QueryDefs("ValGrp_Rl_Select")
             getRules.Parameters("PValGr").Value = g_ValGroup
-            Dim newRules As Microsoft.Office.Interop.Access.Dao.Recordset = getRules.OpenRecordset(Microsoft.Office.Interop.Access.Dao.RecordsetTypeEnum.dbOpenDynaset)
+            newRules = getRules.OpenRecordset(Microsoft.Office.Interop.Access.Dao.RecordsetTypeEnum.dbOpenDynaset)
 
             g_FormelQuery = m_DB.QueryDefs("ValRl_Select")
 
@@ -1753,17 +1755,24 @@ WeiterNextNext:
                     ' One transaction per rule, so the Reslt values of a rule are committed
                     ' together.
                     CSingleton.Instance.DBEngine.BeginTrans()
-                    Call Formel(strAktValRl, strSeqnr)
-                    CSingleton.Instance.DBEngine.CommitTrans(0)
-
-                    g_FormelRS.Close()
+                    Try
+                        Call Formel(strAktValRl, strSeqnr)
+                        CSingleton.Instance.DBEngine.CommitTrans(0)
+                    Catch ex As Exception
+                        CSingleton.Instance.DBEngine.Rollback()
+                        Throw
+                    Finally
+                        g_FormelRS.Close()
+                    End Try
                     ' FindNext searches forward from the current row, so each rule runs only once
                     ' if its rows are adjacent in ValGrp_Rl_Select.
                     newRules.FindNext("ValRl <> '" & Replace(strAktValRl, "'", "''") & "'")
                 Loop
             End If
 
-        Catch ex As Exception
+        Finally
+            If rstTodo1 IsNot Nothing Then rstTodo1.Close()
+            If newRules IsNot Nothing Then newRules.Close()
         End Try
 
     End Sub

@@ -95,4 +95,12 @@ Public Class ValidationTests
         Assert.Equal("False|620.5", SampleDatabase.Query(lPath, "SELECT group_concat(Reslt, '|') FROM (SELECT Reslt FROM ValRl WHERE ValRl = 'R020' AND Seqnr IN ('1', '4') ORDER BY Seqnr)"))
     End Sub
 
+    ''' <summary>The older engine reports a unit that no validation group is assigned to.</summary>
+    <Fact>
+    Public Sub TheOlderEngineReportsAUnitWithoutGroup()
+        Dim lPath As String = SampleDatabase.Build(True)
+        SampleDatabase.Query(lPath, "DELETE FROM ValGrp_Unit WHERE Bunit = 'C1000'")
+        Assert.Equal({"No validation group for unit C1000 "}, Errors(Validate(lPath)))
+    End Sub
+
 End Class
