@@ -106,8 +106,8 @@ Partial Friend Class Validation
 
         newRS.Close()
 
-        ' The first loop left g_TodoRS at EOF; the message pass reads the same rows again.
-        g_TodoRS.MoveFirst()
+        ' The first loop left g_TodoRS at EOF; the message pass reads the same rows again, if any.
+        If g_TodoRS.RecordCount > 0 Then g_TodoRS.MoveFirst()
 
         qTodo = m_DB.QueryDefs("GAXL_VALIDATION_RESULT")
 
@@ -142,12 +142,12 @@ Partial Friend Class Validation
 
                 Call R3Messag.MoveNext()
             Loop
+            R3Messag.Close()
 
             Call g_TodoRS.MoveNext()
         Loop
 
         g_TodoRS.Close()
-        R3Messag.Close()
         qTodo.Close()
 
 

@@ -103,4 +103,12 @@ Public Class ValidationTests
         Assert.Equal({"No validation group for unit C1000 "}, Errors(Validate(lPath)))
     End Sub
 
+    ''' <summary>When every cell is rejected, the older engine has no slice to validate and reports nothing.</summary>
+    <Fact>
+    Public Sub TheOlderEngineValidatesNothingWhenEveryCellIsRejected()
+        Dim lPath As String = SampleDatabase.Build(True)
+        SampleDatabase.Query(lPath, "UPDATE item SET sumitem = -1 WHERE item = '0000040000'")
+        Assert.Equal({"The item is a sum item and is computed"}, Validate(lPath).Messages.Select(Function(p) p.Message))
+    End Sub
+
 End Class
