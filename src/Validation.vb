@@ -251,6 +251,8 @@ Partial Friend Class Validation
         Dim j As Integer
         Dim h As Integer
 
+        ' Cleared first, so that no name of an earlier comparison is left behind.
+        Array.Clear(g_CompFields, 0, g_CompFields.Length)
         i = 1
         j = 0
 

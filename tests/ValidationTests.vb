@@ -111,4 +111,23 @@ Public Class ValidationTests
         Assert.Equal({"The item is a sum item and is computed"}, Validate(lPath).Messages.Select(Function(p) p.Message))
     End Sub
 
+    ''' <summary>
+    ''' Operand queries with more than one row are compared row by row, on the key columns both have in
+    ''' front of HW: R030 compares values by item and unit, R040 by item only.
+    ''' </summary>
+    <Fact>
+    Public Sub TheOlderEngineComparesOperandRowsByTheirOwnKeys()
+        Dim lPath As String = SampleDatabase.Build(True)
+        Const SLICE As String = "PARAMETERS [PDimen] Text(255), [PRvers] Text(255), [PRyear] Text(255), [PPerid] Text(255), [PItclg] Text(255); SELECT "
+        Const WHERE_SLICE As String = " FROM FILC_DB WHERE Dimen = [PDimen] AND Rvers = [PRvers] AND Ryear = [PRyear] AND Perid = [PPerid] AND Itclg = [PItclg]"
+        SampleDatabase.Query(lPath, "INSERT INTO MSysQueryDefs VALUES ('Val_Dyn_Item_Unit', '" & SLICE & "Item, Bunit, HW" & WHERE_SLICE & ";', '2026-11-30 10:00:00');" &
+            "INSERT INTO MSysQueryDefs VALUES ('Val_Dyn_Item', '" & SLICE & "Item, Sum(HW) AS HW" & WHERE_SLICE & " GROUP BY Item;', '2026-11-30 10:00:00')")
+        ' R030: each value equals itself (passes); R040: each item total exceeds itself (fails)
+        AddRule(lPath, "R030", "R030 fails", "('1', '=', '2', '2', NULL, NULL, NULL, NULL, NULL), ('2', NULL, NULL, NULL, 'Val_Dyn_Item_Unit', 'PItclg', '01', NULL, NULL)")
+        AddRule(lPath, "R040", "R040 fails", "('1', '>', '2', '2', NULL, NULL, NULL, NULL, NULL), ('2', NULL, NULL, NULL, 'Val_Dyn_Item', 'PItclg', '01', NULL, NULL)")
+        Dim lErrors As List(Of String) = Errors(Validate(lPath)).ToList()
+        Assert.DoesNotContain("'R030 fails'", lErrors)
+        Assert.Contains("'R040 fails'", lErrors)
+    End Sub
+
 End Class
