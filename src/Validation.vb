@@ -180,6 +180,7 @@ Partial Friend Class Validation
                 If colRecord IsNot Nothing Then colRecord.Close()
             End Try
         End If
+        NewRst1.Close()
     End Sub
 
     ''' <summary>
@@ -235,6 +236,7 @@ Partial Friend Class Validation
                 Loop
                 Call colRecord.Close()
             End If
+            newRst1.Close()
         End If
 
     End Sub
@@ -616,12 +618,14 @@ Partial Friend Class Validation
                     Call g_FormelRS.Update(1, False)
             End Select
 
+            colRecord.Close()
             If Result.HasValue Then Return Result.Value
             String1 = MyGlobals.GetString(g_FormelRS.Fields("Reslt"))
             Return If(Double.TryParse(String1, NumberStyles.Float, CultureInfo.InvariantCulture, Result1), CObj(Result1), Nothing)
         End If
 
         ' Reached only when the row was not found or had no operator.
+        colRecord.Close()
         Return Nothing
 
     End Function
@@ -920,6 +924,8 @@ Partial Friend Class Validation
         Catch ex As Exception
             CSingleton.Instance.DBEngine.Rollback()
         End Try
+        colRecord.Close()
+        R3Messag.Close()
 
         qTodo = m_DB.QueryDefs("Val_State_Select")
         MyGlobals.ReplaceParameterQuery(qTodo, g_TodoRS)
@@ -949,6 +955,7 @@ Partial Friend Class Validation
 
             Call R3Messag.Update(1, False)
         End If
+        R3Messag.Close()
 
         g_NumError = 0
         g_NumWarning = 0
