@@ -648,9 +648,9 @@ Partial Friend Class Validation
         ElseIf String.Compare(aParam, "PItem", StringComparison.InvariantCulture) = 0 Then
             aItem = aValue
         ElseIf String.Compare(aParam, "PSityp", StringComparison.InvariantCulture) = 0 Then
-            aItem = aValue
+            aSityp = aValue
         ElseIf String.Compare(aParam, "PSitem", StringComparison.InvariantCulture) = 0 Then
-            aItem = aValue
+            aSitem = aValue
         Else
             Throw New System.ArgumentException("Parameter """ & aParam & """ is invalid.", "aParameter")
         End If
@@ -886,6 +886,7 @@ Partial Friend Class Validation
         Try
             'Ausgabe der roten Ergebniszeilen
             Do While Not R3Messag.EOF
+                msgtype = "E"c
                 If Not String.IsNullOrEmpty(MyGlobals.GetString(R3Messag.Fields("MessType"))) Then
                     msgtype = MyGlobals.GetString(R3Messag.Fields("MessType"))(0)
                 End If
@@ -1858,6 +1859,8 @@ WeiterNextNext:
                         Else
                             Var = aVar3
                         End If
+                    Case Else
+                        Var = String.Empty
                 End Select
 
                 sb.Append(" ")
