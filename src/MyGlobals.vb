@@ -397,7 +397,7 @@ Module MyGlobals
                                            Dim found_commutative As Boolean
                                            found_commutative = False
                                            ' First search over X dimension
-                                           For i As Integer = 0 To aXDim(0).Count - 1
+                                           For i As Integer = 0 To aXDim.Count - 1
                                                ' Element 0 of each dimension row carries the
                                                ' characteristic id; element aX holds the value for
                                                ' position aX.
@@ -409,7 +409,7 @@ Module MyGlobals
                                            Next
                                            If Not found_commutative Then
                                                ' Then search over Y dimension 
-                                               For i As Integer = 0 To aYDim(0).Count - 1
+                                               For i As Integer = 0 To aYDim.Count - 1
                                                    If String.Compare(aYDim(i)(0).CharId, char_id, StringComparison.InvariantCulture) = 0 Then
                                                        value = aYDim(i)(aY).ValueId
                                                        found_commutative = True

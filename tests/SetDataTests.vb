@@ -129,6 +129,34 @@ Public Class SetDataTests
     End Sub
 
     <Fact>
+    Public Sub TheUnitIsFoundWhereverTheDimensionsHoldIt()
+        Dim lConnector As ISAPConsConnector = SampleDatabase.LoggedOn()
+        ' version and unit on X, one column; two items on Y
+        Dim lResult As CSetDataResult = lConnector.SetData("CONS", False, SignHandlingType.NORMAL, False, Vectors(
+            SampleDatabase.Vector(DirectionType.X, "RVERS", "100"), SampleDatabase.Vector(DirectionType.X, "BUNIT", "C1000"),
+            SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "50000")),
+            {Cell(0, 0, -150000), Cell(1, 0, 70000)}, UpdateModeType.Unconditional)
+        Assert.True(String.IsNullOrEmpty(lResult.Exception), lResult.Exception)
+        Assert.Empty(lResult.Messages)
+        Assert.Equal({-150000L, 70000L, -80000L}, Read(lConnector))
+
+        ' item and unit on Y, one row
+        lResult = lConnector.SetData("CONS", False, SignHandlingType.NORMAL, False, Vectors(SampleDatabase.Vector(DirectionType.X, "RVERS", "100"),
+            SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000"), SampleDatabase.Vector(DirectionType.Y, "BUNIT", "C1000")),
+            {Cell(0, 0, -160000)}, UpdateModeType.Unconditional)
+        Assert.Empty(lResult.Messages)
+        Assert.Equal({-160000L, 70000L, -90000L}, Read(lConnector))
+
+        ' two items on X, the unit on Y
+        lResult = lConnector.SetData("CONS", False, SignHandlingType.NORMAL, False, Vectors(SampleDatabase.Vector(DirectionType.None, "RVERS", "100"),
+            SampleDatabase.Vector(DirectionType.X, "RITEM", "40000"), SampleDatabase.Vector(DirectionType.X, "RITEM", "50000"),
+            SampleDatabase.Vector(DirectionType.Y, "BUNIT", "C1000")), {Cell(0, 0, -170000), Cell(0, 1, 80000)}, UpdateModeType.Unconditional)
+        Assert.True(String.IsNullOrEmpty(lResult.Exception), lResult.Exception)
+        Assert.Empty(lResult.Messages)
+        Assert.Equal({-170000L, 80000L, -90000L}, Read(lConnector))
+    End Sub
+
+    <Fact>
     Public Sub OnlyUnconditionalUpdatesAreSupported()
         Dim lResult As CSetDataResult = SampleDatabase.LoggedOn().SetData("CONS", False, SignHandlingType.NORMAL, False, RevenueAndCost(),
                                                                           {Cell(0, 0, -150000)}, UpdateModeType.ReadFromDb)
