@@ -229,8 +229,8 @@ Friend Class Validation_46
     End Sub
 
     ''' <summary>
-    ''' Replaces the Val_Error rows of one unit, period and version with the current ValResult rows,
-    ''' numbered from 1. It stores the error and warning counts with a timestamp in Val_State. It
+    ''' Replaces the Val_Error rows of one unit, period, version and HB with the current ValResult
+    ''' rows, numbered from 1. It stores the error and warning counts with a timestamp in Val_State. It
     ''' must run after all ValResult rows for the key have been written.
     ''' </summary>
     Private Sub PutVal(ByVal aDim As String, ByVal aRvers As String, ByVal aBunit As String, ByVal aRyear As String, ByVal aPeriod As String, ByVal aHB As Long)
@@ -245,7 +245,8 @@ Friend Class Validation_46
             "((Val_Error.Rvers) = """ & SqlText(aRvers) & """) AND " & _
             "((Val_Error.Bunit) = """ & SqlText(aBunit) & """) AND " & _
             "((Val_Error.Ryear) = """ & SqlText(aRyear) & """) AND " & _
-            "((Val_Error.Perid) = """ & SqlText(aPeriod) & """))"
+            "((Val_Error.Perid) = """ & SqlText(aPeriod) & """) AND " & _
+            "((Val_Error.HB) = " & (aHB - 1).ToString(Globalization.CultureInfo.InvariantCulture) & "))"
             m_DB.Execute(lSP)
 
             lValError = m_DB.OpenRecordset("Val_Error", DAO.RecordsetTypeEnum.dbOpenTable)

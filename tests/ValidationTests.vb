@@ -41,6 +41,24 @@ Public Class ValidationTests
         Assert.Equal({BREAKDOWN & "  '", RULE_R020}, Errors(lResult))
     End Sub
 
+    <Fact>
+    Public Sub TheEngineOfVersion46KeepsTheErrorsOfEachValuation()
+        Dim lPath As String = SampleDatabase.Build()
+        SampleDatabase.Query(lPath, "INSERT INTO ValArea VALUES (2, 'Second valuation');" &
+            "INSERT INTO MSysQueryDefs SELECT Name || '_HB2', SQL, LastUpdated FROM MSysQueryDefs WHERE Name IN ('Val_XL_Eval_Item', 'Val_XL_Eval_SumItem')")
+        Dim lVectors As CVector() = {SampleDatabase.Vector(DirectionType.None, "DIMEN", "C1"), SampleDatabase.Vector(DirectionType.None, "RVERS", "100"),
+            SampleDatabase.Vector(DirectionType.None, "RYEAR", "2026"), SampleDatabase.Vector(DirectionType.None, "PERID", "Q1"),
+            SampleDatabase.Vector(DirectionType.None, "KEYFIG", "HW"), SampleDatabase.Vector(DirectionType.X, "BUNIT", "C1000"),
+            SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000")}
+        ' a posting, so that Val_Error keeps what the validation stored
+        Dim lResult As CSetDataResult = SampleDatabase.LoggedOn(lPath).SetData("CONS", False, SignHandlingType.NORMAL, True, lVectors,
+            {New CDataInstance With {.Row = 0, .Column = 0, .Value = -150000, .DecimalPlaces = 2}}, UpdateModeType.Unconditional)
+        Assert.True(String.IsNullOrEmpty(lResult.Exception), lResult.Exception)
+        ' the breakdown and R020 fail in both valuations
+        Assert.Equal(2L, SampleDatabase.Query(lPath, "SELECT Count(*) FROM Val_Error WHERE HB = 0"))
+        Assert.Equal(2L, SampleDatabase.Query(lPath, "SELECT Count(*) FROM Val_Error WHERE HB = 1"))
+    End Sub
+
     ''' <summary>
     ''' Rule R020 compares cost of sales (600) with receivables (120.5) under each operator; with
     ''' "+" the second operand becomes receivables plus fixed assets (620.5).
