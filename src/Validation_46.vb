@@ -704,8 +704,8 @@ Friend Class Validation_46
     ''' <summary>
     ''' Runs the rules of the validation group found for this unit and period. It returns True when
     ''' there is nothing to check (no group, or a group without rules) or when at least one rule
-    ''' evaluated to False. Any exception is caught and gives False. Unless CheckBreakdown found
-    ''' differences, that leads Validate46 to write the success row.
+    ''' evaluated to False. Any exception is rethrown as validation error 0350 with its text, which
+    ''' Validate46 reports for the unit instead of writing the success row.
     ''' </summary>
     Private Function ValidGoOn(ByVal aDim As String, ByVal aRvers As String, ByVal aBunit As String, ByVal aRyear As String, ByVal aPeriod As String, ByVal aHB As Int64) As Boolean
         Dim lCmd As String
@@ -767,6 +767,9 @@ Friend Class Validation_46
                                 lFound = True
                             End If
                             CSingleton.Instance.DBEngine.CommitTrans()
+                        Catch
+                            CSingleton.Instance.DBEngine.Rollback()
+                            Throw
                         Finally
                             lRl.Close()
                         End Try
@@ -775,7 +778,7 @@ Friend Class Validation_46
                 End If
             End If
         Catch ex As Exception
-            lFound = False
+            Throw New CSAPConsAccessException(ex.Message, ex) With {.ErrorCode = ERR_VALIDATION, .MessageID = "0350", .Parameter = ex.Message}
         Finally
             If lQuery IsNot Nothing Then lQuery.Close()
             If lVg IsNot Nothing Then lVg.Close()

@@ -59,6 +59,14 @@ Public Class ValidationTests
         Assert.Equal(2L, SampleDatabase.Query(lPath, "SELECT Count(*) FROM Val_Error WHERE HB = 1"))
     End Sub
 
+    <Fact>
+    Public Sub TheEngineOfVersion46ReportsARuleItCannotEvaluate()
+        Dim lPath As String = SampleDatabase.Build()
+        SampleDatabase.Query(lPath, "UPDATE FILC_DB SET AW = HWE; UPDATE ValRl SET Opert = '=>' WHERE ValRl = 'R010' AND Seqnr = '1'")
+        ' the unknown operator of R010 is reported for the unit
+        Assert.StartsWith("Validation error ", Assert.Single(Errors(Validate(lPath))))
+    End Sub
+
     ''' <summary>
     ''' Rule R020 compares cost of sales (600) with receivables (120.5) under each operator; with
     ''' "+" the second operand becomes receivables plus fixed assets (620.5).
