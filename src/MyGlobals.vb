@@ -509,10 +509,12 @@ Module MyGlobals
                     queryTable.FindFirst("ID = """ & aQuery.Replace("""", """""") & """")
                 Catch e As System.Runtime.InteropServices.COMException
                     ' Only this COM error code reopens the table and repeats the search once.
-                    ' Other COM errors are swallowed here.
+                    ' Other COM errors go to the handler below.
                     If e.ErrorCode = -2146824868 Then
                         queryTable = aDB.OpenRecordset("GAXL_QUERIES", DAO.RecordsetTypeEnum.dbOpenDynaset)
                         queryTable.FindFirst("ID = """ & aQuery.Replace("""", """""") & """")
+                    Else
+                        Throw
                     End If
                 End Try
                 If queryTable.NoMatch Then
