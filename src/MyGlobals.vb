@@ -677,7 +677,7 @@ Module MyGlobals
                 Dim matrix As DAO.Recordset = Nothing
                 Dim index As Integer
                 ' The table is loaded once into a Static array for the process, separate from the
-                ' copy in NormalizeInput. Load errors are ignored.
+                ' copy in NormalizeInput. Load errors are logged and the value is kept.
                 If coded Is Nothing Then
                     Try
                         matrix = aParent.Database.OpenRecordset("GAXL_ISOLA")
@@ -692,18 +692,21 @@ Module MyGlobals
                             End While
                         End If
                     Catch e As System.Exception
+                        If GAXL.m_Logger.IsErrorEnabled Then GAXL.m_Logger.Error("Exception in method NormalizeOutExit.", e)
                     Finally
                         If matrix IsNot Nothing Then matrix.Close()
                     End Try
                 End If
-                For index = 0 To coded.GetLength(0) - 1
-                    ' Output direction: column 0 is matched and column 1 is returned. With no
-                    ' match the value is kept.
-                    If String.Compare(coded(index, 0), result, StringComparison.InvariantCulture) = 0 Then
-                        result = coded(index, 1)
-                        Exit For
-                    End If
-                Next
+                If coded IsNot Nothing Then
+                    For index = 0 To coded.GetLength(0) - 1
+                        ' Output direction: column 0 is matched and column 1 is returned. With no
+                        ' match the value is kept.
+                        If String.Compare(coded(index, 0), result, StringComparison.InvariantCulture) = 0 Then
+                            result = coded(index, 1)
+                            Exit For
+                        End If
+                    Next
+                End If
             Case Else
                 ' Nao faz conversao de valor
         End Select
@@ -733,12 +736,15 @@ Module MyGlobals
     ''' <param name="aRS_src">Origem da copia</param>
     Friend Sub RecordCopy(ByVal aRS_tgt As DAO.Recordset, ByVal aRS_src As DAO.Recordset)
         ProfileStart(Profile.RecordCopy)
-        For Each f1 As DAO.Field In aRS_src.Fields
-            ' Every source field name must exist in the target, or the lookup throws. The target
-            ' must already be in Edit or AddNew mode.
-            aRS_tgt.Fields(f1.Name).Value = f1.Value
-        Next
-        ProfileStop(Profile.RecordCopy)
+        Try
+            For Each f1 As DAO.Field In aRS_src.Fields
+                ' Every source field name must exist in the target, or the lookup throws. The target
+                ' must already be in Edit or AddNew mode.
+                aRS_tgt.Fields(f1.Name).Value = f1.Value
+            Next
+        Finally
+            ProfileStop(Profile.RecordCopy)
+        End Try
     End Sub
     ''' <summary>
     ''' Processa a string das mensagens da T3RFC
