@@ -1037,7 +1037,8 @@ Friend Class Validation_46
             End If
             lExcelValidations.Close()
 
-            lGroup46.MoveFirst()
+            ' MoveFirst fails on an empty recordset: with no slice written there is nothing to show.
+            If lGroup46.RecordCount > 0 Then lGroup46.MoveFirst()
             lQuery = MyGlobals.OpenQuery("GAXL_VALIDATION_RESULT", m_DB)
 
             While Not lGroup46.EOF

@@ -67,6 +67,15 @@ Public Class ValidationTests
         Assert.StartsWith("Validation error ", Assert.Single(Errors(Validate(lPath))))
     End Sub
 
+    <Fact>
+    Public Sub TheEngineOfVersion46HasNothingToShowWhenNoCellIsWritten()
+        Dim lPath As String = SampleDatabase.Build()
+        SampleDatabase.Query(lPath, "UPDATE item SET sumitem = -1 WHERE item = '0000040000'")
+        Dim lResult As CSetDataResult = Validate(lPath)
+        Assert.Equal(SetDataResultType.Success, lResult.SuccessFlag)
+        Assert.Equal("The item is a sum item and is computed", lResult.Messages.Single().Message)
+    End Sub
+
     ''' <summary>
     ''' Rule R020 compares cost of sales (600) with receivables (120.5) under each operator; with
     ''' "+" the second operand becomes receivables plus fixed assets (620.5).
