@@ -153,9 +153,11 @@ Public Function Logon(ByVal aLogonData As SAPConsBase.CLogonData) As Boolean Imp
 
     If Not m_Database Is Nothing Then
         m_Database.Close()
+        m_Workspace.Close()
         m_Database = Nothing
         m_Workspace = Nothing
     End If
+    m_Docu = Nothing
 
         If m_IsDebugEnabled Then
             m_Logger.Debug("Version " & My.Application.Info.Version.Major.ToString(CultureInfo.InvariantCulture) &
@@ -258,6 +260,9 @@ Public Function Logon(ByVal aLogonData As SAPConsBase.CLogonData) As Boolean Imp
             If m_IsDebugEnabled Then
                 m_Logger.Info("Load Aliases")
             End If
+            m_Aliases.Clear()
+            m_FieldTrans.Clear()
+            m_KeyDefs.Clear()
             rs = m_Database.OpenRecordset("Select * from GAXL_ALIAS")
             rs.MoveLast()
             rs.MoveFirst()

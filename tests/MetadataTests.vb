@@ -12,6 +12,23 @@ Public Class MetadataTests
     End Sub
 
     <Fact>
+    Public Sub ASecondLogonReadsTheNewDatabaseOnce()
+        Dim lConnector As ISAPConsConnector = SampleDatabase.LoggedOn()
+        lConnector.Documentation()
+        Dim lPath As String = SampleDatabase.Build()
+        Assert.True(lConnector.Logon(SampleDatabase.LogonData(lPath)))
+        Assert.Equal(lPath, lConnector.Documentation().Database)
+        ' the key figures are read once, so the key figure of a cell is found
+        Dim lResult As CGetDataResult = lConnector.GetData("CONS", SignHandlingType.NORMAL, True, {
+            SampleDatabase.Vector(DirectionType.None, "DIMEN", "C1"), SampleDatabase.Vector(DirectionType.None, "RVERS", "100"),
+            SampleDatabase.Vector(DirectionType.None, "RYEAR", "2026"), SampleDatabase.Vector(DirectionType.None, "PERID", "Q1"),
+            SampleDatabase.Vector(DirectionType.None, "KEYFIG", "HW"), SampleDatabase.Vector(DirectionType.X, "BUNIT", "C1000"),
+            SampleDatabase.Vector(DirectionType.Y, "RITEM", "20000")})
+        Assert.Equal("", lResult.Exception)
+        Assert.Equal(12050, lResult.Data.Single().Value)
+    End Sub
+
+    <Fact>
     Public Sub LogonWithAnEmptyFieldReturnsFalse()
         Dim lPath As String = SampleDatabase.Build()
         Assert.False(New GAXL().Logon(SampleDatabase.LogonData(lPath, "")))
