@@ -264,8 +264,10 @@ Public Function Logon(ByVal aLogonData As SAPConsBase.CLogonData) As Boolean Imp
             m_FieldTrans.Clear()
             m_KeyDefs.Clear()
             rs = m_Database.OpenRecordset("Select * from GAXL_ALIAS")
-            rs.MoveLast()
-            rs.MoveFirst()
+            If Not rs.EOF Then
+                rs.MoveLast()
+                rs.MoveFirst()
+            End If
             Dim lAlias As MyGlobals.CharAlias
             While Not rs.EOF
                 lAlias = New MyGlobals.CharAlias

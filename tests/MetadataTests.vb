@@ -29,6 +29,13 @@ Public Class MetadataTests
     End Sub
 
     <Fact>
+    Public Sub LogonWithoutAliasesSucceeds()
+        Dim lPath As String = SampleDatabase.Build()
+        SampleDatabase.Query(lPath, "DELETE FROM GAXL_ALIAS")
+        Assert.True(New GAXL().Logon(SampleDatabase.LogonData(lPath)))
+    End Sub
+
+    <Fact>
     Public Sub LogonWithAnEmptyFieldReturnsFalse()
         Dim lPath As String = SampleDatabase.Build()
         Assert.False(New GAXL().Logon(SampleDatabase.LogonData(lPath, "")))
