@@ -870,10 +870,8 @@ End Sub
 
     Friend Sub CommitTrans()
 
-        Try
-            m_Workspace.CommitTrans()
-        Catch
-        End Try
+        m_Workspace.CommitTrans()
+
     End Sub
 
     Friend Sub Rollback()
