@@ -1712,9 +1712,10 @@ End Sub
             End If
 
 
-            If lDec = 0 Then
+            If rs.NoMatch Then
                 lDec = 3
             End If
+            rs.Close()
             For iy = 0 To 8
                 lIdx = lIdx + 1
                 If lIdx = 9 Then
