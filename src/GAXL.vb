@@ -1479,8 +1479,14 @@ End Sub
 
         Next
 
+        If Not bMultBind Then
+            lobjSQL.Append("True ")
+        End If
+
         '*-- Finally build the group by clause
-        lobjSQL.AppendFormat(CultureInfo.InvariantCulture, "Group By {0}", lobjGByFields.ToString)
+        If lobjGByFields.Length > 0 Then
+            lobjSQL.AppendFormat(CultureInfo.InvariantCulture, "Group By {0}", lobjGByFields.ToString)
+        End If
 
         Return lobjSQL.ToString
 

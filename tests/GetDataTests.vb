@@ -173,4 +173,19 @@ Public Class GetDataTests
             SampleDatabase.Vector(DirectionType.X, "BUNIT", "C1000")))))
     End Sub
 
+    <Fact>
+    Public Sub KeyFiguresOnBothAxesAndAUnitWithoutDecimals()
+        Dim lPath As String = SampleDatabase.Build()
+        SampleDatabase.Query(lPath, "UPDATE Unit_T SET decimals = 0 WHERE Unit = 'PC'")
+        Dim lConnector As ISAPConsConnector = SampleDatabase.LoggedOn(lPath)
+        ' a unit of no decimals gives whole numbers
+        Dim lResult As CGetDataResult = lConnector.GetData("CONS", SignHandlingType.NORMAL, True, Vectors(SampleDatabase.Vector(DirectionType.None, "BUNIT", "C3000"),
+            SampleDatabase.Vector(DirectionType.X, "KEYFIG", "QTY"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000")))
+        Assert.Equal({"0,0=-10 PC"}, Cells(lResult))
+        Assert.Equal(0, lResult.Data.Single().DecimalPlaces)
+        ' with the key figure on both axes and all else fixed there is nothing to group by
+        Assert.Equal({"0,0=-250 USD"}, Cells(lConnector.GetData("CONS", SignHandlingType.NORMAL, True, Vectors(SampleDatabase.Vector(DirectionType.None, "BUNIT", "C3000"),
+            SampleDatabase.Vector(DirectionType.None, "RITEM", "40000"), SampleDatabase.Vector(DirectionType.X, "KEYFIG", "HW"), SampleDatabase.Vector(DirectionType.Y, "KEYFIG", "HW")))))
+    End Sub
+
 End Class
