@@ -1399,9 +1399,9 @@ End Sub
                                 lobjSQL.Append(" AND ")
                             End If
                             lobjSQL.AppendFormat(CultureInfo.InvariantCulture, "[{0}] = ""{1}""", l_CharVal.CharIdAccess, QuoteValue(l_CharVal.ValueId))
+                            bMultBind = True
                         End If
                     End If
-                    bMultBind = True
                 End If
             End If
         Next
