@@ -1274,7 +1274,7 @@ End Sub
                     For Each lCVSI As CharVal In l_CharVal.SetItems
 
                         Dim l_KeyFig As MyGlobals.KeyFig
-                        lFieldName = FieldTranslate(l_CharVal.ValueId, True)
+                        lFieldName = FieldTranslate(lCVSI.ValueId, True)
                         If lobjFields.Length > 0 Then
                             lobjFields.Append(", ")
                         End If
