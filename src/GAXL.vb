@@ -1766,10 +1766,10 @@ End Sub
             Dim obj As CDepCharDefinition
 
             obj = m_DependentChar.DepChars.SingleOrDefault(Function(p) String.Compare(p.CharId, aCharId, StringComparison.InvariantCulture) = 0)
+            sLastChar = aCharId
             If obj Is Nothing Then
                 sLastCompChar = String.Empty
             Else
-                sLastChar = aCharId
                 sLastCompChar = obj.DepCharId
             End If
         End If
