@@ -282,6 +282,7 @@ Public Function Logon(ByVal aLogonData As SAPConsBase.CLogonData) As Boolean Imp
                 m_Logger.Debug("Load FieldName translation")
             End If
 
+            rs.Close()
             rs = m_Database.OpenRecordset("Select * from GAXL_CHAR_DEF")
             rs.MoveLast()
             rs.MoveFirst()
@@ -318,6 +319,7 @@ Public Function Logon(ByVal aLogonData As SAPConsBase.CLogonData) As Boolean Imp
             If m_IsDebugEnabled Then
                 m_Logger.Debug("Load KeyFigs")
             End If
+            rs.Close()
             rs = m_Database.OpenRecordset("Select * from GAXL_KEYFIG")
             rs.MoveLast()
             rs.MoveFirst()
@@ -391,6 +393,9 @@ Private Sub OpenDatabase(ByVal aLogonData As CLogonData)
             If lRS.EOF Then
                 ' wir erwarten uns einen Eintrag
                 If Not m_Database Is Nothing Then
+                    lRS.Close()
+                    lRS = Nothing
+                    m_Workspace.Close()
                     m_Database = Nothing
                 End If
                 If m_IsDebugEnabled Then
@@ -759,10 +764,12 @@ End Sub
         Dim rs As Microsoft.Office.Interop.Access.Dao.Recordset = o.OpenRecordset(RecordsetTypeEnum.dbOpenDynaset)
         Do Until rs.EOF()
             If GetString(rs.Fields("hier_id")).Trim = aHier Then
+                rs.Close()
                 Return
             End If
             rs.MoveNext()
         Loop
+        rs.Close()
         Throw New CSAPConsAccessException With {.ErrorCode = CSAPConsAccessException.ERR_CAS_INVALID_HIERARCHY, .Parameter = aHier}
 
     End Sub
@@ -786,10 +793,12 @@ End Sub
         Dim rs As Microsoft.Office.Interop.Access.Dao.Recordset = o.OpenRecordset(RecordsetTypeEnum.dbOpenDynaset)
         Do Until rs.EOF()
             If NormalizeID(GetString(rs.Fields("set_id"))) = aSetId Then
+                rs.Close()
                 Return
             End If
             rs.MoveNext()
         Loop
+        rs.Close()
         Throw New CSAPConsAccessException With {.ErrorCode = CSAPConsAccessException.ERR_CAS_INVALID_SET, .Parameter = aSetId}
 
     End Sub
@@ -808,10 +817,12 @@ End Sub
         rs = qd.OpenRecordset(RecordsetTypeEnum.dbOpenDynaset)
         Do Until rs.EOF()
             If GetString(rs.Fields("value_id")).Trim = aValue Then
+                rs.Close()
                 Return
             End If
             rs.MoveNext()
         Loop
+        rs.Close()
         Throw New CSAPConsAccessException With {.ErrorCode = _
                      CSAPConsAccessException.ERR_CAS_INVALID_CHAR_VALUE, _
                      .Parameter = CAspectDefinition(aChar, True) & " = " & aValue}
