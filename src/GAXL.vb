@@ -1272,8 +1272,8 @@ End Sub
                         End If
                         lobjWhereZero.AppendFormat(CultureInfo.InvariantCulture, "[{0}] <> 0", lFieldName)
                         '*-- This is a TEMP fix because otherwise we would include both FrCu1 and Preisindex
-                        l_KeyFig = m_KeyDefs.SingleOrDefault(Function(p) String.Compare(p.CharId, l_CharVal.CharId, StringComparison.InvariantCulture) = 0)
-                        If Not l_KeyFig Is Nothing Then
+                        l_KeyFig = m_KeyDefs.SingleOrDefault(Function(p) String.Compare(p.CharId, l_CharVal.ValueId, StringComparison.InvariantCulture) = 0)
+                        If Not l_KeyFig Is Nothing AndAlso Not String.IsNullOrEmpty(l_KeyFig.Unit) Then
                             Dim lTmpStr As String
                             lTmpStr = String.Format(CultureInfo.InvariantCulture, "First([{0}]) as [{1}$UNIT],", l_KeyFig.Unit, l_CharVal.ValueId)
                             lobjFields.Insert(0, lTmpStr)
@@ -1290,10 +1290,10 @@ End Sub
                             lobjFields.Append(", ")
                         End If
                         lobjFields.AppendFormat(CultureInfo.InvariantCulture, "Sum([{0}]) as [{1}]", lFieldName, lCVSI.ValueId)
-                        l_KeyFig = m_KeyDefs.SingleOrDefault(Function(p) String.Compare(p.CharId, lCVSI.CharId, StringComparison.InvariantCulture) = 0)
-                        If Not l_KeyFig Is Nothing Then
+                        l_KeyFig = m_KeyDefs.SingleOrDefault(Function(p) String.Compare(p.CharId, lCVSI.ValueId, StringComparison.InvariantCulture) = 0)
+                        If Not l_KeyFig Is Nothing AndAlso Not String.IsNullOrEmpty(l_KeyFig.Unit) Then
                             Dim lTmpStr As String
-                            lTmpStr = String.Format(CultureInfo.InvariantCulture, "First([{0}]) as [{1}$UNIT],", l_KeyFig.Unit, l_CharVal.ValueId)
+                            lTmpStr = String.Format(CultureInfo.InvariantCulture, "First([{0}]) as [{1}$UNIT],", l_KeyFig.Unit, lCVSI.ValueId)
                             lobjFields.Insert(0, lTmpStr)
                         End If
 

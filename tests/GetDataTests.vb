@@ -174,15 +174,16 @@ Public Class GetDataTests
     End Sub
 
     <Fact>
-    Public Sub KeyFiguresOnBothAxesAndAUnitWithoutDecimals()
+    Public Sub UnitColumnsUnitsWithoutDecimalsAndKeyFiguresOnBothAxes()
         Dim lPath As String = SampleDatabase.Build()
-        SampleDatabase.Query(lPath, "UPDATE Unit_T SET decimals = 0 WHERE Unit = 'PC'")
+        ' PC has no decimals, and the unit of HW is read from the column Tcurr
+        SampleDatabase.Query(lPath, "UPDATE Unit_T SET decimals = 0 WHERE Unit = 'PC'; UPDATE GAXL_KEYFIG SET unit = 'Tcurr' WHERE value_id = 'HW'; " &
+            "UPDATE FILC_DB SET Tcurr = 'USD' WHERE Bunit = 'C3000'")
         Dim lConnector As ISAPConsConnector = SampleDatabase.LoggedOn(lPath)
-        ' a unit of no decimals gives whole numbers
         Dim lResult As CGetDataResult = lConnector.GetData("CONS", SignHandlingType.NORMAL, True, Vectors(SampleDatabase.Vector(DirectionType.None, "BUNIT", "C3000"),
-            SampleDatabase.Vector(DirectionType.X, "KEYFIG", "QTY"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000")))
-        Assert.Equal({"0,0=-10 PC"}, Cells(lResult))
-        Assert.Equal(0, lResult.Data.Single().DecimalPlaces)
+            SampleDatabase.Vector(DirectionType.X, "KEYFIG", "HW"), SampleDatabase.Vector(DirectionType.X, "KEYFIG", "QTY"), SampleDatabase.Vector(DirectionType.Y, "RITEM", "40000")))
+        Assert.Equal({"0,0=-250 USD", "0,1=-10 PC"}, Cells(lResult))
+        Assert.Equal({2, 0}, lResult.Data.OrderBy(Function(p) p.Column).Select(Function(p) p.DecimalPlaces))
         ' with the key figure on both axes and all else fixed there is nothing to group by
         Assert.Equal({"0,0=-250 USD"}, Cells(lConnector.GetData("CONS", SignHandlingType.NORMAL, True, Vectors(SampleDatabase.Vector(DirectionType.None, "BUNIT", "C3000"),
             SampleDatabase.Vector(DirectionType.None, "RITEM", "40000"), SampleDatabase.Vector(DirectionType.X, "KEYFIG", "HW"), SampleDatabase.Vector(DirectionType.Y, "KEYFIG", "HW")))))
