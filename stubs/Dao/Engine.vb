@@ -213,7 +213,6 @@ Public Class Workspace
     Private Sub EndTrans(ByVal undo As Boolean)
         CheckOpen()
         If m_Depth = 0 Then Throw Fail(3034, "You tried to commit or rollback a transaction without first beginning a transaction.")
-        m_Depth -= 1
         For Each db As Database In m_Databases
             If db.IsOpen AndAlso db.TxDepth > 0 Then
                 If undo Then db.Run("ROLLBACK TO dao_tx" & db.TxDepth, Nothing)
@@ -221,6 +220,8 @@ Public Class Workspace
                 db.TxDepth -= 1
             End If
         Next
+        ' Counted down only when it ended: a commit that fails leaves the transaction open, to be rolled back.
+        m_Depth -= 1
     End Sub
 
     ' Closing a workspace closes its databases.
