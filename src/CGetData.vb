@@ -1533,6 +1533,8 @@ Friend Class CGetData
                         lRes2 = lRes2 * 1000
                     ElseIf .Decimals = 1 Then
                         lRes2 = lRes2 * 10
+                    ElseIf .Decimals > 3 Then
+                        lRes2 = lRes2 * 10 ^ .Decimals
                     End If
 
                     ' Adds rather than assigns, because several records and several layer queries

@@ -45,10 +45,13 @@ Public Class SetDataTests
     Public Sub AValueWithFourDecimalsIsStoredWhole()
         Dim lPath As String = SampleDatabase.Build()
         SampleDatabase.Query(lPath, "UPDATE Unit_T SET decimals = 4 WHERE Unit = 'EUR'")
-        Dim lResult As CSetDataResult = SampleDatabase.LoggedOn(lPath).SetData("CONS", False, SignHandlingType.NORMAL, False, RevenueAndCost(),
+        Dim lConnector As ISAPConsConnector = SampleDatabase.LoggedOn(lPath)
+        Dim lResult As CSetDataResult = lConnector.SetData("CONS", False, SignHandlingType.NORMAL, False, RevenueAndCost(),
             {New CDataInstance With {.Row = 0, .Column = 0, .Value = -15001234, .DecimalPlaces = 4, .Unit = "EUR"}}, UpdateModeType.Unconditional)
         Assert.Equal(SetDataResultType.Success, lResult.SuccessFlag)
         Assert.Equal(-1500.1234, CDbl(SampleDatabase.Query(lPath, "SELECT HW FROM FILC_DB WHERE Rvers = '100' AND Perid = '003' AND Bunit = 'C1000' AND Item = '0000040000'")), 6)
+        ' and read back whole
+        Assert.Equal(-15001234L, Read(lConnector).First())
     End Sub
 
     <Fact>
