@@ -69,12 +69,12 @@ Friend Class CSetData
             '-----------------------------------------------------------------------------------------------------------------------
             ' debugging
             '-----------------------------------------------------------------------------------------------------------------------
-            If m_Parent.m_Logger.IsDebugEnabled Then
-                m_Parent.m_Logger.Debug( _
+            If GAXL.m_Logger.IsDebugEnabled Then
+                GAXL.m_Logger.Debug( _
                         "SetData Vectors ***************************************************************")
 
                 For Each xVector As CVector In aVectors
-                    m_Parent.m_Logger.Debug( _
+                    GAXL.m_Logger.Debug( _
                         xVector.CharId + ", " + _
                         xVector.Direction.ToString + ", " + _
                         xVector.ValueId + ", " + _
@@ -84,13 +84,13 @@ Friend Class CSetData
                         xVector.HierId _
                     )
                 Next
-                m_Parent.m_Logger.Debug( _
+                GAXL.m_Logger.Debug( _
                         "*******************************************************************************")
 
-                m_Parent.m_Logger.Debug( _
+                GAXL.m_Logger.Debug( _
                         "SetData Data ******************************************************************")
                 For Each xData As CDataInstance In aData
-                    m_Parent.m_Logger.Debug( _
+                    GAXL.m_Logger.Debug( _
                         xData.Column.ToString(System.Globalization.CultureInfo.InvariantCulture) + ", " + _
                         xData.Row.ToString(System.Globalization.CultureInfo.InvariantCulture) + ", " + _
                         xData.Value.ToString(System.Globalization.CultureInfo.InvariantCulture) + ", " + _
@@ -98,7 +98,7 @@ Friend Class CSetData
                         xData.Unit _
                     )
                 Next
-                m_Parent.m_Logger.Debug( _
+                GAXL.m_Logger.Debug( _
                         "*******************************************************************************")
             End If
 
@@ -342,10 +342,10 @@ Friend Class CSetData
                 End If
             End Try
 
-            If m_Parent.m_Logger.IsDebugEnabled Then
-                m_Parent.m_Logger.Debug("SetData created " & m_Result.Messages.Count & " messages.")
+            If GAXL.m_Logger.IsDebugEnabled Then
+                GAXL.m_Logger.Debug("SetData created " & m_Result.Messages.Count & " messages.")
                 For Each xMsg As CMessageInfo In m_Result.Messages
-                    m_Parent.m_Logger.Debug( _
+                    GAXL.m_Logger.Debug( _
                         xMsg.Row & ", " & _
                         xMsg.Column & ", " & _
                         xMsg.MessageType.ToString & ": " & _
@@ -356,14 +356,14 @@ Friend Class CSetData
             MyGlobals.ProfileStop(xStartSetData)
             MyGlobals.ProfilePrint()
         Catch ex As CSAPConsAccessException
-            If m_Parent.m_Logger.IsErrorEnabled Then
-                m_Parent.m_Logger.Error("Exception in method CSetData.Load: ", ex)
+            If GAXL.m_Logger.IsErrorEnabled Then
+                GAXL.m_Logger.Error("Exception in method CSetData.Load: ", ex)
             End If
             m_Result.Exception = m_Parent.ProcessError(ex)
             m_Success = False
         Catch ex As Exception
-            If m_Parent.m_Logger.IsErrorEnabled Then
-                m_Parent.m_Logger.Error("Exception in method CSetData.Load: ", ex)
+            If GAXL.m_Logger.IsErrorEnabled Then
+                GAXL.m_Logger.Error("Exception in method CSetData.Load: ", ex)
             End If
             m_Result.Exception = ex.Message
             m_Success = False
@@ -719,9 +719,9 @@ Friend Class CSetData
         ' order, with key figure K. The statement is: insert into GAXL_UPDATE ([A],[B],[K]) select
         ' iif([A] is Null, "", [A]),"",sum([K]) from GAXL_FILC_DB where [A] = "E1" AND [B] <>
         ' "XXXX" AND ((not [K] is Null)) and ([B] <> "NNNN") group by [A]
-        If m_Parent.m_Logger.IsDebugEnabled Then
-            m_Parent.m_Logger.Debug("******************BREAKDOWNS***********************************")
-            m_Parent.m_Logger.Debug("GAXL.CSetDatat.UpdateData SQLstatement: " + xSQL)
+        If GAXL.m_Logger.IsDebugEnabled Then
+            GAXL.m_Logger.Debug("******************BREAKDOWNS***********************************")
+            GAXL.m_Logger.Debug("GAXL.CSetDatat.UpdateData SQLstatement: " + xSQL)
         End If
         '----------------------------------------------------------------------------------------------------------------------------
         ' Inserts the distinct records from gaxl_filc - using the set-ids instead of truncating.
@@ -732,9 +732,9 @@ Friend Class CSetData
             ' GAXL_UPDATE is emptied first so that it holds only this call's rows.
             m_DB.Execute("delete * from GAXL_UPDATE")
             m_DB.Execute(xSQL)
-            If m_Parent.m_Logger.IsDebugEnabled Then
-                MyGlobals.TraceRS(m_DB.OpenRecordset("GAXL_UPDATE"), m_Parent.m_Logger)
-                m_Parent.m_Logger.Debug("***************************************************************")
+            If GAXL.m_Logger.IsDebugEnabled Then
+                MyGlobals.TraceRS(m_DB.OpenRecordset("GAXL_UPDATE"), GAXL.m_Logger)
+                GAXL.m_Logger.Debug("***************************************************************")
             End If
 
             Dim xQuery As Microsoft.Office.Interop.Access.Dao.QueryDef = MyGlobals.OpenQuery("GAXL_UPDATE_COPY", m_DB)
@@ -829,10 +829,10 @@ Friend Class CSetData
                 End Try
             End If
 
-            If m_Parent.m_Logger.IsDebugEnabled Then
-                m_Parent.m_Logger.Debug("************ Sumitems *********************************************")
-                MyGlobals.TraceRS(m_DB.OpenRecordset("GAXL_UPDATE"), m_Parent.m_Logger)
-                m_Parent.m_Logger.Debug("*******************************************************************")
+            If GAXL.m_Logger.IsDebugEnabled Then
+                GAXL.m_Logger.Debug("************ Sumitems *********************************************")
+                MyGlobals.TraceRS(m_DB.OpenRecordset("GAXL_UPDATE"), GAXL.m_Logger)
+                GAXL.m_Logger.Debug("*******************************************************************")
             End If
         Finally
             m_Parent.CommitTrans()
@@ -1161,8 +1161,8 @@ Friend Class CSetData
                 xRecordSet.MoveNext()
             Loop
         Catch ex As Exception
-            If m_Parent.m_Logger.IsErrorEnabled Then
-                m_Parent.m_Logger.Error("Exception in method CollectErrors: ", ex)
+            If GAXL.m_Logger.IsErrorEnabled Then
+                GAXL.m_Logger.Error("Exception in method CollectErrors: ", ex)
             End If
             ' Any failure while reading ends the loop and leaves one general ZIE message. Messages
             ' already added stay.
@@ -1301,7 +1301,7 @@ Friend Class CSetData
             ' data transformation (note that an error must not rearange the data)
             '------------------------------------------------------------------------------------------------------------------------
 
-            If m_Parent.m_Logger.IsDebugEnabled Then
+            If GAXL.m_Logger.IsDebugEnabled Then
                 ' In debug mode, a copy of the table before transformation is kept in
                 ' gaxl_filc_db_$ for inspection.
                 m_DB.Execute("Delete * from [GAXL_FILC_DB_$]")
@@ -1309,8 +1309,8 @@ Friend Class CSetData
             End If
             TransformData()
 
-            If m_Parent.m_Logger.IsDebugEnabled Then
-                MyGlobals.TraceRS(m_DB.OpenRecordset("GAXL_UPDATE"), m_Parent.m_Logger)
+            If GAXL.m_Logger.IsDebugEnabled Then
+                MyGlobals.TraceRS(m_DB.OpenRecordset("GAXL_UPDATE"), GAXL.m_Logger)
             End If
             m_Parent.CommitTrans()
         Catch
@@ -1382,8 +1382,8 @@ Friend Class CSetData
         ' instead of ending a loop.
         MyGlobals.OpenQuery("GAXL_ADJUST_SIGN_" & xSignCharacter & "_0", m_DB).Execute()
         MyGlobals.OpenQuery("GAXL_ADJUST_SIGN_" & xSignCharacter & "_1", m_DB).Execute()
-        If m_Parent.m_Logger.IsDebugEnabled Then
-            MyGlobals.TraceRS(m_DB.OpenRecordset("GAXL_UPDATE"), m_Parent.m_Logger)
+        If GAXL.m_Logger.IsDebugEnabled Then
+            MyGlobals.TraceRS(m_DB.OpenRecordset("GAXL_UPDATE"), GAXL.m_Logger)
         End If
         MyGlobals.ProfileStop(8)
 
@@ -1444,8 +1444,8 @@ Friend Class CSetData
             ' (error 32000) also undoes the merge.
             CollectErrors()
             MyGlobals.ProfileStop(6)
-            If m_Parent.m_Logger.IsDebugEnabled Then
-                MyGlobals.TraceRS(m_DB.OpenRecordset("GAXL_UPDATE"), m_Parent.m_Logger)
+            If GAXL.m_Logger.IsDebugEnabled Then
+                MyGlobals.TraceRS(m_DB.OpenRecordset("GAXL_UPDATE"), GAXL.m_Logger)
             End If
             m_Parent.CommitTrans()
             MyGlobals.ProfileStop(5)
@@ -1485,8 +1485,8 @@ Friend Class CSetData
             xCol = Integer.Parse(xSplit(0), Globalization.NumberStyles.AllowLeadingWhite Or Globalization.NumberStyles.AllowTrailingWhite Or Globalization.NumberStyles.AllowLeadingSign Or Globalization.NumberStyles.AllowTrailingSign)
             xRow = Integer.Parse(xSplit(1), Globalization.NumberStyles.AllowLeadingWhite Or Globalization.NumberStyles.AllowTrailingWhite Or Globalization.NumberStyles.AllowLeadingSign Or Globalization.NumberStyles.AllowTrailingSign)
         Catch ex As Exception
-            If m_Parent.m_Logger.IsWarnEnabled Then
-                m_Parent.m_Logger.Warn("Method MessageAppend: Cannot retrieve X and Y from message -> using -1 (i.e. global message).")
+            If GAXL.m_Logger.IsWarnEnabled Then
+                GAXL.m_Logger.Warn("Method MessageAppend: Cannot retrieve X and Y from message -> using -1 (i.e. global message).")
             End If
             xCol = -1
             xRow = -1
