@@ -14,39 +14,31 @@ Friend Class CDocumentation
     ''' </summary>
     Friend Sub Load(ByVal aParent As GAXL, ByVal aWS As Microsoft.Office.Interop.Access.Dao.Workspace, ByVal aDB As Microsoft.Office.Interop.Access.Dao.Database)
 
-        Dim ex1 As Exception
         Try
             Me.Database = aDB.Name
         Catch ex As Exception
-            ex1 = ex
-            Me.Database = ex1.Message
+            Me.Database = ex.Message
         End Try
 
-        Dim ex2 As Exception
         Try
             Me.User = aParent.UserName
         Catch ex As Exception
-            ex2 = ex
-            Me.User = ex2.Message
+            Me.User = ex.Message
         End Try
 
-        Dim ex3 As Exception
         Try
             ' as we are within an assembly including the version as metadata, we take this version.
             Me.Version = My.Application.Info.Version.ToString(4)
         Catch ex As Exception
-            ex3 = ex
-            Me.Version = ex3.Message
+            Me.Version = ex.Message
         End Try
 
-        Dim ex4 As Exception
         Try
             ' For example, AccessVersion 4.0, Build 10 and database version 12.0 give "4.0.10
             ' (12.0)".
             Me.DbVersion = aDB.Properties("AccessVersion").Value.ToString() + "." + aDB.Properties("Build").Value.ToString() + " (" + aDB.Version + ")"
         Catch ex As Exception
-            ex4 = ex
-            Me.DbVersion = ex4.Message
+            Me.DbVersion = ex.Message
         End Try
 
         Try

@@ -48,15 +48,15 @@ Friend Class CListAsSet
   ''' Linear scan with the same comparison as Contains; returns -1 when the item is absent.
   ''' </summary>
   Overloads Function IndexOf(item As String) As Integer
-    Dim Index As Integer = -1, Count As Integer = 0
+    Dim lResult As Integer = -1, lPos As Integer = 0
     For Each lVal In Me
       If String.Compare(lVal, item, StringComparison.InvariantCulture) = 0 Then
-        Index = Count
+        lResult = lPos
         Exit For
       End If
-      Count += 1
+      lPos += 1
     Next
-    Return Index
+    Return lResult
   End Function
 
   Overloads Function IndexOf(item As String, index As Integer) As Integer
@@ -96,7 +96,7 @@ Friend Class CharValList
   ''' match, and creates one otherwise. ParentCharId is not compared, so a repeat call with
   ''' another parent returns the first entry unchanged.
   ''' </summary>
-  Public Function CreateCharVal(aCharId As String, aCharVal As String, aIsSet As SetType, aIsNode As Boolean, aHierarchy As String, aParentId As String, Optional aIsAlias As Boolean = False) As CharVal
+  Public Function CreateCharVal(aCharId As String, aValueId As String, aIsSet As SetType, aIsNode As Boolean, aHierarchy As String, aParentId As String, Optional aIsAlias As Boolean = False) As CharVal
     If String.IsNullOrEmpty(aCharId) Then Throw New ArgumentException("Parameter aCharId is empty string or nothing.", "aCharId")
 
     Dim lVal As CharVal = Nothing
@@ -108,7 +108,7 @@ Friend Class CharValList
       Add(aCharId, lList)
     End If
     For Each p As CharVal In lList
-      If String.Compare(p.ValueId, aCharVal, StringComparison.InvariantCulture) = 0 AndAlso p.IsSet = aIsSet AndAlso String.Compare(p.HierarchyId, aHierarchy, StringComparison.InvariantCulture) = 0 AndAlso p.IsNode = aIsNode AndAlso p.IsAliasExpansion = aIsAlias Then
+      If String.Compare(p.ValueId, aValueId, StringComparison.InvariantCulture) = 0 AndAlso p.IsSet = aIsSet AndAlso String.Compare(p.HierarchyId, aHierarchy, StringComparison.InvariantCulture) = 0 AndAlso p.IsNode = aIsNode AndAlso p.IsAliasExpansion = aIsAlias Then
         lVal = p
         Exit For
       End If
@@ -116,7 +116,7 @@ Friend Class CharValList
     If lVal Is Nothing Then
       lVal = New CharVal(aCharId)
       lVal.CharIdAccess = m_GAXL.FieldTranslate(aCharId, False)
-      lVal.ValueId = aCharVal
+      lVal.ValueId = aValueId
       lVal.HierarchyId = aHierarchy
       lVal.ParentCharId = aParentId
       lVal.IsNode = aIsNode
@@ -315,11 +315,11 @@ Friend Class CHierValues
 
       'query passes
       lQuery = OpenQuery("GAXL_HIER_TOP_" & aCharId, aDB)
-      ' Code 32763 is used both for a missing query and for an empty top level; Parameter
+      ' ERR_CAS_INVALID_HIERARCHY is used both for a missing query and for an empty top level; Parameter
       ' carries the hierarchy id.
       If lQuery Is Nothing Then
         'Error_Handling: throw appropriate exception
-        Throw New CSAPConsAccessException() With {.ErrorCode = 32763, .Parameter = aHierId}
+        Throw New CSAPConsAccessException() With {.ErrorCode = CSAPConsAccessException.ERR_CAS_INVALID_HIERARCHY, .Parameter = aHierId}
       End If
       aParent.BindDependents(lQuery, aBindingArray)
 
@@ -329,7 +329,7 @@ Friend Class CHierValues
       lRst = lQuery.OpenRecordset
       If lRst.EOF Then
         'Error_Handling: throw appropriate exception
-        Throw New CSAPConsAccessException() With {.ErrorCode = 32763, .Parameter = aHierId}
+        Throw New CSAPConsAccessException() With {.ErrorCode = CSAPConsAccessException.ERR_CAS_INVALID_HIERARCHY, .Parameter = aHierId}
       End If
       ' RecordCount counts only the rows reached so far; after MoveLast it counts all top nodes.
       lRst.MoveLast()
@@ -391,7 +391,7 @@ Friend Class CHierValues
       m_Query = OpenQuery("GAXL_HIER_VAL_" & aCharId, aDB)
       If m_Query Is Nothing Then
         'Error_Handling: throw appropriate exception!
-        Throw New CSAPConsAccessException() With {.ErrorCode = 32763}
+        Throw New CSAPConsAccessException() With {.ErrorCode = CSAPConsAccessException.ERR_CAS_INVALID_HIERARCHY}
       End If
       aParent.BindDependents(m_Query, aBindingArray)
     End If
