@@ -132,7 +132,7 @@ Friend Class CAspectDefinition
 
     Try
       'open DAO recordset with tabs and columns of table
-      aRS = aDB.OpenRecordset("GAXL_CHAR_DEF", Type.Missing, Type.Missing, Type.Missing)
+      aRS = aDB.OpenRecordset("GAXL_CHAR_DEF")
 
       'count record in table
       aRS.MoveLast(0)
@@ -185,7 +185,7 @@ Friend Class CAspectDefinition
           aCharDefAccess.CanHierRollup = GetBoolean(aRS.Fields("hierRollup"))
         Else
           aCharDefAccess.IsNewGroup = False
-          aCharDefAccess.LazyCompound = CType(0, LazyCompoundType)
+          aCharDefAccess.LazyCompound = LazyCompoundType.None
           aCharDefAccess.CanHierRollup = False
         End If
 

@@ -754,14 +754,14 @@ End Sub
     ''' <param name="aDepBind">Dependencies.</param>
     ''' <remarks>Throws an exception if the passed ID is not valid.</remarks>
     Friend Sub IsValidHierarchy(ByVal aChar As String, ByVal aHier As String, ByVal aDepBind As IEnumerable(Of CCharIdValueId))
-        Dim o As Microsoft.Office.Interop.Access.Dao.QueryDef
+        Dim qd As Microsoft.Office.Interop.Access.Dao.QueryDef
 
-        o = OpenQuery("GAXL_CHAR_HIER_" & aChar, m_Database)
-        If o Is Nothing Then
+        qd = OpenQuery("GAXL_CHAR_HIER_" & aChar, m_Database)
+        If qd Is Nothing Then
             Throw New CSAPConsAccessException With {.ErrorCode = CSAPConsAccessException.ERR_CAS_INVALID_HIERARCHY, .Parameter = aHier}
         End If
-        BindDependents(o, aDepBind)
-        Dim rs As Microsoft.Office.Interop.Access.Dao.Recordset = o.OpenRecordset(RecordsetTypeEnum.dbOpenDynaset)
+        BindDependents(qd, aDepBind)
+        Dim rs As Microsoft.Office.Interop.Access.Dao.Recordset = qd.OpenRecordset(RecordsetTypeEnum.dbOpenDynaset)
         Do Until rs.EOF()
             If GetString(rs.Fields("hier_id")).Trim = aHier Then
                 rs.Close()
@@ -782,15 +782,15 @@ End Sub
     ''' <param name="aBindingArray"></param>
     ''' <remarks>Throws an exception if the passed ID is not valid.</remarks>
     Friend Sub IsValidSet(ByVal aChar As String, ByVal aSetId As String, ByVal aBindingArray As IEnumerable(Of CCharIdValueId))
-        Dim o As Microsoft.Office.Interop.Access.Dao.QueryDef
+        Dim qd As Microsoft.Office.Interop.Access.Dao.QueryDef
 
-        o = OpenQuery("GAXL_CHAR_SET_" & aChar, m_Database)
-        If o Is Nothing Then
+        qd = OpenQuery("GAXL_CHAR_SET_" & aChar, m_Database)
+        If qd Is Nothing Then
             Throw New CSAPConsAccessException With _
             {.ErrorCode = CSAPConsAccessException.ERR_CAS_INVALID_SET, .Parameter = aSetId}
         End If
-        BindDependents(o, aBindingArray)
-        Dim rs As Microsoft.Office.Interop.Access.Dao.Recordset = o.OpenRecordset(RecordsetTypeEnum.dbOpenDynaset)
+        BindDependents(qd, aBindingArray)
+        Dim rs As Microsoft.Office.Interop.Access.Dao.Recordset = qd.OpenRecordset(RecordsetTypeEnum.dbOpenDynaset)
         Do Until rs.EOF()
             If NormalizeID(GetString(rs.Fields("set_id"))) = aSetId Then
                 rs.Close()
@@ -839,10 +839,10 @@ End Sub
     ''' characteristic is expected to be filled</remarks>
     Friend Sub IsValidBinding(ByVal aDepBind As IEnumerable(Of CCharIdValueId), ByVal aCharId As String, ByVal aUsage As UsageType)
 
-        For Each l_DepCharId As CDepCharDefinition In m_DependentChar.DepChars
-            If String.Compare(l_DepCharId.CharId, aCharId, StringComparison.InvariantCulture) = 0 Then
-                If l_DepCharId.Usage(aUsage) = True Then
-                    If aDepBind.Count(Function(p) String.Compare(p.CharId, l_DepCharId.DepCharId, StringComparison.InvariantCulture) = 0) = 0 Then
+        For Each l_DepChar As CDepCharDefinition In m_DependentChar.DepChars
+            If String.Compare(l_DepChar.CharId, aCharId, StringComparison.InvariantCulture) = 0 Then
+                If l_DepChar.Usage(aUsage) = True Then
+                    If aDepBind.Count(Function(p) String.Compare(p.CharId, l_DepChar.DepCharId, StringComparison.InvariantCulture) = 0) = 0 Then
                         Throw New CSAPConsAccessException With {.ErrorCode = CSAPConsAccessException.ERR_CAS_INCOMPLETE_BINDING}
                     End If
                 End If
@@ -977,7 +977,7 @@ End Sub
     Friend Function ComputeUnit(ByVal aRS As Microsoft.Office.Interop.Access.Dao.Recordset, ByVal aKeyFig As String, _
                                     ByVal aFixed As IEnumerable(Of CharVal)) As String
 
-        Dim lUnitFld As String
+        Dim lUnitVal As String
 
         If aRS Is Nothing Then
             Throw New ArgumentNullException("aRS", "Parameter aRS is nothing.")
@@ -994,7 +994,7 @@ End Sub
         Static sb As New StringBuilder
         sb.Clear()
 
-        lUnitFld = String.Empty
+        lUnitVal = String.Empty
 
         For Each lFldId As String In KeyFigure(aKeyFig).ChangesOn.Split(";"c)
             If Not String.IsNullOrEmpty(lFldId) Then
@@ -1030,29 +1030,29 @@ End Sub
             Dim lUnitRec As Microsoft.Office.Interop.Access.Dao.Recordset
             lUnitRec = m_Database.OpenRecordset(ReplaceParameterSQL(aRS, l_KeyFig.SQLStatement, aFixed))
             If lUnitRec.EOF Then
-                lUnitFld = String.Empty
+                lUnitVal = String.Empty
             Else
-                lUnitFld = GetString(lUnitRec.Fields("unit"))
+                lUnitVal = GetString(lUnitRec.Fields("unit"))
             End If
             lUnitRec.Close()
         Else
             '2. or else: a field with the same name as the keyfig extended by '$UNIT'
-            lUnitFld = GetString(aRS.Fields(aKeyFig & "$UNIT")).Trim
-            If String.Compare(lUnitFld, "NNNN", StringComparison.InvariantCulture) = 0 _
-                OrElse String.Compare(lUnitFld, "XXXX", StringComparison.InvariantCulture) = 0 Then
-                lUnitFld = String.Empty
+            lUnitVal = GetString(aRS.Fields(aKeyFig & "$UNIT")).Trim
+            If String.Compare(lUnitVal, "NNNN", StringComparison.InvariantCulture) = 0 _
+                OrElse String.Compare(lUnitVal, "XXXX", StringComparison.InvariantCulture) = 0 Then
+                lUnitVal = String.Empty
             End If
         End If
 
         If sb.Length > 0 Then
-            Dim l_Unit As New MyGlobals.UnitDef With {.Dependencies = sb.ToString, .KeyFig = aKeyFig, .Value = lUnitFld}
+            Dim l_Unit As New MyGlobals.UnitDef With {.Dependencies = sb.ToString, .KeyFig = aKeyFig, .Value = lUnitVal}
             lCache.Add(l_Unit)
-            While lCache.Count > 32
+            While lCache.Count > UNIT_DEF_CACHE_SIZE
                 lCache.RemoveAt(0)
             End While
         End If
 
-        Return lUnitFld
+        Return lUnitVal
 
     End Function
 
@@ -1104,7 +1104,7 @@ End Sub
             End If
         End If
         If String.IsNullOrEmpty(lKeyFig) Then
-            Throw New CSAPConsAccessException With {.ErrorCode = 32000, .MessageID = "ZMU", .Parameter = CAspectDefinition("KEYFIG", True)}
+            Throw New CSAPConsAccessException With {.ErrorCode = ERR_UPDATE, .MessageID = ID_ERR_MISSING_UNIT, .Parameter = CAspectDefinition("KEYFIG", True)}
         End If
 
 
@@ -1141,7 +1141,7 @@ End Sub
                 End If
             End If
             If Not String.IsNullOrEmpty(lFldId) Then
-                Throw New CSAPConsAccessException With {.ErrorCode = 32000, .MessageID = "ZMU", .Parameter = CAspectDefinition(lFldId, False)}
+                Throw New CSAPConsAccessException With {.ErrorCode = ERR_UPDATE, .MessageID = ID_ERR_MISSING_UNIT, .Parameter = CAspectDefinition(lFldId, False)}
             End If
         Next
 
@@ -1169,7 +1169,7 @@ End Sub
         If sb.Length > 0 Then
             Dim lUnit = New MyGlobals.UnitDef With {.Dependencies = sb.ToString, .KeyFig = lKeyFig, .Value = lUnitVal}
             lCache.Add(lUnit)
-            While lCache.Count > 32
+            While lCache.Count > UNIT_DEF_CACHE_SIZE
                 lCache.RemoveAt(0)
             End While
         End If
@@ -1774,14 +1774,14 @@ End Sub
         Static sLastChar As String
         Static sLastCompChar As String
         If String.Compare(sLastChar, aCharId, StringComparison.InvariantCulture) <> 0 Then
-            Dim obj As CDepCharDefinition
+            Dim lDepChar As CDepCharDefinition
 
-            obj = m_DependentChar.DepChars.SingleOrDefault(Function(p) String.Compare(p.CharId, aCharId, StringComparison.InvariantCulture) = 0)
+            lDepChar = m_DependentChar.DepChars.SingleOrDefault(Function(p) String.Compare(p.CharId, aCharId, StringComparison.InvariantCulture) = 0)
             sLastChar = aCharId
-            If obj Is Nothing Then
+            If lDepChar Is Nothing Then
                 sLastCompChar = String.Empty
             Else
-                sLastCompChar = obj.DepCharId
+                sLastCompChar = lDepChar.DepCharId
             End If
         End If
         Return sLastCompChar
