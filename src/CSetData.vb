@@ -1293,7 +1293,7 @@ Friend Class CSetData
                     ' MessageAppend parses this same form to place messages on the cell.
                     MyGlobals.SetString(xFilcRs.Fields("Ref" & xKeyFigName), (xData.Column & " " & xData.Row))
 
-                    xFilcRs.Update(1, False)
+                    xFilcRs.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
                 End If
             Next
 

@@ -514,7 +514,7 @@ Friend Class CUpdateable
                             ' cell is kept.
                             lFILC_DB.Fields(lKeyFigYX).Value = 0
                             MyGlobals.SetString(lFILC_DB.Fields("Ref" & lKeyFigYX), (lIX & " " & lIY))
-                            lFILC_DB.Update(Access.Dao.RecordsetOptionEnum.dbDenyWrite, False)
+                            lFILC_DB.Update(Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
                         End If
                     Next
                 End If

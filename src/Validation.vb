@@ -168,7 +168,7 @@ Partial Friend Class Validation
                     MyGlobals.SetString(colRecord.Fields("txt"), MyGlobals.GetString(NewRst1.Fields("item")).TrimEnd() & ": " & _
                         MyGlobals.GetString(NewRst1.Fields("Txtmi")).TrimEnd() & get_message("0467"))
 
-                    Call colRecord.Update(1, False)
+                    Call colRecord.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                     g_FlagEnd = "X"
                     intSeqnr = intSeqnr + 1
@@ -226,7 +226,7 @@ Partial Friend Class Validation
                     MyGlobals.SetString(colRecord.Fields("MessType"), msgtype)
                     MyGlobals.SetString(colRecord.Fields("txt"), get_message("B028", MyGlobals.GetString(newRst1.Fields("Ritem")).TrimEnd(), "", ""))
 
-                    Call colRecord.Update(1, False)
+                    Call colRecord.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                     g_FlagEnd = "X"
                     intSeqnr = intSeqnr + 1
@@ -359,7 +359,7 @@ Partial Friend Class Validation
                     ' result, so a later read always finds text.
                     g_FormelRS.Edit()
                     MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
-                    Call g_FormelRS.Update(1, False)
+                    Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case "<>"
                     FeldObj1 = GetOperand(strAktValRl, valueFeld1)
@@ -380,7 +380,7 @@ Partial Friend Class Validation
 
                     g_FormelRS.Edit()
                     MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
-                    Call g_FormelRS.Update(1, False)
+                    Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case ">"
                     FeldObj1 = GetOperand(strAktValRl, valueFeld1)
@@ -401,7 +401,7 @@ Partial Friend Class Validation
 
                     g_FormelRS.Edit()
                     MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
-                    Call g_FormelRS.Update(1, False)
+                    Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case ">="
                     FeldObj1 = GetOperand(strAktValRl, valueFeld1)
@@ -422,7 +422,7 @@ Partial Friend Class Validation
 
                     g_FormelRS.Edit()
                     MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
-                    Call g_FormelRS.Update(1, False)
+                    Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case "<"
                     FeldObj1 = GetOperand(strAktValRl, valueFeld1)
@@ -443,7 +443,7 @@ Partial Friend Class Validation
 
                     g_FormelRS.Edit()
                     MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
-                    Call g_FormelRS.Update(1, False)
+                    Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case "<="
                     FeldObj1 = GetOperand(strAktValRl, valueFeld1)
@@ -464,7 +464,7 @@ Partial Friend Class Validation
 
                     g_FormelRS.Edit()
                     MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
-                    Call g_FormelRS.Update(1, False)
+                    Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case "AND"
                     FeldObj1 = GetOperand(strAktValRl, valueFeld1)
@@ -481,7 +481,7 @@ Partial Friend Class Validation
 
                     g_FormelRS.Edit()
                     MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
-                    Call g_FormelRS.Update(1, False)
+                    Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case "OR"
                     FeldObj1 = GetOperand(strAktValRl, valueFeld1)
@@ -499,7 +499,7 @@ Partial Friend Class Validation
 
                     g_FormelRS.Edit()
                     MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
-                    Call g_FormelRS.Update(1, False)
+                    Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case "NOT"
                     FeldObj1 = GetOperand(strAktValRl, valueFeld1)
@@ -513,7 +513,7 @@ Partial Friend Class Validation
 
                     g_FormelRS.Edit()
                     MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
-                    Call g_FormelRS.Update(1, False)
+                    Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case "+"
                     FeldObj1 = GetOperand(strAktValRl, valueFeld1)
@@ -530,7 +530,7 @@ Partial Friend Class Validation
 
                     g_FormelRS.Edit()
                     MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
-                    Call g_FormelRS.Update(1, False)
+                    Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case "-"
                     FeldObj1 = GetOperand(strAktValRl, valueFeld1)
@@ -547,7 +547,7 @@ Partial Friend Class Validation
 
                     g_FormelRS.Edit()
                     MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
-                    Call g_FormelRS.Update(1, False)
+                    Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case "/"
                     FeldObj1 = GetOperand(strAktValRl, valueFeld1)
@@ -564,7 +564,7 @@ Partial Friend Class Validation
 
                     g_FormelRS.Edit()
                     MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
-                    Call g_FormelRS.Update(1, False)
+                    Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case "*"
                     FeldObj1 = GetOperand(strAktValRl, valueFeld1)
@@ -581,7 +581,7 @@ Partial Friend Class Validation
 
                     g_FormelRS.Edit()
                     MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
-                    Call g_FormelRS.Update(1, False)
+                    Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case "->"
                     FeldObj1 = GetOperand(strAktValRl, valueFeld1)
@@ -598,7 +598,7 @@ Partial Friend Class Validation
 
                     g_FormelRS.Edit()
                     MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
-                    Call g_FormelRS.Update(1, False)
+                    Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case "<->"
                     FeldObj1 = GetOperand(strAktValRl, valueFeld1)
@@ -615,7 +615,7 @@ Partial Friend Class Validation
 
                     g_FormelRS.Edit()
                     MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
-                    Call g_FormelRS.Update(1, False)
+                    Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
             End Select
 
             colRecord.Close()
@@ -681,7 +681,7 @@ Partial Friend Class Validation
             colRecord.Fields("ValRl").Value = "R999"
             colRecord.Fields("MessType").Value = "I"
             colRecord.Fields("txt").Value = get_message("B035")
-            colRecord.Update(1, False)
+            colRecord.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
         Finally
             If colRecord IsNot Nothing Then colRecord.Close()
         End Try
@@ -725,7 +725,7 @@ Partial Friend Class Validation
                     Result = KonstNumber
                     NewRst1.Edit()
                     MyGlobals.SetString(NewRst1.Fields("Reslt"), g_SQL)
-                    Call NewRst1.Update(1, False)
+                    Call NewRst1.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
                     Exit Try
                 Else
                     Dim g_SQLQuery As Microsoft.Office.Interop.Access.Dao.QueryDef = m_DB.QueryDefs(g_SQL)
@@ -778,7 +778,7 @@ Partial Friend Class Validation
                             Result = 0.0
                             NewRst1.Edit()
                             MyGlobals.SetString(NewRst1.Fields("Reslt"), Result.ToString(System.Globalization.CultureInfo.InvariantCulture))
-                            Call NewRst1.Update(1, False)
+                            Call NewRst1.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
                             Exit Try
                         Case 1
                             'OK, nachsehen
@@ -819,7 +819,7 @@ Partial Friend Class Validation
 
                             NewRst1.Edit()
                             MyGlobals.SetString(NewRst1.Fields("Reslt"), Result.ToString(System.Globalization.CultureInfo.InvariantCulture))
-                            Call NewRst1.Update(1, False)
+                            Call NewRst1.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
                             Exit Try
                         Case Else
                             ' With more than one row, the first such operand is kept in
@@ -916,7 +916,7 @@ Partial Friend Class Validation
                 MyGlobals.SetString(colRecord.Fields("MessType"), msgtype.ToString)
                 MyGlobals.SetString(colRecord.Fields("txt"), strErrorText)
 
-                Call colRecord.Update(1, False)
+                Call colRecord.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 errorCode = errorCode + 1
                 Call R3Messag.MoveNext()
@@ -946,7 +946,7 @@ Partial Friend Class Validation
             MyGlobals.SetDouble(R3Messag.Fields("NumError"), g_NumError)
             MyGlobals.SetDouble(R3Messag.Fields("NumWarning"), g_NumWarning)
 
-            Call R3Messag.Update(1, False)
+            Call R3Messag.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
         Else
             R3Messag.Edit()
             MyGlobals.SetString(R3Messag.Fields("Date"), String.Format("{0:dd.MM.yyyy}", ValDate))
@@ -954,7 +954,7 @@ Partial Friend Class Validation
             MyGlobals.SetDouble(R3Messag.Fields("NumError"), g_NumError)
             MyGlobals.SetDouble(R3Messag.Fields("NumWarning"), g_NumWarning)
 
-            Call R3Messag.Update(1, False)
+            Call R3Messag.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
         End If
         R3Messag.Close()
 
@@ -1129,7 +1129,7 @@ Partial Friend Class Validation
                         MyGlobals.SetDouble(RstResult.Fields("Result1"), g_ValDyn1LC)
                         MyGlobals.SetDouble(RstResult.Fields("Result2"), g_ValDyn2LC)
 
-                        Call RstResult.Update(1, False)
+                        Call RstResult.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                     End If
 WeiterNextNext:
@@ -1225,7 +1225,7 @@ WeiterNextNext:
                         MyGlobals.SetDouble(rstResult.Fields("Result1"), g_ValDyn1LC)
                         MyGlobals.SetDouble(rstResult.Fields("Result2"), g_ValDyn2LC)
 
-                        rstResult.Update(1, False)
+                        rstResult.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                     End If 'Richtig
 
@@ -1320,7 +1320,7 @@ WeiterNextNext:
                         MyGlobals.SetDouble(rstResult.Fields("Result1"), g_ValDyn1LC)
                         MyGlobals.SetDouble(rstResult.Fields("Result2"), g_ValDyn2LC)
 
-                        Call rstResult.Update(1, False)
+                        Call rstResult.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                     End If 'Richtig
 
@@ -1418,7 +1418,7 @@ WeiterNextNext:
                         MyGlobals.SetDouble(rstResult.Fields("Result1"), g_ValDyn1LC)
                         MyGlobals.SetDouble(rstResult.Fields("Result2"), g_ValDyn2LC)
 
-                        Call rstResult.Update(1, False)
+                        Call rstResult.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
                     End If 'Richtig
 
 WeiterNextNext:
@@ -1512,7 +1512,7 @@ WeiterNextNext:
                         rstResult.Fields("Result1").Value = g_ValDyn1LC
                         rstResult.Fields("Result2").Value = g_ValDyn2LC
 
-                        Call rstResult.Update(1, False)
+                        Call rstResult.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
                     End If 'Richtig
 
 WeiterNextNext:
@@ -1671,7 +1671,7 @@ WeiterNextNext:
                         MyGlobals.SetDouble(rstResult.Fields("Result1"), g_ValDyn1LC)
                         MyGlobals.SetDouble(rstResult.Fields("Result2"), g_ValDyn2LC)
 
-                        Call rstResult.Update(1, False)
+                        Call rstResult.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
                     End If 'Richtig
 
 WeiterNextNext:

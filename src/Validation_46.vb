@@ -125,7 +125,7 @@ Friend Class Validation_46
                             End Select
                         End If
                     Next
-                    lValFilcDb.Update(DAO.UpdateCriteriaEnum.dbUpdateRegular, False)
+                    lValFilcDb.Update(DAO.UpdateTypeEnum.dbUpdateRegular, False)
                 End If
                 lValRl.MoveNext()
             End While
@@ -222,7 +222,7 @@ Friend Class Validation_46
             MyGlobals.SetString(lValResult.Fields("ValRl"), "R999")
             MyGlobals.SetString(lValResult.Fields("MessType"), "I")
             MyGlobals.SetString(lValResult.Fields("txt"), m_Parent.R3Message("ZMI", Nothing))
-            lValResult.Update(DAO.UpdateCriteriaEnum.dbUpdateRegular, False)
+            lValResult.Update(DAO.UpdateTypeEnum.dbUpdateRegular, False)
         Finally
             If lValResult IsNot Nothing Then lValResult.Close()
         End Try
@@ -289,7 +289,7 @@ Friend Class Validation_46
                 MyGlobals.SetString(lValError.Fields("ValRl"), MyGlobals.GetString(lErrMessage.Fields("ValRl")))
                 MyGlobals.SetString(lValError.Fields("MessType"), MyGlobals.GetString(lErrMessage.Fields("MessType")))
                 MyGlobals.SetString(lValError.Fields("txt"), MyGlobals.GetString(lErrMessage.Fields("txt")))
-                lValError.Update(DAO.UpdateCriteriaEnum.dbUpdateRegular, False)
+                lValError.Update(DAO.UpdateTypeEnum.dbUpdateRegular, False)
                 lSeq += 1
                 lErrMessage.MoveNext()
             End While
@@ -321,14 +321,14 @@ Friend Class Validation_46
                 MyGlobals.SetString(lValState.Fields("Time"), String.Format("{0:HH:mm:ss}", lNow))
                 MyGlobals.SetDouble(lValState.Fields("NumError"), lError)
                 MyGlobals.SetDouble(lValState.Fields("NumWarning"), lWarning)
-                lValState.Update(DAO.UpdateCriteriaEnum.dbUpdateRegular, False)
+                lValState.Update(DAO.UpdateTypeEnum.dbUpdateRegular, False)
             Else
                 lValState.Edit()
                 MyGlobals.SetString(lValState.Fields("Date"), String.Format("{0:dd.MM.yyyy}", lNow))
                 MyGlobals.SetString(lValState.Fields("Time"), String.Format("{0:HH:mm:ss}", lNow))
                 MyGlobals.SetDouble(lValState.Fields("NumError"), lError)
                 MyGlobals.SetDouble(lValState.Fields("NumWarning"), lWarning)
-                lValState.Update(DAO.UpdateCriteriaEnum.dbUpdateRegular, False)
+                lValState.Update(DAO.UpdateTypeEnum.dbUpdateRegular, False)
             End If
         Finally
             If lValError IsNot Nothing Then lValError.Close()
@@ -623,7 +623,7 @@ Friend Class Validation_46
                     Else
                         MyGlobals.SetDouble(lPool.Fields("HW"), MyGlobals.GetDouble(lFillSum.Fields("HW")))
                     End If
-                    lPool.Update(DAO.UpdateCriteriaEnum.dbUpdateRegular, False)
+                    lPool.Update(DAO.UpdateTypeEnum.dbUpdateRegular, False)
                 End If
                 lFillSum.MoveNext()
             End While
@@ -695,7 +695,7 @@ Friend Class Validation_46
             End If
             MyGlobals.SetString(lValResult.Fields("MessType"), lMessType)
             MyGlobals.SetString(lValResult.Fields("txt"), lMessTxt)
-            lValResult.Update(DAO.UpdateCriteriaEnum.dbUpdateRegular, False)
+            lValResult.Update(DAO.UpdateTypeEnum.dbUpdateRegular, False)
         Finally
             If lValResult IsNot Nothing Then lValResult.Close()
         End Try
@@ -850,7 +850,7 @@ Friend Class Validation_46
                     MyGlobals.SetString(lValResult.Fields("MessType"), lValGr)
                     MyGlobals.SetString(lValResult.Fields("txt"), MyGlobals.GetString(lQueryRS.Fields("item")).TrimEnd() & ": " & _
                     MyGlobals.GetString(lQueryRS.Fields("Txtmi")).TrimEnd() & m_Parent.R3Message("467", Nothing))
-                    lValResult.Update(DAO.UpdateCriteriaEnum.dbUpdateRegular, False)
+                    lValResult.Update(DAO.UpdateTypeEnum.dbUpdateRegular, False)
                     lFound = True
                     lRuleCounter += 1
                     lQueryRS.MoveNext()

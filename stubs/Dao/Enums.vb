@@ -8,13 +8,11 @@ Public Enum RecordsetTypeEnum
 End Enum
 
 Public Enum RecordsetOptionEnum
-    dbDenyWrite = 1
     dbReadOnly = 4
     dbFailOnError = 128
 End Enum
 
-' In DAO dbUpdateRegular belongs to UpdateTypeEnum; the connector names it on UpdateCriteriaEnum.
-Public Enum UpdateCriteriaEnum
+Public Enum UpdateTypeEnum
     dbUpdateRegular = 1
 End Enum
 
