@@ -118,7 +118,7 @@ Partial Friend Class Validation
     Public Sub CheckBreakdown()
         Dim colRecord As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
         Dim MsgType As String
-        Dim SQL As String
+        Dim queryName As String
         Dim Query As Microsoft.Office.Interop.Access.Dao.QueryDef
         Dim NewRst1 As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
         Dim intSeqnr As Integer
@@ -131,12 +131,12 @@ Partial Friend Class Validation
 
         ' HB = 0 uses Val_BreakCheck; every other HB value uses the HB2 variant.
         If MyGlobals.GetInt32(g_TodoRS.Fields("HB")) = 0 Then
-            SQL = "Val_BreakCheck"
+            queryName = "Val_BreakCheck"
         Else
-            SQL = "Val_BreakCheck_HB2"
+            queryName = "Val_BreakCheck_HB2"
         End If
 
-        Query = m_DB.QueryDefs(SQL)
+        Query = m_DB.QueryDefs(queryName)
         MyGlobals.ReplaceParameterQuery(Query, g_TodoRS)
 
         NewRst1 = Query.OpenRecordset
@@ -292,7 +292,6 @@ Partial Friend Class Validation
         Dim ItemOperator As String
         Dim valueFeld1 As String
         Dim valueFeld2 As String
-        Dim String1 As String
         Dim colRecord As Microsoft.Office.Interop.Access.Dao.Recordset
         Dim FeldObj1 As Object
         Dim FeldObj2 As Object
@@ -304,7 +303,7 @@ Partial Friend Class Validation
         Dim Result4 As Double?
         ' Stays NO_VALID when the operator yields no result or its operands are not of the
         ' expected type.
-        Dim Item3 As String = NO_VALID
+        Dim resultText As String = NO_VALID
 
         colRecord = m_DB.OpenRecordset("ValResult", Microsoft.Office.Interop.Access.Dao.RecordsetTypeEnum.dbOpenTable)
 
@@ -353,12 +352,12 @@ Partial Friend Class Validation
 
                     ' True and False are stored as their Boolean text; the arithmetic cases below
                     ' store numbers in invariant format.
-                    If Result.HasValue Then Item3 = Result.ToString()
+                    If Result.HasValue Then resultText = Result.ToString()
 
                     ' Reslt is written in every operator case, with NO_VALID when there is no
                     ' result, so a later read always finds text.
                     g_FormelRS.Edit()
-                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
+                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), resultText)
                     Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case "<>"
@@ -376,10 +375,10 @@ Partial Friend Class Validation
                         End If
                     End If
 
-                    If Result.HasValue Then Item3 = Result.ToString()
+                    If Result.HasValue Then resultText = Result.ToString()
 
                     g_FormelRS.Edit()
-                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
+                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), resultText)
                     Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case ">"
@@ -397,10 +396,10 @@ Partial Friend Class Validation
                         End If
                     End If
 
-                    If Result.HasValue Then Item3 = Result.ToString()
+                    If Result.HasValue Then resultText = Result.ToString()
 
                     g_FormelRS.Edit()
-                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
+                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), resultText)
                     Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case ">="
@@ -418,10 +417,10 @@ Partial Friend Class Validation
                         End If
                     End If
 
-                    If Result.HasValue Then Item3 = Result.ToString()
+                    If Result.HasValue Then resultText = Result.ToString()
 
                     g_FormelRS.Edit()
-                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
+                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), resultText)
                     Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case "<"
@@ -439,10 +438,10 @@ Partial Friend Class Validation
                         End If
                     End If
 
-                    If Result.HasValue Then Item3 = Result.ToString()
+                    If Result.HasValue Then resultText = Result.ToString()
 
                     g_FormelRS.Edit()
-                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
+                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), resultText)
                     Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case "<="
@@ -460,10 +459,10 @@ Partial Friend Class Validation
                         End If
                     End If
 
-                    If Result.HasValue Then Item3 = Result.ToString()
+                    If Result.HasValue Then resultText = Result.ToString()
 
                     g_FormelRS.Edit()
-                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
+                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), resultText)
                     Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case "AND"
@@ -477,10 +476,10 @@ Partial Friend Class Validation
                         Result = V_And(X, Y)
                     End If
 
-                    If Result.HasValue Then Item3 = Result.ToString()
+                    If Result.HasValue Then resultText = Result.ToString()
 
                     g_FormelRS.Edit()
-                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
+                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), resultText)
                     Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case "OR"
@@ -495,10 +494,10 @@ Partial Friend Class Validation
 
                     End If
 
-                    If Result.HasValue Then Item3 = Result.ToString()
+                    If Result.HasValue Then resultText = Result.ToString()
 
                     g_FormelRS.Edit()
-                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
+                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), resultText)
                     Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case "NOT"
@@ -509,10 +508,10 @@ Partial Friend Class Validation
                         Result = V_Not(X)
                     End If
 
-                    If Result.HasValue Then Item3 = Result.ToString()
+                    If Result.HasValue Then resultText = Result.ToString()
 
                     g_FormelRS.Edit()
-                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
+                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), resultText)
                     Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case "+"
@@ -526,10 +525,10 @@ Partial Friend Class Validation
                         Result4 = V_Plus(Result1, Result2)
                     End If
 
-                    If Result4.HasValue Then Item3 = Result4.Value.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                    If Result4.HasValue Then resultText = Result4.Value.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
                     g_FormelRS.Edit()
-                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
+                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), resultText)
                     Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case "-"
@@ -543,10 +542,10 @@ Partial Friend Class Validation
                         Result4 = V_Minus(Result1, Result2)
                     End If
 
-                    If Result4.HasValue Then Item3 = Result4.Value.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                    If Result4.HasValue Then resultText = Result4.Value.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
                     g_FormelRS.Edit()
-                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
+                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), resultText)
                     Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case "/"
@@ -560,10 +559,10 @@ Partial Friend Class Validation
                         Result4 = V_Div(Result1, Result2)
                     End If
 
-                    If Result4.HasValue Then Item3 = Result4.Value.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                    If Result4.HasValue Then resultText = Result4.Value.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
                     g_FormelRS.Edit()
-                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
+                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), resultText)
                     Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case "*"
@@ -577,10 +576,10 @@ Partial Friend Class Validation
                         Result4 = V_Mul(Result1, Result2)
                     End If
 
-                    If Result4.HasValue Then Item3 = Result4.Value.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                    If Result4.HasValue Then resultText = Result4.Value.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
                     g_FormelRS.Edit()
-                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
+                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), resultText)
                     Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case "->"
@@ -594,10 +593,10 @@ Partial Friend Class Validation
                         Result = V_Impl(X, Y)
                     End If
 
-                    If Result.HasValue Then Item3 = Result.ToString()
+                    If Result.HasValue Then resultText = Result.ToString()
 
                     g_FormelRS.Edit()
-                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
+                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), resultText)
                     Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
                 Case "<->"
@@ -611,17 +610,16 @@ Partial Friend Class Validation
                         Result = V_Aeqv(X, Y)
                     End If
 
-                    If Result.HasValue Then Item3 = Result.ToString()
+                    If Result.HasValue Then resultText = Result.ToString()
 
                     g_FormelRS.Edit()
-                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), Item3)
+                    MyGlobals.SetString(g_FormelRS.Fields("Reslt"), resultText)
                     Call g_FormelRS.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
             End Select
 
             colRecord.Close()
             If Result.HasValue Then Return Result.Value
-            String1 = MyGlobals.GetString(g_FormelRS.Fields("Reslt"))
-            Return If(Double.TryParse(String1, NumberStyles.Float, CultureInfo.InvariantCulture, Result1), CObj(Result1), Nothing)
+            Return If(Double.TryParse(MyGlobals.GetString(g_FormelRS.Fields("Reslt")), NumberStyles.Float, CultureInfo.InvariantCulture, Result1), CObj(Result1), Nothing)
         End If
 
         ' Reached only when the row was not found or had no operator.
@@ -696,7 +694,7 @@ Partial Friend Class Validation
                                 ByVal aOP As String) As Object
 
         Dim Result As Double = 0.0
-        Dim lcTclg As String = String.Empty
+        Dim lcItclg As String = String.Empty
         Dim lcItem As String = String.Empty
         Dim lcSityp As String = String.Empty
         Dim lcSitem As String = String.Empty
@@ -728,17 +726,17 @@ Partial Friend Class Validation
                     Call NewRst1.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
                     Exit Try
                 Else
-                    Dim g_SQLQuery As Microsoft.Office.Interop.Access.Dao.QueryDef = m_DB.QueryDefs(g_SQL)
-                    MyGlobals.ReplaceParameterQuery(g_SQLQuery, g_TodoRS)
+                    Dim operandQuery As Microsoft.Office.Interop.Access.Dao.QueryDef = m_DB.QueryDefs(g_SQL)
+                    MyGlobals.ReplaceParameterQuery(operandQuery, g_TodoRS)
                     Dim strParameterName As String
                     Dim strParameterValue As String
 
                     ' PItclg is set to "IC" on every operand query, so each stored query used as
                     ' an operand has to declare that parameter. A ParamN named PItclg overrides
                     ' it.
-                    lcTclg = "IC"
+                    lcItclg = "IC"
 
-                    g_SQLQuery.Parameters("PItclg").Value = lcTclg
+                    operandQuery.Parameters("PItclg").Value = lcItclg
 
                     lcSityp = "1"
                     Dim strFieldName As String
@@ -757,12 +755,12 @@ Partial Friend Class Validation
 
                         If Not String.IsNullOrEmpty(strParameterName) Then
                             strParameterValue = MyGlobals.GetString(NewRst1.Fields(strFieldValue)).Trim
-                            g_SQLQuery.Parameters(strParameterName).Value = strParameterValue
+                            operandQuery.Parameters(strParameterName).Value = strParameterValue
 
-                            Call GetParameterForFactor(strParameterName, strParameterValue, lcTclg, lcItem, lcSityp, lcSitem)
+                            Call GetParameterForFactor(strParameterName, strParameterValue, lcItclg, lcItem, lcSityp, lcSitem)
                         End If
                     Next intCounter1
-                    NewRst2 = g_SQLQuery.OpenRecordset
+                    NewRst2 = operandQuery.OpenRecordset
 
                     ' Rows are counted by walking to EOF, which does not depend on how far DAO has
                     ' populated RecordCount.
@@ -782,7 +780,6 @@ Partial Friend Class Validation
                             Exit Try
                         Case 1
                             'OK, nachsehen
-                            intCounter1 = 1
 
                             ' Counting left the cursor at EOF, so it is moved back before HW is
                             ' read.
@@ -790,13 +787,13 @@ Partial Friend Class Validation
                             If MyGlobals.IsDBNull(NewRst2.Fields("HW")) Then
                                 Result = 0
                             Else
-                                ' intCounter1 is 1 here, so HW is taken as it is. With HB = 1, HW1
-                                ' is added as well, and a null in either field counts as 0.
-                                Result = intCounter1 * MyGlobals.GetDouble(NewRst2.Fields("HW"))
+                                ' HW is taken as it is. With HB = 1, HW1 is added as well, and a
+                                ' null in either field counts as 0.
+                                Result = MyGlobals.GetDouble(NewRst2.Fields("HW"))
                             End If
                             If MyGlobals.GetInt32(g_TodoRS.Fields("HB")) = 1 Then
                                 If Not MyGlobals.IsDBNull(NewRst2.Fields("HW1")) Then
-                                    Result = Result + intCounter1 * MyGlobals.GetDouble(NewRst2.Fields("HW1"))
+                                    Result = Result + MyGlobals.GetDouble(NewRst2.Fields("HW1"))
                                 End If
                             End If
 
@@ -864,7 +861,7 @@ Partial Friend Class Validation
         Dim R3Messag As Microsoft.Office.Interop.Access.Dao.Recordset
         Dim colRecord As Microsoft.Office.Interop.Access.Dao.Recordset
         Dim msgtype As Char
-        Dim errorCode As Integer
+        Dim seqnr As Integer
 
         Dim qTodo As Microsoft.Office.Interop.Access.Dao.QueryDef = m_DB.QueryDefs("Val_Error_Delete")
         MyGlobals.ReplaceParameterQuery(qTodo, g_TodoRS)
@@ -879,13 +876,14 @@ Partial Friend Class Validation
         If R3Messag.RecordCount > 0 Then
             Call R3Messag.MoveFirst()
 
-            errorCode = 1
+            seqnr = 1
         End If
 
         CSingleton.Instance.DBEngine.BeginTrans()
         Try
             'Ausgabe der roten Ergebniszeilen
             Do While Not R3Messag.EOF
+                ' A row with an empty MessType is counted as an error.
                 msgtype = "E"c
                 If Not String.IsNullOrEmpty(MyGlobals.GetString(R3Messag.Fields("MessType"))) Then
                     msgtype = MyGlobals.GetString(R3Messag.Fields("MessType"))(0)
@@ -896,11 +894,7 @@ Partial Friend Class Validation
                     strErrorText = MyGlobals.GetString(R3Messag.Fields("ValGr")) & " / " & MyGlobals.GetString(R3Messag.Fields("ValRl"))
                 End If
 
-                ' A row with an empty MessType is counted as an error.
-                Dim MyMessType As Char = "E"c
-                If Not String.IsNullOrEmpty(MyGlobals.GetString(R3Messag.Fields("MessType"))) Then MyMessType = MyGlobals.GetString(R3Messag.Fields("MessType"))(0)
-
-                Select Case MyMessType
+                Select Case msgtype
                     Case "E"c
                         g_NumError = g_NumError + 1
                     Case "W"c
@@ -912,13 +906,13 @@ Partial Friend Class Validation
                 MyGlobals.RecordCopy(colRecord, g_TodoRS)
 
                 ' Seqnr is the row's position in ValResult_Select2 order, starting at 1.
-                MyGlobals.SetString(colRecord.Fields("Seqnr"), errorCode.ToString(CultureInfo.InvariantCulture))
+                MyGlobals.SetString(colRecord.Fields("Seqnr"), seqnr.ToString(CultureInfo.InvariantCulture))
                 MyGlobals.SetString(colRecord.Fields("MessType"), msgtype.ToString)
                 MyGlobals.SetString(colRecord.Fields("txt"), strErrorText)
 
                 Call colRecord.Update(Microsoft.Office.Interop.Access.Dao.UpdateTypeEnum.dbUpdateRegular, False)
 
-                errorCode = errorCode + 1
+                seqnr = seqnr + 1
                 Call R3Messag.MoveNext()
             Loop
             CSingleton.Instance.DBEngine.CommitTrans(0)
@@ -1084,20 +1078,20 @@ Partial Friend Class Validation
 
                 Do Until m_RecordSet2.EOF
 
-                    ' okCount starts True here and is cleared on a key mismatch. The other _Dyn
+                    ' keysMatch starts True here and is cleared on a key mismatch. The other _Dyn
                     ' methods use the opposite sense to the same effect.
-                    Dim okCount As Boolean = True
-                    Dim Count As Integer = 1
+                    Dim keysMatch As Boolean = True
+                    Dim i As Integer = 1
 
-                    Do While Not String.IsNullOrEmpty(g_CompFields(Count))
-                        If String.Compare(MyGlobals.GetString(m_RecordSet1.Fields(g_CompFields(Count))), MyGlobals.GetString(m_RecordSet2.Fields(g_CompFields(Count))), StringComparison.InvariantCulture) <> 0 Then
-                            okCount = False
+                    Do While Not String.IsNullOrEmpty(g_CompFields(i))
+                        If String.Compare(MyGlobals.GetString(m_RecordSet1.Fields(g_CompFields(i))), MyGlobals.GetString(m_RecordSet2.Fields(g_CompFields(i))), StringComparison.InvariantCulture) <> 0 Then
+                            keysMatch = False
                             Exit Do
                         End If
-                        Count = Count + 1
+                        i = i + 1
                     Loop
 
-                    If okCount = False Then
+                    If keysMatch = False Then
                         GoTo WeiterNextNext
                     End If
 
@@ -1182,20 +1176,20 @@ WeiterNextNext:
                 m_RecordSet2.MoveFirst()
 
                 Do Until m_RecordSet2.EOF
-                    Dim okCount As Boolean = False
-                    Dim Count As Integer = 1
+                    Dim keysDiffer As Boolean = False
+                    Dim i As Integer = 1
 
-                    Do While g_CompFields(Count) <> String.Empty
+                    Do While g_CompFields(i) <> String.Empty
 
-                        If String.Compare(MyGlobals.GetString(m_RecordSet1.Fields(g_CompFields(Count))), MyGlobals.GetString(m_RecordSet2.Fields(g_CompFields(Count))), StringComparison.InvariantCulture) <> 0 Then
-                            okCount = True
+                        If String.Compare(MyGlobals.GetString(m_RecordSet1.Fields(g_CompFields(i))), MyGlobals.GetString(m_RecordSet2.Fields(g_CompFields(i))), StringComparison.InvariantCulture) <> 0 Then
+                            keysDiffer = True
                             Exit Do
                         End If
 
-                        Count = Count + 1
+                        i = i + 1
                     Loop
 
-                    If okCount Then
+                    If keysDiffer Then
                         GoTo WeiterNextNext
                     End If
 
@@ -1278,19 +1272,19 @@ WeiterNextNext:
 
                 Do Until m_RecordSet2.EOF
 
-                    Dim okCount As Boolean = False
-                    Dim Count As Integer = 1
+                    Dim keysDiffer As Boolean = False
+                    Dim i As Integer = 1
 
-                    Do While Not String.IsNullOrEmpty(g_CompFields(Count))
+                    Do While Not String.IsNullOrEmpty(g_CompFields(i))
 
-                        If String.Compare(MyGlobals.GetString(m_RecordSet1.Fields(g_CompFields(Count))), MyGlobals.GetString(m_RecordSet2.Fields(g_CompFields(Count))), StringComparison.InvariantCulture) <> 0 Then
-                            okCount = True
+                        If String.Compare(MyGlobals.GetString(m_RecordSet1.Fields(g_CompFields(i))), MyGlobals.GetString(m_RecordSet2.Fields(g_CompFields(i))), StringComparison.InvariantCulture) <> 0 Then
+                            keysDiffer = True
                             Exit Do
                         End If
-                        Count = Count + 1
+                        i = i + 1
                     Loop
 
-                    If okCount Then
+                    If keysDiffer Then
                         GoTo WeiterNextNext
                     End If
 
@@ -1379,18 +1373,18 @@ WeiterNextNext:
                 Call m_RecordSet2.MoveFirst()
                 Do Until m_RecordSet2.EOF
 
-                    Dim okCount As Boolean = False
-                    Dim Count As Integer = 1
+                    Dim keysDiffer As Boolean = False
+                    Dim i As Integer = 1
 
-                    Do While Not String.IsNullOrEmpty(g_CompFields(Count))
-                        If String.Compare(MyGlobals.GetString(m_RecordSet1.Fields(g_CompFields(Count))), MyGlobals.GetString(m_RecordSet2.Fields(g_CompFields(Count))), StringComparison.InvariantCulture) <> 0 Then
-                            okCount = True
+                    Do While Not String.IsNullOrEmpty(g_CompFields(i))
+                        If String.Compare(MyGlobals.GetString(m_RecordSet1.Fields(g_CompFields(i))), MyGlobals.GetString(m_RecordSet2.Fields(g_CompFields(i))), StringComparison.InvariantCulture) <> 0 Then
+                            keysDiffer = True
                             Exit Do
                         End If
-                        Count = Count + 1
+                        i = i + 1
                     Loop
 
-                    If okCount Then
+                    If keysDiffer Then
                         GoTo WeiterNextNext
                     End If
                     If MyGlobals.IsDBNull(m_RecordSet1.Fields("HW")) Then
@@ -1473,18 +1467,18 @@ WeiterNextNext:
 
                 Do Until m_RecordSet2.EOF
 
-                    Dim okCount As Boolean = False
-                    Dim Count As Integer = 1
+                    Dim keysDiffer As Boolean = False
+                    Dim i As Integer = 1
 
-                    Do While Not String.IsNullOrEmpty(g_CompFields(Count))
-                        If String.Compare(MyGlobals.GetString(m_RecordSet1.Fields(g_CompFields(Count))), MyGlobals.GetString(m_RecordSet2.Fields(g_CompFields(Count))), StringComparison.InvariantCulture) <> 0 Then
-                            okCount = True
+                    Do While Not String.IsNullOrEmpty(g_CompFields(i))
+                        If String.Compare(MyGlobals.GetString(m_RecordSet1.Fields(g_CompFields(i))), MyGlobals.GetString(m_RecordSet2.Fields(g_CompFields(i))), StringComparison.InvariantCulture) <> 0 Then
+                            keysDiffer = True
                             Exit Do
                         End If
-                        Count = Count + 1
+                        i = i + 1
                     Loop
 
-                    If okCount Then
+                    If keysDiffer Then
                         GoTo WeiterNextNext
                     End If
 
@@ -1631,18 +1625,18 @@ WeiterNextNext:
 
                 Do Until m_RecordSet2.EOF
 
-                    Dim okCount As Boolean = False
+                    Dim keysDiffer As Boolean = False
 
                     i = 1
                     Do While Not String.IsNullOrEmpty(g_CompFields(i))
                         If String.Compare(MyGlobals.GetString(m_RecordSet1.Fields(g_CompFields(i))), MyGlobals.GetString(m_RecordSet2.Fields(g_CompFields(i))), StringComparison.InvariantCulture) <> 0 Then
-                            okCount = True
+                            keysDiffer = True
                             Exit Do
                         End If
                         i = i + 1
                     Loop
 
-                    If okCount Then
+                    If keysDiffer Then
                         GoTo WeiterNextNext
                     End If
 
