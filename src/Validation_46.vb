@@ -385,7 +385,6 @@ Friend Class Validation_46
     ''' returns Nothing.
     ''' </summary>
     Private Function Formel(ByVal aFormelRS As DAO.Recordset) As Object
-        Dim lResult As Object
         Dim lOperator As String
         Dim lOperand1 As Object
         Dim lOperand2 As Object
@@ -495,7 +494,7 @@ Friend Class Validation_46
                 End If
             End If
         ElseIf String.Compare(lOperator, "*", StringComparison.InvariantCulture) = 0 Then
-            If lOperand1 Is Nothing OrElse Not lOperand1.GetType().Equals(GetType(Double)) Then
+            If Not TypeOf lOperand1 Is Double Then
                 Return Nothing
             Else
                 lResultContainer = CDbl(lOperand1) * CDbl(lOperand2)
@@ -524,9 +523,7 @@ Friend Class Validation_46
             g_Operand2 = lOperand2
         End If
 
-        lResult = lResultContainer
-
-        Return lResult
+        Return lResultContainer
     End Function
 
     Private Sub EvaluateValidations(ByVal aDim As String, ByVal aItclg As String, ByVal aRvers As String, ByVal aBunit As String, ByVal aRyear As String, ByVal aPeriod As String, ByVal aHB1 As Boolean)
@@ -713,7 +710,6 @@ Friend Class Validation_46
         Dim lVg As DAO.Recordset = Nothing
         Dim lVgrl As DAO.Recordset = Nothing
         Dim lRl As DAO.Recordset = Nothing
-        Dim lRuleSeq As DAO.Recordset = Nothing
 
         Dim lFound As Boolean = False
         Dim lValGroup As String = String.Empty
@@ -782,7 +778,6 @@ Friend Class Validation_46
         Finally
             If lQuery IsNot Nothing Then lQuery.Close()
             If lVg IsNot Nothing Then lVg.Close()
-            If lRuleSeq IsNot Nothing Then lRuleSeq.Close()
             If lVgrl IsNot Nothing Then lVgrl.Close()
         End Try
         Return lFound
@@ -800,7 +795,7 @@ Friend Class Validation_46
         Dim lFound As Boolean = False
 
         ' Written to MessType, so every row here counts as an error in PutVal.
-        Dim lValGr As String = "E"
+        Dim lMessType As String = "E"
 
         Dim lSelect As String
         If aHB = 1 Then
@@ -847,7 +842,7 @@ Friend Class Validation_46
                     ' shown.
                     MyGlobals.SetString(lValResult.Fields("Reslt1"), Math.Abs(MyGlobals.GetDouble(lQueryRS.Fields("HW_E"))).ToString(Globalization.CultureInfo.InvariantCulture))
                     MyGlobals.SetString(lValResult.Fields("Reslt2"), Math.Abs(MyGlobals.GetDouble(lQueryRS.Fields("HW_AR"))).ToString(Globalization.CultureInfo.InvariantCulture))
-                    MyGlobals.SetString(lValResult.Fields("MessType"), lValGr)
+                    MyGlobals.SetString(lValResult.Fields("MessType"), lMessType)
                     MyGlobals.SetString(lValResult.Fields("txt"), MyGlobals.GetString(lQueryRS.Fields("item")).TrimEnd() & ": " & _
                     MyGlobals.GetString(lQueryRS.Fields("Txtmi")).TrimEnd() & m_Parent.R3Message("467", Nothing))
                     lValResult.Update(DAO.UpdateTypeEnum.dbUpdateRegular, False)

@@ -10,8 +10,8 @@ Partial Friend Class Validation
 
         Dim strErrorText As String
         Dim newRS As Microsoft.Office.Interop.Access.Dao.Recordset
-        Dim MMSepTxt() As String = New String(10 - 1) {}
-        Dim FieldName As String
+        Dim zvTexts(9) As String
+        Dim headerText As String
         Dim R3Messag As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
 
         Dim level As Integer
@@ -20,7 +20,7 @@ Partial Friend Class Validation
         Try
             ' The lookup throws when VAL_FILC_DB is missing. In that case, and when Validate46
             ' fails, the checks below run instead.
-            Dim m_FILC_TABLE As Microsoft.Office.Interop.Access.Dao.TableDef = m_DB.TableDefs("VAL_FILC_DB")
+            Dim filcTable As Microsoft.Office.Interop.Access.Dao.TableDef = m_DB.TableDefs("VAL_FILC_DB")
             Dim validation46 As New Validation_46(m_Parent, m_DB)
 
 
@@ -78,7 +78,7 @@ Partial Friend Class Validation
             ' AbsolutePosition is zero based, so slot n gets the nth ZV text in text_id order,
             ' which is ZVn only when no number is skipped. HB is used as the index later, so it
             ' has to be 0 to 9.
-            MMSepTxt(newRS.AbsolutePosition Mod 10) = newRS.Fields("descr").Value.ToString
+            zvTexts(newRS.AbsolutePosition Mod 10) = newRS.Fields("descr").Value.ToString
 
             newRS.MoveNext()
 
@@ -113,9 +113,9 @@ Partial Friend Class Validation
 
         Do Until g_TodoRS.EOF
 
-            FieldName = MMSepTxt(CInt(g_TodoRS.Fields("HB").Value))
+            headerText = zvTexts(CInt(g_TodoRS.Fields("HB").Value))
 
-            aMessages.Add(New CMessageInfo() With {.Row = -2, .Column = -2, .Message = MyGlobals.R3Message(g_TodoRS, FieldName), .MessageType = MessageType.Info})
+            aMessages.Add(New CMessageInfo() With {.Row = -2, .Column = -2, .Message = MyGlobals.R3Message(g_TodoRS, headerText), .MessageType = MessageType.Info})
             MyGlobals.ReplaceParameterQuery(qTodo, g_TodoRS)
 
             R3Messag = qTodo.OpenRecordset()
