@@ -369,12 +369,12 @@ Friend Class CGetData
 
         ' if helper table is empty 
         If lXHeaderList.Count = 0 Then
-            Throw New CSAPConsAccessException() With {.ErrorCode = 32755}
+            Throw New CSAPConsAccessException() With {.ErrorCode = CSAPConsAccessException.ERR_CAS_INVALID_X_HEADER}
         End If
 
         ' if helper table is empty 
         If lYHeaderList.Count = 0 Then
-            Throw New CSAPConsAccessException() With {.ErrorCode = 32754}
+            Throw New CSAPConsAccessException() With {.ErrorCode = CSAPConsAccessException.ERR_CAS_INVALID_Y_HEADER}
         End If
 
         ' initialize dimensions
@@ -409,7 +409,7 @@ Friend Class CGetData
 
                         ' The first vector of a fixed characteristic creates its value. Later
                         ' vectors for the same characteristic are only checked against it and fail
-                        ' with 32757 when their value differs.
+                        ' with ERR_CAS_INVALID_CHAR_VALUE when their value differs.
                         If aFixed(lFixedIdx) Is Nothing Then
                             ' check the ValueId whether correct pattern
                             If MyGlobals.IsPattern(lVector.ValueId) Then
@@ -418,7 +418,7 @@ Friend Class CGetData
                                 ' A pattern in the fixed part is only accepted when the
                                 ' characteristic's definition allows wildcards.
                                 If lTempChar.AllowWildcard = False Then
-                                    Throw New CSAPConsAccessException() With {.ErrorCode = 32757, _
+                                    Throw New CSAPConsAccessException() With {.ErrorCode = CSAPConsAccessException.ERR_CAS_INVALID_CHAR_VALUE, _
                                                                               .Parameter = lTempChar.Description + " ~ " + lVector.ValueId}
                                 End If
                             End If
@@ -430,7 +430,7 @@ Friend Class CGetData
                                 lChar = New CharVal(lVector.CharId)
                                 lChar.CharIdAccess = Me.m_Parent.FieldTranslate(lVector.CharId, False)
                                 lChar.ValueId = lVector.ValueId
-                                lChar.IsSet = CType(If(lVector.IsSet, -1, 0), MyGlobals.SetType)
+                                lChar.IsSet = If(lVector.IsSet, MyGlobals.SetType.Dynamic, MyGlobals.SetType.None)
                                 lChar.IsNode = lVector.IsNode
                                 lChar.HierarchyId = lVector.HierId
                                 aFixed(lFixedIdx) = lChar
@@ -440,7 +440,7 @@ Friend Class CGetData
                                 ' in case "KEYFIG"
                                 aFixed(lFixedIdx) _
                                     = aCharValList.CreateCharVal("KEYFIG" _
-                                                            , lVector.ValueId, CType(If(lVector.IsSet, -1, 0), MyGlobals.SetType) _
+                                                            , lVector.ValueId, If(lVector.IsSet, MyGlobals.SetType.Dynamic, MyGlobals.SetType.None) _
                                                             , lVector.IsNode, lVector.HierId, String.Empty, False)
                             End If
                         Else
@@ -449,10 +449,10 @@ Friend Class CGetData
 
                             If MyGlobals.IsPattern(lVector.ValueId) Then
                                 If Not lChar.ValueId Like lVector.ValueId Then
-                                    Throw New CSAPConsAccessException() With {.ErrorCode = 32757}
+                                    Throw New CSAPConsAccessException() With {.ErrorCode = CSAPConsAccessException.ERR_CAS_INVALID_CHAR_VALUE}
                                 End If
                             ElseIf String.Compare(lVector.ValueId, lChar.ValueId, StringComparison.InvariantCulture) <> 0 Then
-                                Throw New CSAPConsAccessException() With {.ErrorCode = 32757}
+                                Throw New CSAPConsAccessException() With {.ErrorCode = CSAPConsAccessException.ERR_CAS_INVALID_CHAR_VALUE}
                             End If
                         End If
 
@@ -471,12 +471,12 @@ Friend Class CGetData
 
                                 If MyGlobals.IsPattern(lChar.ValueId) Then
                                     If Not lVector.CompoundChar Like lChar.ValueId Then
-                                        Throw New CSAPConsAccessException() With {.ErrorCode = 32757}
+                                        Throw New CSAPConsAccessException() With {.ErrorCode = CSAPConsAccessException.ERR_CAS_INVALID_CHAR_VALUE}
                                     Else
                                         lChar.ValueId = lVector.CompoundChar
                                     End If
                                 ElseIf String.Compare(lVector.CompoundChar, lChar.ValueId, StringComparison.InvariantCulture) <> 0 Then
-                                    Throw New CSAPConsAccessException() With {.ErrorCode = 32757}
+                                    Throw New CSAPConsAccessException() With {.ErrorCode = CSAPConsAccessException.ERR_CAS_INVALID_CHAR_VALUE}
                                 End If
                             End If
                         End If
@@ -504,7 +504,7 @@ Friend Class CGetData
                                 aXDim.SetEmptyCharVal(lVector.CharId, lXIdx)
                             End If
                         ElseIf lChar Is Nothing Then
-                            lChar = aCharValList.CreateCharVal(lVector.CharId, lVector.ValueId, CType(If(lVector.IsSet, -1, 0), MyGlobals.SetType), lVector.IsNode, lVector.HierId, lVector.ParentCharId, False)
+                            lChar = aCharValList.CreateCharVal(lVector.CharId, lVector.ValueId, If(lVector.IsSet, MyGlobals.SetType.Dynamic, MyGlobals.SetType.None), lVector.IsNode, lVector.HierId, lVector.ParentCharId, False)
                             aXDim.SetCharVal(lChar, lXIdx)
                         ElseIf lChar IsNot CharValDimension.IgnoreCharVal Then
                             If MyGlobals.IsPattern(lVector.ValueId) Then
@@ -565,7 +565,7 @@ Friend Class CGetData
                                 aYDim.SetEmptyCharVal(lVector.CharId, lYIdx)
                             End If
                         ElseIf lChar Is Nothing Then
-                            lChar = aCharValList.CreateCharVal(lVector.CharId, lVector.ValueId, CType(If(lVector.IsSet, -1, 0), MyGlobals.SetType), lVector.IsNode, lVector.HierId, lVector.ParentCharId, False)
+                            lChar = aCharValList.CreateCharVal(lVector.CharId, lVector.ValueId, If(lVector.IsSet, MyGlobals.SetType.Dynamic, MyGlobals.SetType.None), lVector.IsNode, lVector.HierId, lVector.ParentCharId, False)
                             aYDim.SetCharVal(lChar, lYIdx)
                         ElseIf lChar IsNot CharValDimension.IgnoreCharVal Then
                             If MyGlobals.IsPattern(lVector.ValueId) Then
@@ -610,7 +610,7 @@ Friend Class CGetData
 
         ' A key figure is required, either in the fixed part or as an axis characteristic.
         If Not lKeyFigFixed Then
-            Throw New CSAPConsAccessException() With {.ErrorCode = 32751}
+            Throw New CSAPConsAccessException() With {.ErrorCode = CSAPConsAccessException.ERR_CAS_NO_KEYFIG}
         End If
 
         aXDim.SetEmptyCharVals()
@@ -654,21 +654,21 @@ Friend Class CGetData
         For Each lChar As CharVal In aFixed
             ' Type code for GetAliases: S for a set, otherwise N or L for a hierarchy node or leaf
             ' and V for a plain value.
-            lType = If(lChar.IsSet = 0, If(lChar.HierarchyId = String.Empty, "V", If(lChar.IsNode, "N", "L")), "S")
+            lType = If(lChar.IsSet = MyGlobals.SetType.None, If(lChar.HierarchyId = String.Empty, "V", If(lChar.IsNode, "N", "L")), "S")
             Me.m_Parent.GetAliases(lChar.CharId, lType, lId, lSetType)
 
             If Not String.IsNullOrEmpty(lId) Then
                 If String.Compare(lId, lChar.CharId, StringComparison.InvariantCulture) = 0 Then
-                    lChar.IsSet = CType(If(String.Compare(lSetType, "S", StringComparison.InvariantCulture) = 0, -1, 0), MyGlobals.SetType)
+                    lChar.IsSet = If(String.Compare(lSetType, "S", StringComparison.InvariantCulture) = 0, MyGlobals.SetType.Dynamic, MyGlobals.SetType.None)
                     lChar.HierarchyId = String.Empty
                     lChar.IsNode = False
                     lChar.ParentCharId = String.Empty
                 Else
                     Dim lNew As CharVal = aCharValList.CreateCharVal(lId _
                                                   , lChar.ValueId _
-                                                  , CType(If(String.Compare(lSetType, "S", StringComparison.InvariantCulture) = 0, -1, 0), MyGlobals.SetType) _
+                                                  , If(String.Compare(lSetType, "S", StringComparison.InvariantCulture) = 0, MyGlobals.SetType.Dynamic, MyGlobals.SetType.None) _
                                                   , False, String.Empty, String.Empty _
-                                                  , CType(If(String.Compare(lSetType, "S", StringComparison.InvariantCulture) = 0, True, False), Boolean))
+                                                  , String.Compare(lSetType, "S", StringComparison.InvariantCulture) = 0)
 
                     lChar.AddSetItem(lNew)
 
@@ -679,22 +679,22 @@ Friend Class CGetData
 
         For Each lChar As CharVal In aCharValList.GetAllCharVals
 
-            lType = If(lChar.IsSet = 0, If(lChar.HierarchyId = String.Empty, "V", If(lChar.IsNode, "N", "L")), "S")
+            lType = If(lChar.IsSet = MyGlobals.SetType.None, If(lChar.HierarchyId = String.Empty, "V", If(lChar.IsNode, "N", "L")), "S")
 
             Me.m_Parent.GetAliases(lChar.CharId, lType, lId, lSetType)
 
             If Not String.IsNullOrEmpty(lId) Then
                 If lId = lChar.CharId Then
-                    lChar.IsSet = CType(If(String.Compare(lSetType, "S", StringComparison.InvariantCulture) = 0, -1, 0), MyGlobals.SetType)
+                    lChar.IsSet = If(String.Compare(lSetType, "S", StringComparison.InvariantCulture) = 0, MyGlobals.SetType.Dynamic, MyGlobals.SetType.None)
                     lChar.HierarchyId = String.Empty
                     lChar.IsNode = False
                     lChar.ParentCharId = String.Empty
                 Else
                     Dim lNew As CharVal = aCharValList.CreateCharVal(lId _
                                                   , lChar.ValueId _
-                                                  , CType(If(String.Compare(lSetType, "S", StringComparison.InvariantCulture) = 0, -1, 0), MyGlobals.SetType) _
+                                                  , If(String.Compare(lSetType, "S", StringComparison.InvariantCulture) = 0, MyGlobals.SetType.Dynamic, MyGlobals.SetType.None) _
                                                   , False, String.Empty, String.Empty _
-                                                  , CType(If(String.Compare(lSetType, "S", StringComparison.InvariantCulture) = 0, True, False), Boolean))
+                                                  , String.Compare(lSetType, "S", StringComparison.InvariantCulture) = 0)
 
                     lChar.AddSetItem(lNew)
 
@@ -708,7 +708,7 @@ Friend Class CGetData
     ''' <summary>
     ''' Removes slots never filled or never given a position, then applies inversion once per cell
     ''' after all records were summed. A single Inconsistent cell empties m_Data and fails the load
-    ''' with 32752, so no partial result is returned.
+    ''' with ERR_CAS_AMBIGOUS_SIGNHANDLING, so no partial result is returned.
     ''' </summary>
     Private Sub CompactData()
         Me.m_Data.RemoveAll(Function(p As DataCell) p Is Nothing OrElse p.Col = -1)
@@ -717,7 +717,7 @@ Friend Class CGetData
             If lVal.SignState = ComputeState.Inconsistent Then
                 Me.m_Data.Clear()
 
-                Throw New CSAPConsAccessException() With {.ErrorCode = 32752}
+                Throw New CSAPConsAccessException() With {.ErrorCode = CSAPConsAccessException.ERR_CAS_AMBIGOUS_SIGNHANDLING}
             End If
             ' Negating after summing makes the order of the records irrelevant to the sign.
             If lVal.IsInverted Then
@@ -1379,13 +1379,13 @@ Friend Class CGetData
         If aKeyfig IsNot Nothing Then
             Dim lIdx As Integer = aX * Me.m_YSize + aY
             ' A NULL $INVERT counts as not inverted.
-            Dim lInvert As Boolean = If(Not MyGlobals.IsDBNull(aRS.Fields("$INVERT")) AndAlso MyGlobals.GetInt32(aRS.Fields("$INVERT")) <> 0, True, False)
+            Dim lInvert As Boolean = Not MyGlobals.IsDBNull(aRS.Fields("$INVERT")) AndAlso MyGlobals.GetInt32(aRS.Fields("$INVERT")) <> 0
 
             If m_Data(lIdx) Is Nothing Then
                 m_Data(lIdx) = New DataCell
             End If
 
-            Dim lRes1, lRes2 As Double
+            Dim lValue As Double
             Dim lItem As String
 
             With m_Data(lIdx)
@@ -1448,7 +1448,7 @@ Friend Class CGetData
                             If Not Me.m_RSSign.NoMatch Then
                                 ' The GAXL_SIGN row decides the sign and takes precedence over the
                                 ' record's own $INVERT.
-                                .IsInverted = If(MyGlobals.GetInt32(Me.m_RSSign.Fields("invert")) <> 0, True, False)
+                                .IsInverted = MyGlobals.GetInt32(Me.m_RSSign.Fields("invert")) <> 0
                                 .SignState = ComputeState.Dominant
                             End If
                         End If
@@ -1484,18 +1484,18 @@ Friend Class CGetData
                         End If
 
                         ' get value
-                        lRes2 = 0
+                        lValue = 0
 
                         ' A NULL key figure adds 0 but the cell still counts as assigned, since
                         ' Row and Col are already set.
                         If Not MyGlobals.IsDBNull(aRS.Fields(aKeyfig.ValueId)) Then
-                            lRes2 = MyGlobals.GetDouble(aRS.Fields(aKeyfig.ValueId))
+                            lValue = MyGlobals.GetDouble(aRS.Fields(aKeyfig.ValueId))
                         End If
                     Else
                         ' get unit
                         If .Decimals = 0 Then
                             ' The first set item decides the unit. A later item yielding a
-                            ' different unit string fails the load with error 32761.
+                            ' different unit string fails the load with ERR_CAS_CHAR_IS_NOT_SUMMABLE.
                             For Each lCharVal As CharVal In aKeyfig.SetItems
                                 lItem = Me.m_Parent.ComputeUnit(aRS _
                                                                    , lCharVal.ValueId _
@@ -1503,7 +1503,7 @@ Friend Class CGetData
 
                                 If .Decimals <> 0 Then
                                     If String.Compare(.Unit, lItem, StringComparison.InvariantCulture) <> 0 Then
-                                        Throw New CSAPConsAccessException() With {.ErrorCode = 32761 _
+                                        Throw New CSAPConsAccessException() With {.ErrorCode = CSAPConsAccessException.ERR_CAS_CHAR_IS_NOT_SUMMABLE _
                                                 , .Parameter = Me.m_Parent.CAspectDefinition(lCharVal.CharId, True)}
                                     End If
                                 End If
@@ -1516,30 +1516,29 @@ Friend Class CGetData
                         End If
 
                         ' get value
-                        lRes2 = 0
+                        lValue = 0
 
-                        For Each lDummy As CharVal In aKeyfig.SetItems
-                            If Not MyGlobals.IsDBNull(aRS.Fields(lDummy.ValueId)) Then
-                                lRes1 = MyGlobals.GetDouble(aRS.Fields(lDummy.ValueId))
-                                lRes2 = lRes2 + lRes1
+                        For Each lSetItem As CharVal In aKeyfig.SetItems
+                            If Not MyGlobals.IsDBNull(aRS.Fields(lSetItem.ValueId)) Then
+                                lValue = lValue + MyGlobals.GetDouble(aRS.Fields(lSetItem.ValueId))
                             End If
                         Next
                     End If
 
                     ' assign value
                     If .Decimals = 2 Then
-                        lRes2 = lRes2 * 100
+                        lValue = lValue * 100
                     ElseIf .Decimals = 3 Then
-                        lRes2 = lRes2 * 1000
+                        lValue = lValue * 1000
                     ElseIf .Decimals = 1 Then
-                        lRes2 = lRes2 * 10
+                        lValue = lValue * 10
                     ElseIf .Decimals > 3 Then
-                        lRes2 = lRes2 * 10 ^ .Decimals
+                        lValue = lValue * 10 ^ .Decimals
                     End If
 
                     ' Adds rather than assigns, because several records and several layer queries
                     ' can land on the same cell.
-                    .Value += lRes2
+                    .Value += lValue
                 End If
             End With
         End If
@@ -1870,7 +1869,7 @@ Friend Class CGetData
     ''' expanded, [PUSER] is skipped, and every other parameter takes the value bound for its
     ''' characteristic. An unbound one is recorded in aStops and reported through aDynamic.
     ''' </summary>
-    Private Sub BindDependents(ByVal aCharId As String, ByVal aCharVal As String, ByVal aQuery As Access.Dao.QueryDef _
+    Private Sub BindDependents(ByVal aCharId As String, ByVal aValueId As String, ByVal aQuery As Access.Dao.QueryDef _
          , ByVal aBindings As IEnumerable(Of CCharIdValueId), ByRef aDynamic As Boolean, ByVal aStops As ISet(Of String))
 
         '----- pre condition ----------------------------------------------------
@@ -1887,16 +1886,16 @@ Friend Class CGetData
         End If
 
         '----- initialisation ---------------------------------------------------
-        Dim lPCaspect As String = "[P" + aCharId + "]"
+        Dim lCharParamName As String = "[P" + aCharId + "]"
 
         '----- set parameter ----------------------------------------------------
         Me.m_Parent.AddStdParameter(aQuery)
 
         For Each lPara As Access.Dao.Parameter In aQuery.Parameters
-            ' lPCaspect was built before the loop, so reassigning aCharId below does not change
+            ' lCharParamName was built before the loop, so reassigning aCharId below does not change
             ' which parameter receives the expanded value.
-            If String.Compare(lPara.Name, lPCaspect, StringComparison.InvariantCulture) = 0 Then
-                lPara.Value = aCharVal
+            If String.Compare(lPara.Name, lCharParamName, StringComparison.InvariantCulture) = 0 Then
+                lPara.Value = aValueId
             ElseIf String.Compare(lPara.Name, "[PUSER]", StringComparison.InvariantCulture) <> 0 Then
                 ' check whether expand value itself is already expanded
                 Dim lParaName As String = lPara.Name
@@ -1967,17 +1966,17 @@ Friend Class CGetData
 
                 For Each lPara As Access.Dao.Parameter In lQuery.Parameters
                     ' Rebuilt on every iteration because the lambda below overwrites it.
-                    Dim lPCaspect As String = "[P" + aCharVal.CharId + "]"
+                    Dim lCharParamName As String = "[P" + aCharVal.CharId + "]"
                     Dim lParaName As String = lPara.Name
 
-                    If String.Compare(lPara.Name, lPCaspect, StringComparison.InvariantCulture) = 0 Then
+                    If String.Compare(lPara.Name, lCharParamName, StringComparison.InvariantCulture) = 0 Then
                         lPara.Value = aCharVal.ValueId
 
                     ElseIf String.Compare(lPara.Name, "[PUSER]", StringComparison.InvariantCulture) <> 0 Then
                         ' check whether expand value itself is already expanded
                         Dim lBind As CCharIdValueId = aBindings.SingleOrDefault(Function(p As CCharIdValueId)
-                                                                                    lPCaspect = "[P" + p.CharId + "]"
-                                                                                    Return String.Compare(lPCaspect, lParaName, StringComparison.InvariantCulture) = 0
+                                                                                    lCharParamName = "[P" + p.CharId + "]"
+                                                                                    Return String.Compare(lCharParamName, lParaName, StringComparison.InvariantCulture) = 0
                                                                                 End Function)
 
                         If Not lBind Is Nothing Then
