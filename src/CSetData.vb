@@ -41,7 +41,7 @@ Friend Class CSetData
             ByVal aUpdateMode As UpdateModeType)
 
         MyGlobals.ProfileInit()
-        MyGlobals.ProfileStart(0)
+        MyGlobals.ProfileStart(MyGlobals.Profile.SetData)
 
         Const xStartSetData As Integer = 7
         MyGlobals.ProfileStart(xStartSetData)
@@ -213,13 +213,13 @@ Friend Class CSetData
             For Each xPartnerCharVal As CharVal In xFixed
                 xResult = Check(xPartnerCharVal.CharId, xPartnerCharVal.ValueId)
                 If xResult <> MyGlobals.FlagCharType.Ok Then
-                    For iDataRowOuter As Integer = 0 To xXDim(0).Count - 1
-                        If xXDim(0)(iDataRowOuter).FlagChar = MyGlobals.FlagCharType.Ok Then
-                            For iDataRowInner As Integer = 0 To xYDim(0).Count - 1
-                                If xYDim(0)(iDataRowInner).FlagChar = MyGlobals.FlagCharType.Ok Then
+                    For iColumn As Integer = 0 To xXDim(0).Count - 1
+                        If xXDim(0)(iColumn).FlagChar = MyGlobals.FlagCharType.Ok Then
+                            For iRow As Integer = 0 To xYDim(0).Count - 1
+                                If xYDim(0)(iRow).FlagChar = MyGlobals.FlagCharType.Ok Then
                                     m_Result.Messages.Add(New CMessageInfo With { _
-                                        .Row = iDataRowInner, _
-                                        .Column = iDataRowOuter, _
+                                        .Row = iRow, _
+                                        .Column = iColumn, _
                                         .Message = m_Parent.R3Message("ZC" & xResult, xPartnerCharVal.ValueId), _
                                         .MessageType = MessageType.Error _
                                     })
@@ -257,10 +257,10 @@ Friend Class CSetData
             Try
                 CheckUnits(xFixed, xXDim, xYDim, aData)
             Catch ex As CSAPConsAccessException
-                ' A CheckUnits error 32000 becomes a global message and clears m_Success, which
+                ' A CheckUnits ERR_UPDATE error becomes a global message and clears m_Success, which
                 ' later skips the slice postprocessing; the data is still written. Other codes go
                 ' to the outer handler.
-                If ex.ErrorCode = 32000 Then
+                If ex.ErrorCode = ERR_UPDATE Then
                     m_Result.Messages.Add(New CMessageInfo With { _
                         .Row = -1, _
                         .Column = -1, _
@@ -284,7 +284,7 @@ Friend Class CSetData
             '-----------------------------------------------------------------------------------------------------------------------
             ' adjust signs (if necessary) and merge data in gaxl_filc with gaxl_data
             '-----------------------------------------------------------------------------------------------------------------------
-            MyGlobals.ProfileStop(0)
+            MyGlobals.ProfileStop(MyGlobals.Profile.SetData)
             ' In simulation, the steps below run between BeginTrans and the Rollback in Finally;
             ' WriteData above runs before it.
             If aSimulate Then
@@ -624,18 +624,18 @@ Friend Class CSetData
 
         '--- where part 1: none
         '--- where part 2: values that should not be updated
-        Static sizeStr As New System.Text.StringBuilder
-        Static floorStr As New System.Text.StringBuilder
-        Static floorFields As New StringBuilder
-        Static sizeOrFloor As New StringBuilder
-        Static sizeFields As New StringBuilder
-        Static groupFields As New StringBuilder
-        sizeStr.Clear()
-        floorStr.Clear()
-        floorFields.Clear()
-        sizeOrFloor.Clear()
-        sizeFields.Clear()
-        groupFields.Clear()
+        Static kfNotNullStr As New System.Text.StringBuilder
+        Static whereStr As New System.Text.StringBuilder
+        Static groupByFields As New StringBuilder
+        Static breakdownStr As New StringBuilder
+        Static selectFields As New StringBuilder
+        Static insertFields As New StringBuilder
+        kfNotNullStr.Clear()
+        whereStr.Clear()
+        groupByFields.Clear()
+        breakdownStr.Clear()
+        selectFields.Clear()
+        insertFields.Clear()
 
         Dim xColumn As String
 
@@ -646,28 +646,28 @@ Friend Class CSetData
                 If Not String.IsNullOrEmpty(xColumn) Then
                     ' Breakdown fields are selected as empty strings and left out of the group by,
                     ' so all breakdown rows of one group collapse into one summed row. Rows with
-                    ' "XXXX" in a breakdown field are excluded. sizeOrFloor keeps a row only if at
+                    ' "XXXX" in a breakdown field are excluded. breakdownStr keeps a row only if at
                     ' least one breakdown field is not "NNNN".
                     If xAd.IsBreakdown Then
-                        If floorStr.Length > 0 Then floorStr.Append(" AND ")
-                        floorStr.AppendFormat("[{0}] <> ""XXXX""", xColumn)
+                        If whereStr.Length > 0 Then whereStr.Append(" AND ")
+                        whereStr.AppendFormat("[{0}] <> ""XXXX""", xColumn)
 
-                        If sizeOrFloor.Length > 0 Then sizeOrFloor.Append(" OR ")
-                        sizeOrFloor.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, "[{0}] <> ""NNNN""", xColumn)
+                        If breakdownStr.Length > 0 Then breakdownStr.Append(" OR ")
+                        breakdownStr.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, "[{0}] <> ""NNNN""", xColumn)
 
-                        If groupFields.Length > 0 Then groupFields.Append(",")
-                        If sizeFields.Length > 0 Then sizeFields.Append(",")
-                        groupFields.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, "[{0}]", xColumn)
-                        sizeFields.Append("""""")
+                        If insertFields.Length > 0 Then insertFields.Append(",")
+                        If selectFields.Length > 0 Then selectFields.Append(",")
+                        insertFields.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, "[{0}]", xColumn)
+                        selectFields.Append("""""")
 
                     Else
-                        If sizeFields.Length > 0 Then sizeFields.Append(",")
-                        If groupFields.Length > 0 Then groupFields.Append(",")
-                        sizeFields.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, "iif([{0}] is Null, """", [{0}])", xColumn)
-                        groupFields.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, "[{0}]", xColumn)
+                        If selectFields.Length > 0 Then selectFields.Append(",")
+                        If insertFields.Length > 0 Then insertFields.Append(",")
+                        selectFields.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, "iif([{0}] is Null, """", [{0}])", xColumn)
+                        insertFields.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, "[{0}]", xColumn)
 
-                        If floorFields.Length > 0 Then floorFields.Append(", ")
-                        floorFields.AppendFormat("[{0}]", xColumn)
+                        If groupByFields.Length > 0 Then groupByFields.Append(", ")
+                        groupByFields.AppendFormat("[{0}]", xColumn)
 
                         ' aFixed already holds translated char ids here, so they compare with the
                         ' field name. SingleOrDefault throws if two fixed values share a field. A
@@ -675,8 +675,8 @@ Friend Class CSetData
                         ' for the Jet string literal.
                         Dim xPartnerCharVal As CharVal = aFixed.SingleOrDefault(Function(x As CharVal) String.Compare(x.CharId, xColumn, StringComparison.InvariantCulture) = 0)
                         If xPartnerCharVal IsNot Nothing Then
-                            If floorStr.Length > 0 Then floorStr.Append(" AND ")
-                            floorStr.AppendFormat("[{0}] = ""{1}""", xPartnerCharVal.CharId, Replace(xPartnerCharVal.ValueId, """", """"""))
+                            If whereStr.Length > 0 Then whereStr.Append(" AND ")
+                            whereStr.AppendFormat("[{0}] = ""{1}""", xPartnerCharVal.CharId, Replace(xPartnerCharVal.ValueId, """", """"""))
                         End If
                     End If
                 End If
@@ -686,17 +686,17 @@ Friend Class CSetData
         ' Each key figure is summed. A source row counts only if at least one key figure is not
         ' Null.
         For Each xKF As String In aKeyFigs
-            If sizeFields.Length > 0 Then sizeFields.Append(",")
-            If groupFields.Length > 0 Then groupFields.Append(",")
-            If sizeStr.Length > 0 Then sizeStr.Append(" OR ")
+            If selectFields.Length > 0 Then selectFields.Append(",")
+            If insertFields.Length > 0 Then insertFields.Append(",")
+            If kfNotNullStr.Length > 0 Then kfNotNullStr.Append(" OR ")
 
-            groupFields.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, "[{0}]", xKF)
-            sizeFields.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, "sum([{0}])", xKF)
-            sizeStr.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, "(not [{0}] is Null)", xKF)
+            insertFields.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, "[{0}]", xKF)
+            selectFields.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, "sum([{0}])", xKF)
+            kfNotNullStr.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, "(not [{0}] is Null)", xKF)
         Next
 
-        If floorStr.Length > 0 Then floorStr.Append(" AND ")
-        floorStr.AppendFormat("({0})", sizeStr.ToString)
+        If whereStr.Length > 0 Then whereStr.Append(" AND ")
+        whereStr.AppendFormat("({0})", kfNotNullStr.ToString)
 
         Dim xOpenedQuery As Microsoft.Office.Interop.Access.Dao.QueryDef = MyGlobals.OpenQuery("GAXL_UPDATE_SUM_TODO", m_DB)
         If xOpenedQuery Is Nothing Then
@@ -712,8 +712,8 @@ Friend Class CSetData
 
         'prepare query gaxl_update.
         Dim xSQL As String = "insert into GAXL_UPDATE (" & _
-            groupFields.ToString & ") select " & sizeFields.ToString & " from GAXL_FILC_DB where " & _
-            floorStr.ToString & " and (" & sizeOrFloor.ToString & ") group by " & floorFields.ToString
+            insertFields.ToString & ") select " & selectFields.ToString & " from GAXL_FILC_DB where " & _
+            whereStr.ToString & " and (" & breakdownStr.ToString & ") group by " & groupByFields.ToString
 
         ' Example: fields A (not breakdown, fixed to "E1") and B (breakdown), in that aspect
         ' order, with key figure K. The statement is: insert into GAXL_UPDATE ([A],[B],[K]) select
@@ -886,7 +886,7 @@ Friend Class CSetData
                         MyGlobals.ReplaceParameterQuery(xD020SAccess, xDYNPRORSAccess)
                         Try
                             xD020SAccess.Execute(Microsoft.Office.Interop.Access.Dao.RecordsetOptionEnum.dbFailOnError)
-                        Catch ex1 As Exception
+                        Catch ex As Exception
                             xRetCode = True
                             Exit Do
                         End Try
@@ -939,7 +939,7 @@ Friend Class CSetData
                 '------------------------------------------------------------------------------------
                 Try
                     xD020SAccess = MyGlobals.OpenQuery("GAXL_CHECK_" & xNUMC, m_DB)
-                Catch ex1 As Exception
+                Catch ex As Exception
                     xD020SAccess = Nothing
                 End Try
                 If xD020SAccess Is Nothing Then Exit Sub
@@ -988,7 +988,7 @@ Friend Class CSetData
                 '------------------------------------------------------------------------------------
                 Try
                     xD020SAccess = MyGlobals.OpenQuery("GAXL_SLICE_GET_" & xNUMC, m_DB)
-                Catch ex1 As Exception
+                Catch ex As Exception
                     xD020SAccess = Nothing
                 End Try
                 If xD020SAccess Is Nothing Then Exit Sub
@@ -1034,7 +1034,7 @@ Friend Class CSetData
                 '------------------------------------------------------------------------------------
                 Try
                     xD020SAccess = MyGlobals.OpenQuery("GAXL_SLICE_PUT_" & xNUMC, m_DB)
-                Catch ex1 As Exception
+                Catch ex As Exception
                     xD020SAccess = Nothing
                 End Try
                 If xD020SAccess Is Nothing Then Exit Do
@@ -1094,7 +1094,7 @@ Friend Class CSetData
                 '------------------------------------------------------------------------------------
                 Try
                     xD020SAccess = MyGlobals.OpenQuery("GAXL_TRANSFORM_" & xNUMC, m_DB)
-                Catch ex1 As Exception
+                Catch ex As Exception
                     xD020SAccess = Nothing
                 End Try
                 If xD020SAccess Is Nothing Then Exit Sub
@@ -1128,15 +1128,15 @@ Friend Class CSetData
         ' Each record of GAXL_ERRORS names a message in subrc and carries cell references from
         ' field 1 onward; field 0 is skipped. Every non-Null field becomes one message. A
         ' one-character subrc gets an E prefix: "5" gives message ZE5, "12" gives Z12. A missing
-        ' query raises error 32000 with ZUE, which AdjustData catches before rolling back the
+        ' query raises ERR_UPDATE with ZUE, which AdjustData catches before rolling back the
         ' merge.
         Dim validationQuery As Microsoft.Office.Interop.Access.Dao.QueryDef = MyGlobals.OpenQuery("GAXL_ERRORS", m_DB)
         If validationQuery Is Nothing Then
-            Throw New CSAPConsAccessException With {.ErrorCode = 32000, .MessageID = "ZUE"}
+            Throw New CSAPConsAccessException With {.ErrorCode = ERR_UPDATE, .MessageID = "ZUE"}
         End If
 
         Dim xRecordSet As Microsoft.Office.Interop.Access.Dao.Recordset
-        xRecordSet = CType(validationQuery, Microsoft.Office.Interop.Access.Dao._QueryDef).OpenRecordset
+        xRecordSet = validationQuery.OpenRecordset
         Try
             '------------------------------------------------------------------------------------
             '*  IMPORT-Parameter : FELDNAME (CHAR 10)
@@ -1367,9 +1367,9 @@ Friend Class CSetData
         '------------------------------------------------------------------------------------------------------------------------
         ' procedures for which currently a drive is active
         '------------------------------------------------------------------------------------------------------------------------
-        MyGlobals.ProfileStart(9)
+        MyGlobals.ProfileStart(MyGlobals.Profile.GenerateData)
         GenerateData()
-        MyGlobals.ProfileStop(9)
+        MyGlobals.ProfileStop(MyGlobals.Profile.GenerateData)
         '------------------------------------------------------------------------------------------------------------------------
         ' check data (reset entry fields of gaxl_filc_db, if necessary)
         '------------------------------------------------------------------------------------------------------------------------
@@ -1407,7 +1407,7 @@ Friend Class CSetData
                 MyGlobals.ProfileStart(20 + xNUMC)
                 Try
                     xD020SAccess = MyGlobals.OpenQuery("GAXL_INSERT_MERGE_" & xNUMC, m_DB)
-                Catch ex1 As Exception
+                Catch ex As Exception
                     xD020SAccess = Nothing
                 End Try
                 If xD020SAccess Is Nothing Then Exit Do
@@ -1441,7 +1441,7 @@ Friend Class CSetData
             '-------------------------------------------------------------------------------
             MyGlobals.ProfileStart(6)
             ' Error collection runs inside the merge transaction, so a missing GAXL_ERRORS query
-            ' (error 32000) also undoes the merge.
+            ' (ERR_UPDATE) also undoes the merge.
             CollectErrors()
             MyGlobals.ProfileStop(6)
             If GAXL.m_Logger.IsDebugEnabled Then

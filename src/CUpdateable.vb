@@ -164,15 +164,15 @@ Friend Class CUpdateable
 
             If GAXL.m_Logger.IsDebugEnabled Then
                 GAXL.m_Logger.Debug("Updateable found " & m_Result.Messages.Count & " non updateable cells:")
-                For Each curMessangeInfo As SAPConsBase.CMessageInfo In m_Result.Messages
-                    GAXL.m_Logger.Debug(curMessangeInfo.Row & ", " & curMessangeInfo.Column & ", " & curMessangeInfo.MessageType.ToString & ": " & curMessangeInfo.Message)
+                For Each curMessageInfo As SAPConsBase.CMessageInfo In m_Result.Messages
+                    GAXL.m_Logger.Debug(curMessageInfo.Row & ", " & curMessageInfo.Column & ", " & curMessageInfo.MessageType.ToString & ": " & curMessageInfo.Message)
                 Next
             End If
         Catch e As CSAPConsAccessException
             m_Success = False
-            ' Code 32000 carries a message ID to be shown at Row and Column -1. All other
+            ' ERR_UPDATE carries a message ID to be shown at Row and Column -1. All other
             ' access errors go through ProcessError into Exception.
-            If e.ErrorCode = 32000 Then
+            If e.ErrorCode = ERR_UPDATE Then
                 m_Result.Messages.Add(New SAPConsBase.CMessageInfo() With {.Row = -1, .Column = -1, _
                                                                            .Message = m_Parent.R3Message(e.MessageID, e.Parameter), _
                                                                            .MessageType = SAPConsBase.MessageType.Error})
@@ -380,7 +380,7 @@ Friend Class CUpdateable
                 While True
                     Try
                         lQuery = MyGlobals.OpenQuery("GAXL_GENERATE_" & lNo, m_DB)
-                    Catch e1 As Exception
+                    Catch e As Exception
                         lQuery = Nothing
                     End Try
 
@@ -390,7 +390,7 @@ Friend Class CUpdateable
 
                     Try
                         lQuery.Execute(Access.Dao.RecordsetOptionEnum.dbFailOnError)
-                    Catch e2 As Exception
+                    Catch e As Exception
                         Exit While
                     End Try
 
@@ -657,14 +657,14 @@ Friend Class CUpdateable
         Dim lCollectErrors As Access.Dao._QueryDef
 
         lCollectErrors = MyGlobals.OpenQuery("GAXL_INVALID_RECORDS", m_DB)
-        ' Without the collecting query no cell errors can be reported. Error code 32000 makes
+        ' Without the collecting query no cell errors can be reported. ERR_UPDATE makes
         ' Load turn this into a single message for the whole grid.
         If lCollectErrors Is Nothing Then _
-            Throw New CSAPConsAccessException With {.ErrorCode = 32000, .MessageID = "ZUE"}
+            Throw New CSAPConsAccessException With {.ErrorCode = ERR_UPDATE, .MessageID = "ZUE"}
         Dim lRS As Access.Dao.Recordset = lCollectErrors.OpenRecordset()
 
         Try
-            Dim lCharId As String
+            Dim lSubrc As String
 
             While Not lRS.EOF
                 ' Field 0 is skipped. Each other non-null field is read as a cell reference,
@@ -672,9 +672,9 @@ Friend Class CUpdateable
                 ' E prefix, so "5" becomes message "ZE5" while "12" stays "Z12".
                 For lI As Integer = 1 To lRS.Fields.Count - 1
                     If Not MyGlobals.IsDBNull(lRS.Fields(lI)) Then
-                        lCharId = MyGlobals.GetString(lRS.Fields("subrc"))
-                        If lCharId.Length = 1 Then lCharId = "E" & lCharId
-                        MessageAppend(lRS.Fields(lI).Value, "Z" & lCharId)
+                        lSubrc = MyGlobals.GetString(lRS.Fields("subrc"))
+                        If lSubrc.Length = 1 Then lSubrc = "E" & lSubrc
+                        MessageAppend(lRS.Fields(lI).Value, "Z" & lSubrc)
                     End If
                 Next lI
                 lRS.MoveNext()

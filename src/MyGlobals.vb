@@ -371,7 +371,6 @@ Module MyGlobals
         If String.IsNullOrEmpty(aSQL) Then Throw New ArgumentException("Parameter aSQL is nothing or empty string.", "aSQL")
 
         Static re As New Regex("\[P(?<param_name>[^\]]+)\]")
-        Dim whereSQL As String
         Dim whereStartPos As Integer
         Dim result As String
         ProfileStart(Profile.RecordCopy)
@@ -382,7 +381,7 @@ Module MyGlobals
             Else
                 ' Uses the same where rule as ReplaceParameterSQL, but fixed values are matched on
                 ' CharId, not CharIdAccess.
-                whereSQL = re.Replace(aSQL, _
+                result = re.Replace(aSQL, _
                                    Function(ByVal mtch As Match) As String
                                        Dim char_id As String
                                        Dim param As CharVal
@@ -394,8 +393,8 @@ Module MyGlobals
                                        ' X is searched before Y, so an id present in both
                                        ' dimensions takes the X value.
                                        If param Is Nothing Then
-                                           Dim found_commutative As Boolean
-                                           found_commutative = False
+                                           Dim found As Boolean
+                                           found = False
                                            ' First search over X dimension
                                            For i As Integer = 0 To aXDim.Count - 1
                                                ' Element 0 of each dimension row carries the
@@ -403,20 +402,20 @@ Module MyGlobals
                                                ' position aX.
                                                If String.Compare(aXDim(i)(0).CharId, char_id, StringComparison.InvariantCulture) = 0 Then
                                                    value = aXDim(i)(aX).ValueId
-                                                   found_commutative = True
+                                                   found = True
                                                    Exit For
                                                End If
                                            Next
-                                           If Not found_commutative Then
+                                           If Not found Then
                                                ' Then search over Y dimension 
                                                For i As Integer = 0 To aYDim.Count - 1
                                                    If String.Compare(aYDim(i)(0).CharId, char_id, StringComparison.InvariantCulture) = 0 Then
                                                        value = aYDim(i)(aY).ValueId
-                                                       found_commutative = True
+                                                       found = True
                                                        Exit For
                                                    End If
                                                Next
-                                               If Not found_commutative Then
+                                               If Not found Then
                                                    ' A placeholder found neither in aFixed nor in
                                                    ' either dimension aborts the whole replacement with
                                                    ' this exception.
@@ -430,7 +429,6 @@ Module MyGlobals
                                    End Function, _
                                    Int32.MaxValue, _
                                    whereStartPos)
-                result = whereSQL
             End If
         Finally
             ProfileStop(Profile.RecordCopy)
@@ -455,14 +453,14 @@ Module MyGlobals
             Next
             For Each p As DAO.Parameter In aQuery.Parameters
                 For Each f As DAO.Field In aRS.Fields
-                    Dim n1 As String
-                    Dim n2 As String
-                    n1 = "P" & f.Name
-                    n2 = "[P" & f.Name & "]"
+                    Dim plainName As String
+                    Dim bracketName As String
+                    plainName = "P" & f.Name
+                    bracketName = "[P" & f.Name & "]"
                     ' A parameter matches field F when it is named PF or [PF], case-sensitive. The
                     ' first matching field wins.
-                    If String.Compare(n1, p.Name, StringComparison.InvariantCulture) = 0 OrElse _
-                       String.Compare(n2, p.Name, StringComparison.InvariantCulture) = 0 Then
+                    If String.Compare(plainName, p.Name, StringComparison.InvariantCulture) = 0 OrElse _
+                       String.Compare(bracketName, p.Name, StringComparison.InvariantCulture) = 0 Then
                         p.Value = f.Value
                         Exit For
                     End If
@@ -983,11 +981,11 @@ Module MyGlobals
             End If
         Next
     End Function
-    Friend Function ContainsQueryDef(ByVal aQqueryDef As DAO.Database, ByVal aQueryDefName As String) As Boolean
+    Friend Function ContainsQueryDef(ByVal aDB As DAO.Database, ByVal aQueryDefName As String) As Boolean
         ContainsQueryDef = False
-        For Each f As DAO.QueryDef In aQqueryDef.QueryDefs
+        For Each qd As DAO.QueryDef In aDB.QueryDefs
             ' Case-sensitive comparison over a linear scan of all stored queries.
-            If String.Compare(f.Name, aQueryDefName, StringComparison.InvariantCulture) = 0 Then
+            If String.Compare(qd.Name, aQueryDefName, StringComparison.InvariantCulture) = 0 Then
                 ContainsQueryDef = True
                 Exit For
             End If
