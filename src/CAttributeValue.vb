@@ -90,10 +90,10 @@ Friend Class CAttributeValue
       End If
 
       ' E.g. characteristic ACCT and attribute GRP give GAXL_ATTR_VAL_ACCT_GRP.
-      Dim aTableName As String = "GAXL_ATTR_VAL_" + aCharId + "_" + aAttribId
+      Dim aQueryName As String = "GAXL_ATTR_VAL_" + aCharId + "_" + aAttribId
 
       'open DAO querydef with sql statement (if exists)
-      aQueryDef = OpenQuery(aTableName, aDB)
+      aQueryDef = OpenQuery(aQueryName, aDB)
 
       ' No query under that name means an empty value, not an error.
       If aQueryDef Is Nothing Then
@@ -105,14 +105,14 @@ Friend Class CAttributeValue
         aQueryDef.Parameters("P" + aCharId).Value = aCharValue
 
         'open DAO recordset (result) by DAO querydef
-        aRS = DirectCast(aQueryDef, _QueryDef).OpenRecordset(RecordsetTypeEnum.dbOpenSnapshot, 0, RecordsetOptionEnum.dbReadOnly)
+        aRS = aQueryDef.OpenRecordset(RecordsetTypeEnum.dbOpenSnapshot, 0, RecordsetOptionEnum.dbReadOnly)
 
         ' No row means the value has no attribute; this error is turned into an
         ' ApplicationException by the handler below.
         If aRS.EOF Then
           'value of attribute could not be found
           Dim aNewError As New CSAPConsAccessException()
-          aNewError.ErrorCode = CInt(AccError.INVALID_ATTRIBUTE_VALUE)
+          aNewError.ErrorCode = CSAPConsAccessException.ERR_CAS_INVALID_ATTRIB
           aNewError.Parameter = aAttribId
 
           Throw aNewError

@@ -50,7 +50,7 @@ Friend Class CCharAttributes
       aQueryDef = OpenQuery("GAXL_CHAR_ATTRIBUTES", aDB)
 
       'open DAO recordset (result) by DAO querydef
-      aRS = DirectCast(aQueryDef, _QueryDef).OpenRecordset([Type].Missing, [Type].Missing, [Type].Missing)
+      aRS = aQueryDef.OpenRecordset()
       ' MoveFirst on an empty result raises a DAO error, which reaches the general handler and
       ' is rethrown.
       aRS.MoveFirst()

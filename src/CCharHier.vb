@@ -57,7 +57,7 @@ Friend Class CCharHier
         aParent.BindDependents(aQueryDef, aBindingArray)
 
         'open DAO recordset (result) by DAO querydef
-        aRS = DirectCast(aQueryDef, _QueryDef).OpenRecordset(RecordsetTypeEnum.dbOpenSnapshot, 0, RecordsetOptionEnum.dbReadOnly)
+        aRS = aQueryDef.OpenRecordset(RecordsetTypeEnum.dbOpenSnapshot, 0, RecordsetOptionEnum.dbReadOnly)
 
         ' Guards MoveLast, which fails on an empty recordset.
         If Not aRS.EOF Then

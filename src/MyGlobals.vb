@@ -485,7 +485,7 @@ Module MyGlobals
         ' Flag that indicates that the queries table was already opened.
         Static queryTableIsOpen As Boolean = False
         ' If the queries table could not be opened, the query definitions are used instead.
-        Static useTable As Boolean
+        Static useQueryDefs As Boolean
         ' Table to access queries stored in table GAXL_QUERIES.
         Static queryTable As DAO.Recordset = Nothing
         OpenQuery = Nothing
@@ -495,12 +495,12 @@ Module MyGlobals
             If Not queryTableIsOpen Then
                 queryTable = aDB.OpenRecordset("GAXL_QUERIES", DAO.RecordsetTypeEnum.dbOpenDynaset)
                 ' If OpenRecordset returned Nothing, lookups go straight to QueryDefs.
-                useTable = queryTable Is Nothing
+                useQueryDefs = queryTable Is Nothing
                 ' This is set only after a successful open, so if OpenRecordset throws, the next
                 ' call tries again.
                 queryTableIsOpen = True
             End If
-            If useTable Then
+            If useQueryDefs Then
                 OpenQuery = aDB.QueryDefs(aQuery)
             Else
                 Try

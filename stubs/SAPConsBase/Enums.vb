@@ -79,7 +79,3 @@ Public Enum LazyCompoundType
   None = 0
 End Enum
 
-''' <summary>Error codes of the connector.</summary>
-Public Enum AccError
-  INVALID_ATTRIBUTE_VALUE = 32764
-End Enum
